@@ -1111,11 +1111,11 @@ Public Class GenerationObject
                 mBaseObject = Nothing
                 mBaseObject = Value
                 SetTable(CType(Value, Table))
-            ElseIf TypeOf Value Is View Then
+            ElseIf TypeOf Value Is ServersDLL.DataLayer.View Then
                 mFields = Nothing
                 mBaseObject = Nothing
                 mBaseObject = Value
-                SetView(CType(Value, View))
+                SetView(CType(Value, ServersDLL.DataLayer.View))
             ElseIf TypeOf Value Is StoredFunction Then
                 mFields = Nothing
                 mBaseObject = Nothing
@@ -1137,7 +1137,7 @@ Public Class GenerationObject
                 Return "Null"
             ElseIf TypeOf mBaseObject Is Table Then
                 Return "Table"
-            ElseIf TypeOf mBaseObject Is View Then
+            ElseIf TypeOf mBaseObject Is ServersDLL.DataLayer.View Then
                 Return "View"
             ElseIf TypeOf mBaseObject Is StoredFunction Then
                 Return "Function"
@@ -1213,7 +1213,7 @@ Public Class GenerationObject
         mSelectAllowed = mGenerateOptions.SQLGenerationOptions.GenerateSelectProcedures And pBaseObject.GenerateSelectProcedure
 
     End Sub
-    Private Sub SetView(ByVal pBaseObject As View)
+    Private Sub SetView(ByVal pBaseObject As ServersDLL.DataLayer.View)
 
         mObjectName = pBaseObject.Name
         mGenerationName = pBaseObject.GenerateName
@@ -1276,7 +1276,7 @@ Public Class GenerationObject
         ' A view can therefore not have an update
         ' Only tables can have primary keys
 
-        If TypeOf pBaseObject Is View Then
+        If TypeOf pBaseObject Is ServersDLL.DataLayer.View Then
             Return False
         ElseIf TypeOf pBaseObject Is StoredFunction Then
             Return False
@@ -1556,7 +1556,7 @@ Public Class GenerationObject
         SetTable(BaseObject)
 
     End Sub
-    Public Sub New(ByVal BaseObject As View, ByVal pGenerateOptions As GeneratorOptions.GeneratorOptions)
+    Public Sub New(ByVal BaseObject As ServersDLL.DataLayer.View, ByVal pGenerateOptions As GeneratorOptions.GeneratorOptions)
 
         ' assign the properties
         mGenerateOptions = pGenerateOptions
@@ -1586,7 +1586,7 @@ Public Class GenerationObject
         ' BaseTable, where the BaseObject setter would throw ArgumentException instead.
         If TypeOf BaseObject Is Table Then
             SetTable(BaseObject)
-        ElseIf TypeOf BaseObject Is View Then
+        ElseIf TypeOf BaseObject Is ServersDLL.DataLayer.View Then
             SetView(BaseObject)
         Else
             SetFunction(BaseObject)

@@ -5,7 +5,7 @@ Imports System.Xml
 ''' always empty.
 ''' </summary>
 Public Class AccessConnectionString
-    Inherits ConnectionBase
+    Inherits ConnectionString
 
 
     Public Sub New(ByVal pServer As String, ByVal pConnectionType As ConnectionType, Optional ByVal pUserName As String = Nothing, Optional ByVal pPassword As String = Nothing)
@@ -62,7 +62,7 @@ Public Class AccessConnectionString
 
     End Function
 
-    Public Overrides Function Equals(ByVal oConnection As ConnectionBase) As Boolean
+    Public Overrides Function Equals(ByVal oConnection As ConnectionString) As Boolean
 
         ' The database name is always empty here, so equality comes down to file path and port.
         If TypeOf oConnection Is AccessConnectionString Then

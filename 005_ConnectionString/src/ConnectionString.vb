@@ -4,7 +4,7 @@ Imports System.Xml
 ''' Base for provider-specific settings. The constructor fills the shared fields that subclasses
 ''' read when building connection strings and XML.
 ''' </summary>
-Public MustInherit Class ConnectionBase
+Public MustInherit Class ConnectionString
 
     Friend _serverName As String = ""
     Friend _connectionType As ConnectionType
@@ -31,7 +31,7 @@ Public MustInherit Class ConnectionBase
     ''' <param name="oNode">A valid node of the proper XML, otherwise an Invalid Cast exception will be generated</param>
     Public MustOverride Sub FromXML(ByVal oNode As XmlNode)
 
-    Public MustOverride Function Equals(ByVal oConnection As ConnectionBase) As Boolean
+    Public MustOverride Function Equals(ByVal oConnection As ConnectionString) As Boolean
 
     Sub New(ByVal pServer As String, ByVal pDataBase As String, ByVal pConnectionType As ConnectionType, Optional ByVal pUserName As String = Nothing, Optional ByVal pPassword As String = Nothing)
 
@@ -77,4 +77,5 @@ Public Enum ConnectionType
     ''' Always ask the user for password and ID
     ''' </summary>
     AlwaysAsk = 2
+    NotSet = 3
 End Enum

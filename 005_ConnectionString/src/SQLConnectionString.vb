@@ -2,7 +2,7 @@ Imports System.Xml
 Imports System.Text
 
 Public Class SQLConnectionString
-    Inherits ConnectionBase
+    Inherits ConnectionString
 
 
     Public Sub New(ByVal pServer As String, ByVal pDataBase As String, ByVal pConnectionType As ConnectionType, Optional ByVal pUserName As String = Nothing, Optional ByVal pPassword As String = Nothing)
@@ -107,7 +107,7 @@ Public Class SQLConnectionString
     ''' and an instance of another class is never equal. This is an overload, so calls through
     ''' Object.Equals do not reach it.
     ''' </summary>
-    Public Overrides Function Equals(ByVal oConnection As ConnectionBase) As Boolean
+    Public Overrides Function Equals(ByVal oConnection As ConnectionString) As Boolean
 
         If TypeOf oConnection Is SQLConnectionString Then
             If oConnection.Database <> _databaseName Then

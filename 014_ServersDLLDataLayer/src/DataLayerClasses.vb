@@ -6,6 +6,7 @@ Public Enum JoinType
     LeftOuterJoin
     RightOuterJoin
     FullOuterJoin
+    TypeLeftJoin = LeftOuterJoin
 End Enum
 
 Public Enum PROCTYPE
@@ -14,6 +15,22 @@ Public Enum PROCTYPE
     Update
     Delete
     Review
+    SQLALL
+    eInsert = Insert
+    eUpdate = Update
+    eDelete = Delete
+    eSelect = Review
+    BaseInsert = Insert
+    BaseUpdate = Update
+    BaseDelete = Delete
+    BaseSelect = Review
+    InsertProc = Insert
+    UpdateProc = Update
+    DeleteProc = Delete
+    SelectProc = Review
+    GetProc = Review
+    Create = Insert
+    Retrieve = Review
 End Enum
 
 Public Enum GeneratedAppType
@@ -21,6 +38,11 @@ Public Enum GeneratedAppType
     Web
     WebService
     UnKnown
+    WinForms = Windows
+    WindowsApplication = Windows
+    ASPX_Files = Web
+    ASMX_Files = WebService
+    WebServices = WebService
 End Enum
 
 Public Enum LoadServerType
@@ -29,4 +51,6 @@ Public Enum LoadServerType
     ''' </summary>
     NoLoad = 0
     LoadFromXML = 2
+    File = NoLoad
+    XML = LoadFromXML
 End Enum

@@ -30,7 +30,7 @@ Public Class StoredFunction
         ' Each new instance gets a fresh GUID as its ID. The ID setter, which Clone uses, can
         ' overwrite it.
         MyBase.New()
-        MyBase.mstrName = pName
+        MyBase.mName = pName
         mstrScript = pScript
         mFunctionID = pID
         mParameters = pParameters
@@ -42,9 +42,9 @@ Public Class StoredFunction
         MyBase.mSQLName = SQLName
         ' Stored functions start with insert, delete and update generation off. GetXML does
         ' not save these flags, so they are False again after a reload.
-        mGenInsert = False
-        mGenDelete = False
-        mGenUpdate = False
+        mGenerateInsert = False
+        mGenerateDelete = False
+        mGenerateUpdate = False
     End Sub
 
     ''' <summary>
@@ -52,7 +52,7 @@ Public Class StoredFunction
     ''' </summary>
     Public Sub New(ByVal pHighLighter As HighLighter, ByVal pName As String, ByVal pScript As String, ByVal pParameters As ParametersCollection, ByVal pID As Long, ByVal pReturnParameters As ParametersCollection, ByVal pDescription As String, ByVal SQLName As String)
         MyBase.New()
-        MyBase.mstrName = pName
+        MyBase.mName = pName
         mstrScript = pScript
         mFunctionID = pID
         mParameters = pParameters
@@ -62,9 +62,9 @@ Public Class StoredFunction
         oHighLighter = pHighLighter
         mstrDisplayScript = pHighLighter.HighlightScript(pScript)
         MyBase.mSQLName = SQLName
-        mGenInsert = False
-        mGenDelete = False
-        mGenUpdate = False
+        mGenerateInsert = False
+        mGenerateDelete = False
+        mGenerateUpdate = False
     End Sub
 
     'Properties
@@ -211,10 +211,10 @@ Public Class StoredFunction
      System.ComponentModel.DesignOnlyAttribute(False)> _
     Public Overrides Property GenerateInsertProcedure() As Boolean
         Get
-            Return MyBase.mGenInsert
+            Return MyBase.mGenerateInsert
         End Get
         Set(ByVal Value As Boolean)
-            MyBase.mGenInsert = Value
+            MyBase.mGenerateInsert = Value
         End Set
     End Property
 
@@ -226,10 +226,10 @@ Public Class StoredFunction
      System.ComponentModel.DesignOnlyAttribute(False)> _
     Public Overrides Property GenerateUpdateProcedure() As Boolean
         Get
-            Return MyBase.mGenUpdate
+            Return MyBase.mGenerateUpdate
         End Get
         Set(ByVal Value As Boolean)
-            MyBase.mGenUpdate = Value
+            MyBase.mGenerateUpdate = Value
         End Set
     End Property
 
@@ -241,10 +241,10 @@ Public Class StoredFunction
      System.ComponentModel.DesignOnlyAttribute(False)> _
     Public Overrides Property GenerateDeleteProcedure() As Boolean
         Get
-            Return MyBase.mGenDelete
+            Return MyBase.mGenerateDelete
         End Get
         Set(ByVal Value As Boolean)
-            MyBase.mGenDelete = Value
+            MyBase.mGenerateDelete = Value
         End Set
     End Property
 
@@ -261,7 +261,7 @@ Public Class StoredFunction
         Dim strXML As String
         Dim oParameters As Parameters
         strXML = "	<storedFunction>" & vbCrLf
-        strXML = strXML & "		<name>" & mstrName & "</name>" & vbCrLf
+        strXML = strXML & "		<name>" & mName & "</name>" & vbCrLf
         ' The script goes in CDATA so its quotes, angle brackets and ampersands come back
         ' unchanged through InnerText on load.
         strXML = strXML & "		<script><![CDATA[" & mstrScript & "]]></script>" & vbCrLf
@@ -271,7 +271,7 @@ Public Class StoredFunction
         strXML = strXML & "		<createDate>" & mstrCreateDate & "</createDate>" & vbCrLf
         strXML = strXML & "		<owner>" & mstrOwner & "</owner>" & vbCrLf
         ' Only the select flag is saved for stored functions.
-        strXML = strXML & "		<generateSelectProcedure>" & mGenSelect.ToString() & "</generateSelectProcedure>" & vbCrLf
+        strXML = strXML & "		<generateSelectProcedure>" & mGenerateSelect.ToString() & "</generateSelectProcedure>" & vbCrLf
         strXML = strXML & "		<sqlName>" & MyBase.mSQLName & "</sqlName>" & vbCrLf
 
 
@@ -304,45 +304,45 @@ Public Class StoredFunction
     ''' </summary>
     Public Function Clone() As StoredFunction
         Dim oStoredFunction As StoredFunction
-        oStoredFunction = New StoredFunction(oHighLighter, mstrName, mstrScript, mParameters.Clone(), mFunctionID, mReturnParameters.Clone(), mSQLName)
+        oStoredFunction = New StoredFunction(oHighLighter, mName, mstrScript, mParameters.Clone(), mFunctionID, mReturnParameters.Clone(), mSQLName)
         oStoredFunction.StoredProcs = mStoredProcs.Clone()
         oStoredFunction.Owner = mstrOwner
-        oStoredFunction.GenerateSelectProcedure = mGenSelect
-        oStoredFunction.GenerateName = mSpName
+        oStoredFunction.GenerateSelectProcedure = mGenerateSelect
+        oStoredFunction.GenerateName = mGenerateName
         oStoredFunction.CreateDate = mstrCreateDate
         oStoredFunction.ID = mstrID
         ' Generated objects are cloned only when present, so a Nothing on the original stays
         ' Nothing on the copy.
-        If Not mDA Is Nothing Then
-            oStoredFunction.DataAccesObject = mDA.Clone()
+        If Not mDataAccessObject Is Nothing Then
+            oStoredFunction.DataAccesObject = mDataAccessObject.Clone()
         End If
-        If Not mDO Is Nothing Then
-            oStoredFunction.DataObject = mDO.Clone()
+        If Not mDataObject Is Nothing Then
+            oStoredFunction.DataObject = mDataObject.Clone()
         End If
-        If Not mFO Is Nothing Then
-            oStoredFunction.FaciaObject = mFO.Clone()
+        If Not mFaciaObject Is Nothing Then
+            oStoredFunction.FaciaObject = mFaciaObject.Clone()
         End If
-        If Not mFUIO Is Nothing Then
-            oStoredFunction.FindUserInterfaceObject = mFUIO.Clone()
+        If Not mFindUIObject Is Nothing Then
+            oStoredFunction.FindUserInterfaceObject = mFindUIObject.Clone()
         End If
         If Not mStoredProcs Is Nothing Then
             oStoredFunction.StoredProcs = mStoredProcs.Clone()
         End If
-        If Not mUIO Is Nothing Then
-            oStoredFunction.UserInterfaceObject = mUIO.Clone()
+        If Not mUIObject Is Nothing Then
+            oStoredFunction.UserInterfaceObject = mUIObject.Clone()
         End If
         ' Code-behind and mobile code values are assigned directly rather than through Clone.
-        If Not mFUICodeBehind Is Nothing Then
-            oStoredFunction.FindUICodeBehind = mFUICodeBehind
+        If Not mFindUICodeBehind Is Nothing Then
+            oStoredFunction.FindUICodeBehind = mFindUICodeBehind
         End If
         If Not mUICodeBehind Is Nothing Then
             oStoredFunction.UICodeBehind = mUICodeBehind
         End If
-        If Not mWebS Is Nothing Then
-            oStoredFunction.WebServices = mWebS.Clone()
+        If Not mWebServices Is Nothing Then
+            oStoredFunction.WebServices = mWebServices.Clone()
         End If
-        If Not mWebSRef Is Nothing Then
-            oStoredFunction.WebServiceReference = mWebSRef.Clone()
+        If Not mWebServiceReference Is Nothing Then
+            oStoredFunction.WebServiceReference = mWebServiceReference.Clone()
         End If
         If Not mMobileCode Is Nothing Then
             oStoredFunction.MobileCode = mMobileCode

@@ -39,7 +39,7 @@ Public Class Table
 	''' </remarks>
 	''' -----------------------------------------------------------------------------
 	Public Sub New(ByVal pHighlighter As HighLighter, ByVal pName As String, ByVal pFields As FieldCollection)
-		MyBase.m_sName = pName
+		MyBase.mName = pName
 		Me.m_oFields = pFields
            ' Every new table gets a fresh GUID here. Clone and any caller that sets ID overwrite
            ' it afterwards.
@@ -62,7 +62,7 @@ Public Class Table
 	''' </remarks>
        ''' -----------------------------------------------------------------------------
 	Public Sub New(ByVal pHighlighter As HighLighter, ByVal pName As String, ByVal pFields As FieldCollection, ByVal pDescription As String)
-		MyBase.m_sName = pName
+		MyBase.mName = pName
 		Me.m_oFields = pFields
            Me.m_sID = Guid.NewGuid.ToString
            ' The description is only set here or through the Description property. LoadXML never
@@ -84,13 +84,13 @@ Public Class Table
        ''' </remarks>
        ''' -----------------------------------------------------------------------------
        Public Sub New(ByVal pHighlighter As HighLighter, ByVal pName As String, ByVal pFields As FieldCollection, ByVal pDescription As String, ByVal pProcs As StoredProcCollection)
-           MyBase.m_sName = pName
+           MyBase.mName = pName
            Me.m_oFields = pFields
            Me.m_sID = Guid.NewGuid.ToString
            Me.m_sDescription = pDescription
            ' This overload alone fills the base stored procedure collection. With the other
            ' constructors it keeps whatever the base class starts with.
-           MyBase.m_oStoredProcs = pProcs
+           MyBase.mStoredProcs = pProcs
            m_oHighLighter = pHighlighter
        End Sub
 
@@ -228,7 +228,7 @@ Public Class Table
 		' description and the GenerateName flag are not written, so a reload does not restore
 		' them from this XML.
 		Dim sReturn As String = "" & ControlChars.Tab & "<table>" & chr(13) & Chr(10)
-		sReturn &= ControlChars.Tab & ControlChars.Tab & "<name>" & MyBase.m_sName & "</name>" & Chr(13) & Chr(10)
+		sReturn &= ControlChars.Tab & ControlChars.Tab & "<name>" & MyBase.mName & "</name>" & Chr(13) & Chr(10)
            ' The script goes inside CDATA so SQL characters such as < and & need no escaping.
            ' LoadXML reads it back through InnerText, which returns the CDATA content as plain
            ' text.
@@ -240,13 +240,13 @@ Public Class Table
            sReturn &= ControlChars.Tab & ControlChars.Tab & "<owner>" & Me.m_sOwner & "</owner>" & Chr(13) & Chr(10)
            ' Boolean.ToString gives "True" or "False". LoadXML turns these back with
            ' CType(String, Boolean), so these four elements must keep that form.
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateSelectProcedure>" & MyBase.m_bGenerateSelectProcedure.ToString & "</generateSelectProcedure>" & Chr(13) & Chr(10)
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateInsertProcedure>" & MyBase.m_bGenerateInsertProcedure.ToString & "</generateInsertProcedure>" & Chr(13) & Chr(10)
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateUpdateProcedure>" & MyBase.m_bGenerateUpdateProcedure.ToString & "</generateUpdateProcedure>" & Chr(13) & Chr(10)
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateDeleteProcedure>" & MyBase.m_bGenerateDeleteProcedure.ToString & "</generateDeleteProcedure>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateSelectProcedure>" & MyBase.mGenerateSelect.ToString & "</generateSelectProcedure>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateInsertProcedure>" & MyBase.mGenerateInsert.ToString & "</generateInsertProcedure>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateUpdateProcedure>" & MyBase.mGenerateUpdate.ToString & "</generateUpdateProcedure>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateDeleteProcedure>" & MyBase.mGenerateDelete.ToString & "</generateDeleteProcedure>" & Chr(13) & Chr(10)
            ' Holds the SQL table name, which can differ from the display name in <name>. LoadXML
            ' restores it through the SQLName property.
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<sqlName>" & MyBase.m_sSQLTableName & "</sqlName>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<sqlName>" & MyBase.mSQLName & "</sqlName>" & Chr(13) & Chr(10)
            sReturn &= ControlChars.Tab & ControlChars.Tab & "<fields>" & Chr(13) & Chr(10)
 
            ' Each field writes its own lines, which are nested inside the <fields> element opened
@@ -273,7 +273,7 @@ Public Class Table
        Public Function Clone() As Table
            ' The constructor hands the clone a new GUID, which is replaced a few lines down. The
            ' clone also reuses this table's highlighter.
-           Dim oTable As New Table(Me.m_oHighLighter, m_sName, m_oFields, m_sDescription, m_oStoredProcs)
+           Dim oTable As New Table(Me.m_oHighLighter, mName, m_oFields, m_sDescription, mStoredProcs)
            ' Going through the Script property rather than the field makes the clone recompute
            ' its own DisplayScript from the same text.
            oTable.Script = Me.m_sScript
@@ -281,53 +281,53 @@ Public Class Table
            ' Copying the ID means FindByID finds the copy in a cloned collection under the same
            ' key as the original.
            oTable.ID = Me.m_sID
-           oTable.GenerateUpdateProcedure = Me.m_bGenerateUpdateProcedure
-           oTable.GenerateSelectProcedure = Me.m_bGenerateSelectProcedure
-           oTable.GenerateName = Me.m_bGenerateName
-           oTable.GenerateInsertProcedure = Me.m_bGenerateInsertProcedure
-           oTable.GenerateDeleteProcedure = Me.m_bGenerateDeleteProcedure
+           oTable.GenerateUpdateProcedure = Me.mGenerateUpdate
+           oTable.GenerateSelectProcedure = Me.mGenerateSelect
+           oTable.GenerateName = Me.mGenerateName
+           oTable.GenerateInsertProcedure = Me.mGenerateInsert
+           oTable.GenerateDeleteProcedure = Me.mGenerateDelete
            oTable.CreateDate = Me.m_sCreateDate
            ' Only the members listed here and the optional objects below are carried over.
            ' Anything else on the base class starts fresh on the clone.
-           oTable.SQLName = Me.m_sSQLTableName
+           oTable.SQLName = Me.mSQLName
 
            ' Each optional object is copied only when it is set, so a member that is Nothing here
            ' stays unset on the clone.
-           If Not Me.m_oDataAccesObject Is Nothing Then
-               oTable.DataAccesObject = Me.m_oDataAccesObject.Clone
+           If Not Me.mDataAccessObject Is Nothing Then
+               oTable.DataAccesObject = Me.mDataAccessObject.Clone
            End If
 
-           If Not Me.m_oDataObject Is Nothing Then
-               oTable.DataObject = Me.m_oDataObject.Clone
+           If Not Me.mDataObject Is Nothing Then
+               oTable.DataObject = Me.mDataObject.Clone
            End If
-           If Not m_oFaciaObject Is Nothing Then
-               oTable.FaciaObject = Me.m_oFaciaObject.Clone
+           If Not mFaciaObject Is Nothing Then
+               oTable.FaciaObject = Me.mFaciaObject.Clone
            End If
-           If Not MyBase.m_oFindObject Is Nothing Then
-               oTable.FindUserInterfaceObject = Me.m_oFindObject.Clone
+           If Not MyBase.mFindUIObject Is Nothing Then
+               oTable.FindUserInterfaceObject = Me.mFindUIObject.Clone
            End If
            ' The stored procedures are cloned one by one through StoredProcCollection.Clone. This
            ' replaces the collection the constructor received.
-           If Not MyBase.m_oStoredProcs Is Nothing Then
-               oTable.StoredProcs = Me.m_oStoredProcs.Clone
+           If Not MyBase.mStoredProcs Is Nothing Then
+               oTable.StoredProcs = Me.mStoredProcs.Clone
            End If
-           If Not Me.m_oUserInterfaceObject Is Nothing Then
-               oTable.UserInterfaceObject = Me.m_oUserInterfaceObject.Clone
+           If Not Me.mUIObject Is Nothing Then
+               oTable.UserInterfaceObject = Me.mUIObject.Clone
            End If
-           If Not m_oFindCodeBehindObject Is Nothing Then
-               oTable.FindUICodeBehind = m_oFindCodeBehindObject
+           If Not mFindUICodeBehind Is Nothing Then
+               oTable.FindUICodeBehind = mFindUICodeBehind
            End If
-           If Not m_oUserInterfaceCodeBehindObject Is Nothing Then
-               oTable.UICodeBehind = m_oUserInterfaceCodeBehindObject
+           If Not mUICodeBehind Is Nothing Then
+               oTable.UICodeBehind = mUICodeBehind
            End If
-           If Not m_oWebServiceReference Is Nothing Then
-               oTable.WebServiceReference = m_oWebServiceReference.Clone
+           If Not mWebServiceReference Is Nothing Then
+               oTable.WebServiceReference = mWebServiceReference.Clone
            End If
-           If Not m_oWebServiceObject Is Nothing Then
-               oTable.WebServices = m_oWebServiceObject.Clone
+           If Not mWebServices Is Nothing Then
+               oTable.WebServices = mWebServices.Clone
            End If
-           If Not m_oMobileCodeObject Is Nothing Then
-               oTable.MobileCode = m_oMobileCodeObject.Clone
+           If Not mMobileCode Is Nothing Then
+               oTable.MobileCode = mMobileCode.Clone
            End If
            Return oTable
        End Function
@@ -341,7 +341,7 @@ Public Class Table
 
            strReturn &= ControlChars.Tab & "<BODY>" & Chr(13) & Chr(10)
            strReturn &= ControlChars.Tab & ControlChars.Tab & "<Table border=1>" & Chr(13) & Chr(10)
-           strReturn &= ControlChars.Tab & ControlChars.Tab & ControlChars.Tab & "<TR><TD Colspan=2 bgcolor=""#8080FF"">" & MyBase.m_sName & "<TD></TR>" & Chr(13) & Chr(10)
+           strReturn &= ControlChars.Tab & ControlChars.Tab & ControlChars.Tab & "<TR><TD Colspan=2 bgcolor=""#8080FF"">" & MyBase.mName & "<TD></TR>" & Chr(13) & Chr(10)
            strReturn &= ControlChars.Tab & ControlChars.Tab & ControlChars.Tab & "<TR>" & Chr(13) & Chr(10)
            strReturn &= ControlChars.Tab & ControlChars.Tab & ControlChars.Tab & ControlChars.Tab & "<TD>Field Name</TD>" & Chr(13) & Chr(10)
            strReturn &= ControlChars.Tab & ControlChars.Tab & ControlChars.Tab & "</TR>" & Chr(13) & Chr(10)

@@ -28,7 +28,7 @@ Public Class View
         ' not be Nothing. SQLName and the generate flags are left as BaseTable initialises
         ' them.
         MyBase.New()
-        MyBase.mstrName = pName
+        MyBase.mName = pName
         mstrScript = pScript
         mstrID = System.Guid.NewGuid.ToString
         oHighLighter = pHighLighter
@@ -37,7 +37,7 @@ Public Class View
 
     Public Sub New(ByVal pHighLighter As HighLighter, ByVal pName As String, ByVal pScript As String, ByVal pDescription As String)
         MyBase.New()
-        MyBase.mstrName = pName
+        MyBase.mName = pName
         mstrScript = pScript
         mstrID = System.Guid.NewGuid.ToString
         mstrDescription = pDescription
@@ -48,7 +48,7 @@ Public Class View
 
     Public Sub New(ByVal pHighLighter As HighLighter, ByVal pName As String, ByVal pScript As String, ByVal pDescription As String, ByVal pFields As FieldCollection)
         MyBase.New()
-        MyBase.mstrName = pName
+        MyBase.mName = pName
         mstrScript = pScript
         mstrID = System.Guid.NewGuid.ToString
         mstrDescription = pDescription
@@ -185,7 +185,7 @@ Public Class View
         Dim strXML As String
         Dim oField As Field
         strXML = "	<view>" & vbCrLf
-        strXML = strXML & "		<name>" & mstrName & "</name>" & vbCrLf
+        strXML = strXML & "		<name>" & mName & "</name>" & vbCrLf
         ' CDATA keeps quotes, angle brackets and ampersands in the script intact when read
         ' back through InnerText.
         strXML = strXML & "		<script><![CDATA[" & mstrScript & "]]></script>" & vbCrLf
@@ -193,12 +193,12 @@ Public Class View
         strXML = strXML & "		<id>" & mstrID & "</id>" & vbCrLf
         strXML = strXML & "		<createDate>" & mstrCreateDate & "</createDate>" & vbCrLf
         strXML = strXML & "		<owner>" & mstrOwner & "</owner>" & vbCrLf
-        strXML = strXML & "		<generateSelectProcedure>" & mGenSelect.ToString() & "</generateSelectProcedure>" & vbCrLf
+        strXML = strXML & "		<generateSelectProcedure>" & mGenerateSelect.ToString() & "</generateSelectProcedure>" & vbCrLf
         ' Unlike stored functions, views save all four generation flags, and LoadXML reads all
         ' four back.
-        strXML = strXML & "		<generateInsertProcedure>" & mGenInsert.ToString() & "</generateInsertProcedure>" & vbCrLf
-        strXML = strXML & "		<generateUpdateProcedure>" & mGenUpdate.ToString() & "</generateUpdateProcedure>" & vbCrLf
-        strXML = strXML & "		<generateDeleteProcedure>" & mGenDelete.ToString() & "</generateDeleteProcedure>" & vbCrLf
+        strXML = strXML & "		<generateInsertProcedure>" & mGenerateInsert.ToString() & "</generateInsertProcedure>" & vbCrLf
+        strXML = strXML & "		<generateUpdateProcedure>" & mGenerateUpdate.ToString() & "</generateUpdateProcedure>" & vbCrLf
+        strXML = strXML & "		<generateDeleteProcedure>" & mGenerateDelete.ToString() & "</generateDeleteProcedure>" & vbCrLf
         strXML = strXML & "		<sqlName>" & MyBase.mSQLName & "</sqlName>" & vbCrLf
 
         'loop through contained collections
@@ -223,52 +223,52 @@ Public Class View
     ''' </summary>
     Public Function Clone() As View
         Dim oView As View
-        oView = New View(oHighLighter, mstrName, mstrScript, mstrDescription, mFields.Clone())
+        oView = New View(oHighLighter, mName, mstrScript, mstrDescription, mFields.Clone())
         ' This shares the original's stored procedure collection for now. The check further
         ' down replaces it with a clone whenever it is not Nothing.
         oView.StoredProcs = mStoredProcs
         oView.Owner = mstrOwner
         oView.ID = mstrID
-        oView.GenerateUpdateProcedure = mGenUpdate
-        oView.GenerateSelectProcedure = mGenSelect
-        oView.GenerateName = mSpName
-        oView.GenerateInsertProcedure = mGenInsert
-        oView.GenerateDeleteProcedure = mGenDelete
+        oView.GenerateUpdateProcedure = mGenerateUpdate
+        oView.GenerateSelectProcedure = mGenerateSelect
+        oView.GenerateName = mGenerateName
+        oView.GenerateInsertProcedure = mGenerateInsert
+        oView.GenerateDeleteProcedure = mGenerateDelete
         oView.CreateDate = mstrCreateDate
         oView.SQLName = MyBase.mSQLName
         ' Generated objects are cloned only when present, so a Nothing on the original stays
         ' Nothing on the copy.
-        If Not mDA Is Nothing Then
-            oView.DataAccesObject = mDA.Clone()
+        If Not mDataAccessObject Is Nothing Then
+            oView.DataAccesObject = mDataAccessObject.Clone()
         End If
-        If Not mDO Is Nothing Then
-            oView.DataObject = mDO.Clone()
+        If Not mDataObject Is Nothing Then
+            oView.DataObject = mDataObject.Clone()
         End If
-        If Not mFO Is Nothing Then
-            oView.FaciaObject = mFO.Clone()
+        If Not mFaciaObject Is Nothing Then
+            oView.FaciaObject = mFaciaObject.Clone()
         End If
-        If Not mFUIO Is Nothing Then
-            oView.FindUserInterfaceObject = mFUIO.Clone()
+        If Not mFindUIObject Is Nothing Then
+            oView.FindUserInterfaceObject = mFindUIObject.Clone()
         End If
         If Not mStoredProcs Is Nothing Then
             oView.StoredProcs = mStoredProcs.Clone()
         End If
-        If Not mUIO Is Nothing Then
-            oView.UserInterfaceObject = mUIO.Clone()
+        If Not mUIObject Is Nothing Then
+            oView.UserInterfaceObject = mUIObject.Clone()
         End If
-        If Not mFUICodeBehind Is Nothing Then
+        If Not mFindUICodeBehind Is Nothing Then
             ' Code-behind and mobile code values are assigned directly rather than through
             ' Clone.
-            oView.FindUICodeBehind = mFUICodeBehind
+            oView.FindUICodeBehind = mFindUICodeBehind
         End If
         If Not mUICodeBehind Is Nothing Then
             oView.UICodeBehind = mUICodeBehind
         End If
-        If Not mWebS Is Nothing Then
-            oView.WebServices = mWebS.Clone()
+        If Not mWebServices Is Nothing Then
+            oView.WebServices = mWebServices.Clone()
         End If
-        If Not mWebSRef Is Nothing Then
-            oView.WebServiceReference = mWebSRef.Clone()
+        If Not mWebServiceReference Is Nothing Then
+            oView.WebServiceReference = mWebServiceReference.Clone()
         End If
         If Not mMobileCode Is Nothing Then
             oView.MobileCode = mMobileCode

@@ -138,10 +138,10 @@ Public Class HighLighter
                     strEndTerm = GetSpecialDetails(TestSlice, strColour)
 
                     ' now check if there is an end combination before the end of the supplied script
-                    If InStr(lngStartPos + 1, strScript, strEndTerm) > 0 Then
+                    If InStr(CInt(lngStartPos + 1), strScript, strEndTerm) > 0 Then
                         ' The end is set just past the terminator; the caller receives it through
                         ' its loop variable.
-                        lngEndPos = InStr(lngStartPos + 1, strScript, strEndTerm) + Len(strEndTerm)
+                        lngEndPos = InStr(CInt(lngStartPos + 1), strScript, strEndTerm) + Len(strEndTerm)
                         Return True
                     End If
                 End If

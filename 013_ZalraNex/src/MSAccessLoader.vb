@@ -13,7 +13,7 @@ Public Class MSAccessLoader
 
         MyBase.New(ConnectionString, TokenFile)
         ' The whole database is loaded during construction, so the base constructor must already
-        ' have set cnnConnect and gstrFile.
+        ' have set mConnectionString and mhighlighter.
         LoadDB()
     End Sub
 #End Region
@@ -23,25 +23,25 @@ Public Class MSAccessLoader
     ''' <remarks>No Remarks</remarks>
     Public Overrides Sub LoadDB()
 
-        Dim TableLoader As New MSAccessTableLoader(cnnConnect, gstrFile)
-        Dim ViewLoader As New MSAccessViewLoader(cnnConnect, gstrFile)
+        Dim TableLoader As New MSAccessTableLoader(mConnectionString, mhighlighter)
+        Dim ViewLoader As New MSAccessViewLoader(mConnectionString, mhighlighter)
 
         If TableLoader.DatabaseName = "Unknown" Then
 
         End If
 
         ' DatabaseName is read before LoadTables runs.
-        mdsDatabase = New Database(TableLoader.DatabaseName)
+        mDatabase = New Database(TableLoader.DatabaseName)
 
         TableLoader.LoadTables()
         ViewLoader.LoadViews()
         ' Tables and views are assigned only after their loaders have run.
-        mdsDatabase.Tables = TableLoader.Tables
-        mdsDatabase.Views = ViewLoader.Views
+        mDatabase.Tables = TableLoader.Tables
+        mDatabase.Views = ViewLoader.Views
         ' This loader reads no procedures or functions; empty collections are assigned so that
         ' these properties are set.
-        mdsDatabase.StoredProcedures = New ServersDLL.DataLayer.StoredProcCollection
-        mdsDatabase.StoredFunctions = New ServersDLL.DataLayer.StoredFunctionCollection
+        mDatabase.StoredProcedures = New ServersDLL.DataLayer.StoredProcCollection
+        mDatabase.StoredFunctions = New ServersDLL.DataLayer.StoredFunctionCollection
 
 
     End Sub

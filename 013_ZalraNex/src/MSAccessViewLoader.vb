@@ -23,7 +23,7 @@ Public Class MSAccessViewLoader
         ' Loaded with no restriction, so it holds rows of every table type; LoadViews keeps only
         ' the VIEW rows.
         mViewDescriptions = OleDbc.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, Nothing)
-        mColumns = OleDbc.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, Nothing)
+        oColumns = OleDbc.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, Nothing)
 
         OleDbc.Close()
 
@@ -46,7 +46,7 @@ Public Class MSAccessViewLoader
 
                     ' Each view runs its own query for its SQL text and makes a full pass over the
                     ' cached columns.
-                    mViews.Add(New ServersDLL.DataLayer.View(mDatabaseName, CStr(.Item("TABLE_NAME")), GetSQLFromText(CStr(.Item("TABLE_NAME"))), sViewDesc, LoadFields(CStr(.Item("TABLE_NAME")))))
+                    oViewColl.Add(New ServersDLL.DataLayer.View(oHighlighter, CStr(.Item("TABLE_NAME")), GetSQLFromText(CStr(.Item("TABLE_NAME"))), sViewDesc, LoadFields(CStr(.Item("TABLE_NAME")))))
                 End If
             End With
 
@@ -63,13 +63,13 @@ Public Class MSAccessViewLoader
         Dim lNumericPrecision As Long
         Dim lNumericScale As Long
 
-        For Each oRow As DataRow In mColumns.Rows
+        For Each oRow As DataRow In oColumns.Rows
             With oRow
                 If UCase(.Item("TABLE_NAME")) = TableName.ToUpper Then 'it's a field for the table
 
                     '.Item should be the view name, but we can't be sure of the type of data being returned from the provider, so use UCase instead
                     Dim sName As String = CStr(.Item("COLUMN_NAME"))
-                    Dim sType As String = DradaVoDataType(CLng(.Item("DATA_TYPE")))
+                    Dim sType As String = GetBestTextMatchFromDataType(CLng(.Item("DATA_TYPE")))
                     If Not IsDBNull(oRow.Item("CHARACTER_MAXIMUM_LENGTH")) Then
                         lCharLength = CLng(.Item("CHARACTER_MAXIMUM_LENGTH"))
                     Else
@@ -116,7 +116,7 @@ Public Class MSAccessViewLoader
         Try
             ' Single quotes are doubled so the name stays inside the quoted literal: O'Brien
             ' becomes 'O''Brien'.
-            oleCmd = New OleDbCommand(mFieldsSQL.Replace("@@viewname@@", pViewName.Replace("'", "''")), New OleDbConnection(mViewConnectionString.ConnectionString))
+            oleCmd = New OleDbCommand(mFieldsSQL.Replace("@@viewname@@", pViewName.Replace("'", "''")), New OleDbConnection(oConnectionString.ConnectionString))
             oleDA = New OleDbDataAdapter(oleCmd)
             oleDA.Fill(dt)
 

@@ -14,6 +14,8 @@ Public Class SQLFunctionLoader
     ''' <remarks></remarks>
     Private objKeyWordDataSet As New DataSet
 
+    Private dtsRoutines As New DataTable
+
 #End Region
 #Region " Queries "
 
@@ -35,7 +37,7 @@ Public Class SQLFunctionLoader
 #End Region
 #Region " Constructors "
     ''' <summary>
-    ''' MyBase.New runs before any field here is used, so the base is set up before cb and the fills
+    ''' MyBase.New runs before any field here is used, so the base is set up before oConnectionString and the fills
     ''' below.
     ''' </summary>
     Public Sub New(ByVal ConnectionString As ConnectionString.ConnectionString, ByVal Highlighter As ServersDLL.HighLighter)
@@ -43,9 +45,9 @@ Public Class SQLFunctionLoader
         MyBase.New(ConnectionString, Highlighter)
         Dim objConn As New OleDb.OleDbConnection(ConnectionString.ConnectionString)
 
-        ' cb must be set before the Fill calls below, because each of them builds its own
-        ' connection from cb.ConnectionString.
-        cb = ConnectionString
+        ' oConnectionString must be set before the Fill calls below, because each of them builds its own
+        ' connection from oConnectionString.ConnectionString.
+        oConnectionString = ConnectionString
         'Open the connection
         objConn.Open()
         ' All catalog data is cached here, once, so the load and lookup methods only scan these
@@ -76,14 +78,14 @@ Public Class SQLFunctionLoader
             ' fetched separately for the StoredFunction.
             tblColumns = FillDatabaseColumns(dr.Item("PROCEDURE_NAME"), 0)
             If PassAlterTest(tblColumns) = True Then
-                obj = New StoredFunction(Me.ConnectionString, _
+                obj = New StoredFunction(oHighlighter, _
                     MakeNameLegal(dr.Item("PROCEDURE_NAME"), "F"), GetFunctionDetail(dr.Item("PROCEDURE_NAME")), _
                     FillDatabaseColumns(dr.Item("PROCEDURE_NAME"), 1), _
                     0, tblColumns, MakeKeyWordLegal(dr.Item("PROCEDURE_NAME")))
 
                 obj.CreateDate = dr.Item("crdate")
                 obj.Owner = dr.Item("USER_NAME")
-                clnFunctions.Add(obj)
+                oFuncs.Add(obj)
             End If
             intCounter += 1
             ' Percent done, e.g. the 10th of 50 rows gives 10 / 0.5 = 20. With no rows the loop
@@ -122,8 +124,8 @@ Public Class SQLFunctionLoader
         Ret = strName.Split(CType(";", Char))
         strNewName = Ret(0)
         ' A function's text can span several syscomments rows; they are joined in the order they
-        ' sit in dtsRoutinesDetail.
-        For Each objRow In dtsRoutinesDetail.Rows
+        ' sit in oProcDetails.
+        For Each objRow In oProcDetails.Rows
             If objRow.Item("name") = strNewName Then
                 strResponse = strResponse + objRow.Item("text")
             End If
@@ -139,7 +141,7 @@ Public Class SQLFunctionLoader
         Dim objCommand As OleDb.OleDbCommand
         Try
 
-            objCommand = New OleDb.OleDbCommand("select so.name AS PROCEDURE_NAME,so.crdate,su.name as USER_NAME from sysobjects so inner join sysusers su on so.uid=su.uid where xtype='FN' or xtype='IF' or xtype='TF' order by so.name asc", New OleDb.OleDbConnection(cb.ConnectionString))
+            objCommand = New OleDb.OleDbCommand("select so.name AS PROCEDURE_NAME,so.crdate,su.name as USER_NAME from sysobjects so inner join sysusers su on so.uid=su.uid where xtype='FN' or xtype='IF' or xtype='TF' order by so.name asc", New OleDb.OleDbConnection(oConnectionString.ConnectionString))
             objAdapter = New OleDb.OleDbDataAdapter(objCommand)
             ' LoadFunctions reads the PROCEDURE_NAME, crdate and USER_NAME aliases, so they must
             ' not change in this query.
@@ -165,11 +167,11 @@ Public Class SQLFunctionLoader
         Dim objCommand As OleDb.OleDbCommand
         Try
 
-            objCommand = New OleDb.OleDbCommand(strRoutineColumns, New OleDb.OleDbConnection(cb.ConnectionString))
+            objCommand = New OleDb.OleDbCommand(strRoutineColumns, New OleDb.OleDbConnection(oConnectionString.ConnectionString))
             objAdapter = New OleDb.OleDbDataAdapter(objCommand)
             ' FillDatabaseColumns reads fnName, number, length, type, paramname and isnullable;
             ' DataRow lookup ignores case, so "length" finds the Length column.
-            objAdapter.Fill(dtsRoutinesDetail_1)
+            objAdapter.Fill(oParams)
 
         Catch ex As Exception
             Throw ex
@@ -193,10 +195,10 @@ Public Class SQLFunctionLoader
         Try
             objCommand = New OleDb.OleDbCommand("select so.name,sc.text from sysobjects so inner join syscomments sc " & _
             "on so.id=sc.id where so.xtype='FN' or so.xtype='IF' " & _
-            "or so.xtype='TF'", New OleDb.OleDbConnection(cb.ConnectionString))
+            "or so.xtype='TF'", New OleDb.OleDbConnection(oConnectionString.ConnectionString))
             Daptr = New OleDb.OleDbDataAdapter(objCommand)
             ' GetFunctionDetail reads the name and text columns of this result.
-            Daptr.Fill(dtsRoutinesDetail)
+            Daptr.Fill(oProcDetails)
 
         Catch ex As Exception
             Throw ex
@@ -226,7 +228,7 @@ Public Class SQLFunctionLoader
         Dim tblReturned As New ParametersCollection
 
         Dim objRow As DataRow
-        For Each objRow In dtsRoutinesDetail_1.Rows
+        For Each objRow In oParams.Rows
             If objRow.Item("fnName") = strProcName AndAlso objRow.Item("number") = intFixed Then
 
                 ' A DBNull length is passed on as size 0.
@@ -279,7 +281,7 @@ Public Class SQLFunctionLoader
             Try
 
 
-                objCommand = New System.Data.OleDb.OleDbCommand(strColumnType, New System.Data.OleDb.OleDbConnection(cb.ConnectionString))
+                objCommand = New System.Data.OleDb.OleDbCommand(strColumnType, New System.Data.OleDb.OleDbConnection(oConnectionString.ConnectionString))
                 ' OLE DB binds parameters by position to the "?" in strColumnType, so the
                 ' "@ColumnName" name is not used for matching.
                 objCommand.Parameters.AddWithValue("@ColumnName", If(ColNameStr, ""))
@@ -331,7 +333,7 @@ Public Class SQLFunctionLoader
         Dim objCommand As System.Data.OleDb.OleDbCommand
 
         Try
-            objCommand = New System.Data.OleDb.OleDbCommand(strUDT, New System.Data.OleDb.OleDbConnection(cb.ConnectionString))
+            objCommand = New System.Data.OleDb.OleDbCommand(strUDT, New System.Data.OleDb.OleDbConnection(oConnectionString.ConnectionString))
             objAdapter = New System.Data.OleDb.OleDbDataAdapter(objCommand)
             ' FindType matches table_name and column_name against the TABLE_NAME and COLUMN_NAME
             ' aliases without regard to case.

@@ -16,15 +16,14 @@ Public Class SQLLoader
 
         MyBase.New(ConnectionString, TokenFile)
 
-        ' These loaders are built after MyBase.New because oServer and oExclusionList come from
-        ' the base class constructor.
-        oTableLoader = New SQLTableLoader(oServer, oExclusionList)
-        oViewLoader = New SQLViewLoader(oServer, oExclusionList)
-        oProcedureLoader = New SQLProcedureLoader(oServer, oExclusionList)
-        oFunctionLoader = New SQLFunctionLoader(oServer, oExclusionList)
-        ' Only the relationship loader gets no exclusion list, so it does not filter excluded
-        ' objects itself.
-        oRelationshipLoader = New SQLRelationshipLoader(oServer)
+        ' These loaders are built after MyBase.New because mConnectionString and mhighlighter come
+        ' from the base class constructor.
+        oTableLoader = New SQLTableLoader(mConnectionString, mhighlighter)
+        oViewLoader = New SQLViewLoader(mConnectionString, mhighlighter)
+        oProcedureLoader = New SQLProcedureLoader(mConnectionString, mhighlighter)
+        oFunctionLoader = New SQLFunctionLoader(mConnectionString, mhighlighter)
+        ' Only the relationship loader gets no highlighter.
+        oRelationshipLoader = New SQLRelationshipLoader(mConnectionString)
 
     End Sub
     Public Overrides Sub LoadDB()
@@ -45,7 +44,7 @@ Public Class SQLLoader
             ReportLoadMessage("Initialising SQL Server Loader")
             ' The database name comes from the table loader, so that loader must already exist
             ' here.
-            oDatabase = New ServersDLL.DataLayer.Database(oTableLoader.DatabaseName, oServer)
+            mDatabase = New ServersDLL.DataLayer.Database(oTableLoader.DatabaseName, mConnectionString)
 
             'Load tables
             ReportLoadMessage("Loading SQL Server Loader Tables")
@@ -77,18 +76,18 @@ Public Class SQLLoader
             'Now we've created everything, add each top-level thing to the database
             'and that'll take care of everything else
 
-            oDatabase.Tables = oTableLoader.Tables
-            oDatabase.Views = oViewLoader.Views
-            oDatabase.StoredProcedures = oProcedureLoader.Procedures
-            oDatabase.StoredFunctions = oFunctionLoader.Functions
-            oDatabase.Relationships = oRelationshipLoader.Relationships
+            mDatabase.Tables = oTableLoader.Tables
+            mDatabase.Views = oViewLoader.Views
+            mDatabase.StoredProcedures = oProcedureLoader.Procedures
+            mDatabase.StoredFunctions = oFunctionLoader.Functions
+            mDatabase.Relationships = oRelationshipLoader.Relationships
 
             ReportLoadProgress(0)
 
         Catch e As Exception
 
             ' A failure in any stage skips the later stages and every collection assignment, so
-            ' oDatabase gets none of the loaded collections.
+            ' mDatabase gets none of the loaded collections.
             ReportLoadError(e)
 
         Finally

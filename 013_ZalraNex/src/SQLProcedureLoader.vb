@@ -10,6 +10,8 @@ Public Class SQLProcedureLoader
     Inherits ProcedureLoader
 
     Private _UDTParamsDT As New DataTable
+    Private _ProceduresDT As New DataTable
+    Private _SrcText As New DataTable
 
     Private Const SrcTextCmdText As String = "select so.name,sc.text from sysobjects so inner join syscomments sc on so.id=sc.id where so.xtype='X' or so.xtype='P'"
     Private Const ProceduresCmdText As String = "select so.name AS PROCEDURE_NAME,so.crdate,su.name as USER_NAME from sysobjects so inner join sysusers su on so.uid=su.uid where xtype='X' or xtype='P' and category<>2 order by so.name asc"
@@ -21,14 +23,14 @@ Public Class SQLProcedureLoader
         MyBase.New(ConnectionString, Highlighter)
 
         Dim MyConnection As OleDbConnection = New OleDbConnection(ConnectionString.ConnectionString)
-        _ConnectionString = ConnectionString
+        oConnectionString = ConnectionString
         MyConnection.Open()
 
         LoadProceduresMetadata()
 
         ' Only this schema table uses the constructor's open connection. The other loaders each
         ' open their own connection from the stored connection string.
-        _ProceduresParameters = MyConnection.GetOleDbSchemaTable(OleDbSchemaGuid.Procedure_Parameters, Nothing)
+        oParams = MyConnection.GetOleDbSchemaTable(OleDbSchemaGuid.Procedure_Parameters, Nothing)
 
         LoadSCDText()
 
@@ -46,10 +48,10 @@ Public Class SQLProcedureLoader
         Dim Ctr As Integer
 
         For Each Row As DataRow In _ProceduresDT.Rows
-            Proc = New ServersDLL.DataLayer.StoredProc(_Server, Row("PROCEDURE_NAME"), GetSSource(Row("PROCEDURE_NAME")), GenerateParameters(Row("PROCEDURE_NAME")), "")
+            Proc = New ServersDLL.DataLayer.StoredProc(oHighlighter, Row("PROCEDURE_NAME"), GetSSource(Row("PROCEDURE_NAME")), GenerateParameters(Row("PROCEDURE_NAME")), "")
             Proc.CreateDate = Row("crdate")
             Proc.Owner = Row("USER_NAME")
-            _ServerObjects.Add(Proc)
+            oProcs.Add(Proc)
             Proc = Nothing
             Ctr += 1
 
@@ -91,7 +93,7 @@ Public Class SQLProcedureLoader
         Dim DA As OleDbDataAdapter
 
         Try
-            Cmd = New OleDbCommand("select so.name,sc.text from sysobjects so inner join syscomments sc on so.id=sc.id where so.xtype='X' or so.xtype='P'", New OleDbConnection(_ConnectionString.ConnectionString))
+            Cmd = New OleDbCommand("select so.name,sc.text from sysobjects so inner join syscomments sc on so.id=sc.id where so.xtype='X' or so.xtype='P'", New OleDbConnection(oConnectionString.ConnectionString))
 
             DA = New OleDbDataAdapter(Cmd)
             DA.Fill(_SrcText)
@@ -116,7 +118,7 @@ Public Class SQLProcedureLoader
         Dim DA As OleDbDataAdapter
 
         Try
-            Cmd = New OleDbCommand("select so.name AS PROCEDURE_NAME,so.crdate,su.name as USER_NAME from sysobjects so inner join sysusers su on so.uid=su.uid where xtype='X' or xtype='P' and category<>2 order by so.name asc", New OleDbConnection(_ConnectionString.ConnectionString))
+            Cmd = New OleDbCommand("select so.name AS PROCEDURE_NAME,so.crdate,su.name as USER_NAME from sysobjects so inner join sysusers su on so.uid=su.uid where xtype='X' or xtype='P' and category<>2 order by so.name asc", New OleDbConnection(oConnectionString.ConnectionString))
 
             DA = New OleDbDataAdapter(Cmd)
             DA.Fill(_ProceduresDT)
@@ -147,7 +149,7 @@ Public Class SQLProcedureLoader
 
         ' Scans the whole parameter table for each procedure. Rows for other procedures are
         ' skipped.
-        For Each Row As DataRow In _ProceduresParameters.Rows
+        For Each Row As DataRow In oParams.Rows
 
             If Not IsDBNull(Row("PROCEDURE_NAME")) Then
                 ' Parameter rows give the procedure name with a ";" suffix. The part before it is
@@ -218,7 +220,7 @@ Public Class SQLProcedureLoader
 
         Try
 
-            NewC = New OleDbCommand(ColumnTypeCmdText, New OleDbConnection(_ConnectionString.ConnectionString))
+            NewC = New OleDbCommand(ColumnTypeCmdText, New OleDbConnection(oConnectionString.ConnectionString))
             ' OLE DB binds "?" markers by position, so the parameter name here is not matched
             ' against the SQL. A missing field name is bound as "".
             If FieldName Is Nothing Then
@@ -285,7 +287,7 @@ Public Class SQLProcedureLoader
 
         Try
 
-            Cmd = New OleDbCommand(UDTParamsCmdText, New OleDbConnection(_ConnectionString.ConnectionString))
+            Cmd = New OleDbCommand(UDTParamsCmdText, New OleDbConnection(oConnectionString.ConnectionString))
             DA = New OleDbDataAdapter(Cmd)
             DA.Fill(_UDTParamsDT)
 

@@ -39,7 +39,7 @@ Public Class SQLRelationshipLoader
 
             ' Only fkey1/rkey1 are joined, so a key over several columns yields one relationship
             ' on its first column pair.
-            objCommand = New OleDb.OleDbCommand(strRelationShips, New OleDb.OleDbConnection(cnnConnect.ConnectionString))
+            objCommand = New OleDb.OleDbCommand(strRelationShips, New OleDb.OleDbConnection(oConnectionString.ConnectionString))
             Daptr = New OleDb.OleDbDataAdapter(objCommand)
             Daptr.Fill(DSRelationShips)
 
@@ -49,7 +49,7 @@ Public Class SQLRelationshipLoader
                 For Each RELine In DSRelationShips.Tables(0).Rows
                     ' table_name and column_name come from the fkeyid side, and fk_table_name and
                     ' fk_column_name from the rkeyid side of sysreferences.
-                    clnRelationships.Add(New Relationship(JoinType.TypeLeftJoin, MakeNameLegal(RELine.Item("column_name"), "C"), MakeNameLegal(RELine.Item("table_name"), "T"), MakeNameLegal(RELine.Item("fk_column_name"), "C"), MakeNameLegal(RELine.Item("fk_table_name"), "T")))
+                    oAssocColl.Add(New Relationship(JoinType.TypeLeftJoin, MakeNameLegal(RELine.Item("column_name"), "C"), MakeNameLegal(RELine.Item("table_name"), "T"), MakeNameLegal(RELine.Item("fk_column_name"), "C"), MakeNameLegal(RELine.Item("fk_table_name"), "T")))
                     intCounter += 1
                     ' Same percent formula as the function loader, e.g. the 3rd of 200 rows gives
                     ' CInt(1.5) = 2.

@@ -11,6 +11,7 @@ Public Class SQLTableLoader
     Private UDT_check As New DataTable
     Private idx_List As New DataTable
     Private KeyWordsSet As New DataSet
+    Private UDTs As DataTable
     Public Sub New(ByVal ConnectionString As ConnectionString.ConnectionString, ByVal Highlighter As ServersDLL.HighLighter)
         MyBase.New(ConnectionString, Highlighter)
         populateidx_check()
@@ -44,7 +45,7 @@ Public Class SQLTableLoader
     Public Overrides Sub LoadTables()
         Dim tc As New TableCollection
         Dim cnt As Integer = 0
-        For Each r As DataRow In dtTables.Rows
+        For Each r As DataRow In mTables.Rows
             If r("TABLE_TYPE") = "TABLE" Then
                 Dim Description As String
                 If Not IsDBNull(r("DESCRIPTION")) Then
@@ -52,8 +53,8 @@ Public Class SQLTableLoader
                 Else
                     Description = ""
                 End If
-                Dim tbl As New Table(DatabaseName, _getTableNaming(r("TABLE_NAME"), "T"), LoadFields(r("TABLE_NAME")), Description)
-                ' Owner and CreateDate are read by column position, so a change in dtTables
+                Dim tbl As New Table(mhighlighter, _getTableNaming(r("TABLE_NAME"), "T"), LoadFields(r("TABLE_NAME")), Description)
+                ' Owner and CreateDate are read by column position, so a change in mTables
                 ' column order silently changes them.
                 tbl.Owner = r(1)
                 tbl.CreateDate = r(7)
@@ -62,19 +63,19 @@ Public Class SQLTableLoader
                 tc.Add(tbl)
                 tbl = Nothing
                 cnt = cnt + 1
-                ' Percent of all rows in dtTables, views included, so the value can stay below
+                ' Percent of all rows in mTables, views included, so the value can stay below
                 ' 100. Example: 200 rows, 50th table gives 50 / 2 = 25.
-                ReportLoadProgress(CInt(cnt / (dtTables.Rows.Count / 100)))
+                ReportLoadProgress(CInt(cnt / (mTables.Rows.Count / 100)))
             End If
         Next
-        Tables = tc
+        mTablesCollection = tc
     End Sub
     Private Sub populateUDT()
         Dim da As OleDbDataAdapter
 
         Dim cmd As OleDbCommand
         Try
-            cmd = New OleDbCommand(get_system_types, New OleDbConnection(con.ConnectionString))
+            cmd = New OleDbCommand(get_system_types, New OleDbConnection(mConnectionString.ConnectionString))
             da = New OleDbDataAdapter(cmd)
             da.Fill(UDTs)
 
@@ -110,7 +111,7 @@ Public Class SQLTableLoader
         Dim IsIndexField As Boolean = False
         Dim Description As String = ""
         Dim fieldNameNoPrefix As String
-        For Each r In dtFields.Rows
+        For Each r In mColumns.Rows
             If UCase(r("TABLE_NAME")) = TableName.ToUpper Then
                 ColumnName = r("COLUMN_NAME")
                 columnDataType = getColumnDataType(r("TABLE_NAME"), ColumnName, r("DATA_TYPE"), CharLength)
@@ -123,8 +124,8 @@ Public Class SQLTableLoader
                     If Not IsDBNull(r("NUMERIC_SCALE")) Then NumericScale = r("NUMERIC_SCALE") Else NumericScale = 0
                     If Not IsDBNull(r("COLUMN_DEFAULT")) Then DefaultValue = r("COLUMN_DEFAULT") Else DefaultValue = ""
                     IsNullable = r("IS_NULLABLE")
-                    IsPK = isPrimaryKey(TableName, r("COLUMN_NAME"))
-                    IsUdtField = isUDT(TableName, r("COLUMN_NAME"))
+                    IsPK = Me.IsPK(TableName, r("COLUMN_NAME"))
+                    IsUdtField = IsFK(TableName, r("COLUMN_NAME"))
                     IsIndexField = isIndex(TableName, r("COLUMN_NAME"))
                     If Not IsDBNull(r("DESCRIPTION")) Then Description = r("DESCRIPTION") Else Description = ""
                     ' Falls back to the base type name when the column is not a user-defined
@@ -302,7 +303,7 @@ Public Class SQLTableLoader
         Dim da As OleDbDataAdapter
         Dim cmd As OleDbCommand
         Try
-            cmd = New OleDbCommand(idx_check_command, New OleDbConnection(con.ConnectionString))
+            cmd = New OleDbCommand(idx_check_command, New OleDbConnection(mConnectionString.ConnectionString))
             da = New OleDbDataAdapter(cmd)
             da.Fill(idx_check)
         Catch ex As Exception
@@ -321,7 +322,7 @@ Public Class SQLTableLoader
         Dim da As OleDbDataAdapter
         Dim cmd As OleDbCommand
         Try
-            cmd = New OleDbCommand(get_UDT_check_command, New OleDbConnection(con.ConnectionString))
+            cmd = New OleDbCommand(get_UDT_check_command, New OleDbConnection(mConnectionString.ConnectionString))
             da = New OleDbDataAdapter(cmd)
             da.Fill(UDT_check)
         Catch ex As Exception

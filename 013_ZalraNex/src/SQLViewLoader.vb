@@ -29,6 +29,7 @@ Public Class SQLViewLoader
     Private RowColumnsOptSchema As New DataTable
     Private ds As DataSet = New DataSet
     Private mTypesSchema As New DataTable
+    Private mTypeSchema As DataTable
     Private UDTSchema As New DataTable
 
 
@@ -38,7 +39,7 @@ Public Class SQLViewLoader
         Dim connect As New OleDb.OleDbConnection(ConnectionString.ConnectionString)
         connect.Open()
         mTabSchema = connect.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Tables, Nothing)
-        ColumnsSchema = connect.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Columns, Nothing)
+        oColumns = connect.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Columns, Nothing)
         LoadRowColumnOptSchema()
         LoadUDTSchema()
         ' LoadTypeSchema fills this table, so it must exist before that call.
@@ -60,7 +61,7 @@ Public Class SQLViewLoader
                 Else
                     Description = ""
                 End If
-                Dim view As DataLayer.View = New DataLayer.View(Server, _
+                Dim view As DataLayer.View = New DataLayer.View(oHighlighter, _
                             GetValidName(CStr(row("TABLE_NAME")), "T"), _
                                         GetViewDDL(CStr(row("TABLE_NAME"))), Description, _
                                             FieldCollection(CStr(row("TABLE_NAME"))))
@@ -69,7 +70,7 @@ Public Class SQLViewLoader
                 view.Owner = CStr(row(1))
                 view.CreateDate = row(7)
                 view.SQLName = GetSQLName(row("TABLE_NAME"))
-                ViewCollection.Add(view)
+                oViewColl.Add(view)
                 view = Nothing
             End If
             idx += 1
@@ -94,7 +95,7 @@ Public Class SQLViewLoader
         Dim adapt As OleDb.OleDbDataAdapter
         Dim CmdObj As OleDb.OleDbCommand
         Try
-            CmdObj = New OleDb.OleDbCommand(CmdStr, New OleDb.OleDbConnection(DBConnectionString.ConnectionString))
+            CmdObj = New OleDb.OleDbCommand(CmdStr, New OleDb.OleDbConnection(oConnectionString.ConnectionString))
             adapt = New OleDb.OleDbDataAdapter(CmdObj)
             adapt.Fill(RowColumnsOptSchema)
         Catch ex As Exception
@@ -125,7 +126,7 @@ Public Class SQLViewLoader
         Dim adapt As OleDb.OleDbDataAdapter
         Dim CmdObj As OleDb.OleDbCommand
         Try
-            CmdObj = New OleDb.OleDbCommand(UDTSqlStr, New OleDb.OleDbConnection(DBConnectionString.ConnectionString))
+            CmdObj = New OleDb.OleDbCommand(UDTSqlStr, New OleDb.OleDbConnection(oConnectionString.ConnectionString))
             adapt = New OleDb.OleDbDataAdapter(CmdObj)
             adapt.Fill(UDTSchema)
         Catch ex As Exception
@@ -178,7 +179,7 @@ Public Class SQLViewLoader
         Dim adapt As OleDb.OleDbDataAdapter
         Dim CmdObj As OleDb.OleDbCommand
         Try
-            CmdObj = New OleDb.OleDbCommand(SysTypesCmdStr, New OleDb.OleDbConnection(DBConnectionString.ConnectionString))
+            CmdObj = New OleDb.OleDbCommand(SysTypesCmdStr, New OleDb.OleDbConnection(oConnectionString.ConnectionString))
             adapt = New OleDb.OleDbDataAdapter(CmdObj)
             adapt.Fill(mTypeSchema)
             ' The adapter keeps CmdObj as its select command, so changing the text makes the
@@ -202,7 +203,7 @@ Public Class SQLViewLoader
         Dim dColumnPrecision As Long
         Dim dColumnScale As Long
         Dim FieldColl As New DataLayer.FieldCollection
-        For Each row As DataRow In ColumnsSchema.Rows
+        For Each row As DataRow In oColumns.Rows
             ' Table names are matched case-insensitively.
             If UCase(row("TABLE_NAME")) = TableName.ToUpper Then
                 Dim stDataType As String
@@ -242,8 +243,8 @@ Public Class SQLViewLoader
                     blnNullAble = CBool(row("IS_NULLABLE"))
 
 
-                    blnIsPrimaryKey = _PrimaryKeyColumn(TableName, CStr(row("COLUMN_NAME")))
-                    blnIsForeignKey = _ForeignKeyColumn(TableName, CStr(row("COLUMN_NAME")))
+                    blnIsPrimaryKey = IsPrimaryKey(TableName, CStr(row("COLUMN_NAME")))
+                    blnIsForeignKey = IsForeignKey(TableName, CStr(row("COLUMN_NAME")))
                     blnIsIdentity = _OptimisticColumn(TableName, CStr(row("COLUMN_NAME")))
                     stDataType = ConvertAllXType(CStr(row("TABLE_NAME")), _
                                                     stcolumnName, stDataType, CStr(ColumnSize))
@@ -284,7 +285,7 @@ Public Class SQLViewLoader
         Try
             ' Doubling quotes keeps a name like O'Brien inside the literal as 'O''Brien'.
             CmdObj = New OleDb.OleDbCommand(SqlStrHelpText.Replace("@@viewname@@", Replace(ObjName, "'", "''")), _
-                                   New OleDb.OleDbConnection(DBConnectionString.ConnectionString))
+                                   New OleDb.OleDbConnection(oConnectionString.ConnectionString))
             Adapt = New OleDb.OleDbDataAdapter(CmdObj)
             Adapt.Fill(Obj)
             For Each row As DataRow In Obj.Rows

@@ -17,4 +17,22 @@ Public Enum ContextNameEnum
 	WindowsViewObjects = 8
 	WindowsDataViewObjects = 9
 	DefaultName = 10
+	' The names the generators use, each on the context it means.
+	Insert = InsertProcedure
+	Update = UpdateProcedure
+	Delete = DeleteProcedure
+	[Select] = SelectProcedure
+	[Class] = DefaultName
+	ClassContext = DataAccessObjects
+	[Module] = DataObjects
+	ApplicationName = FaciaObjects
+	DomainName = DataAccessObjects
+	Facades = DataObjects
+	DataAccessLayerItemName = DataAccessObjects
+	DataObjectName = DataObjects
+	FaciaObjectName = FaciaObjects
+	FaciaCollectionName = DataCollections
+	UserInterfaceName = WindowsDataViewObjects
+	' The web service generator passes this as GetHeader's indent: one tab.
+	WebServiceItemName = 1
 End Enum

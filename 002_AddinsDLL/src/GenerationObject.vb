@@ -14,7 +14,7 @@ Public Class GenerationObject
     Private mGenerationName As String
     Private mTemplate As Template
 
-    Public Function GetHeader(ByVal CommentType As String, ByVal pReplaceTag As String, ByVal pFunctionName As String, ByVal pScript As String, ByVal pDescription As String, ByVal pIndentTabs As Integer, Optional ByVal pLanguage As String = "") As String
+    Public Function GetHeader(ByVal CommentType As String, ByVal pReplaceTag As String, ByVal pFunctionName As String, ByVal pScript As String, ByVal pDescription As String, Optional ByVal pIndentTabs As Integer = 2, Optional ByVal pLanguage As String = "") As String
 
         Dim oComments As New Comments(mGenerateOptions)
         ' An empty pLanguage means the configured generation language is used.

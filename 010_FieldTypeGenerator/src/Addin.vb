@@ -172,7 +172,7 @@ Public Class Addin
                 For Each tab As Table In db.Tables
                     NumberOfObjects += 1
                 Next
-                For Each tab As View In db.Views
+                For Each tab As ServersDLL.DataLayer.View In db.Views
                     NumberOfObjects += 1
                 Next
                 For Each tab As StoredFunction In db.StoredFunctions
@@ -761,7 +761,7 @@ Public Class Addin
             Next
 
             ' for every field in the database for views
-            For Each View As View In db.Views
+            For Each View As ServersDLL.DataLayer.View In db.Views
                 pObject.BaseObject = View
                 ProcessFieldDataTyping(db, pObject, pServer)
             Next
@@ -814,7 +814,7 @@ Public Class Addin
                 ' link share one type.
                 If pObject.BaseObjectType = "Table" AndAlso pObject.IsLinkTable(pObject.BaseObject) = True Then
                     For Each mField As Field In Table.Fields
-                        Dim NewField As New Field(mField.Name & "Original", mField.Type, mField.Length, mField.Precision, mField.Scale, mField.DefaultValue, mField.IsNullable, mField.IsPrimaryKey, mField.IsIdentity, mField.IsKey, mField.Description, mField.UserType)
+                        Dim NewField As New Field(mField.Name & "Original", mField.Type, mField.Length, mField.Precision, mField.Scale, mField.DefaultValue, mField.IsNullable, mField.IsPrimaryKey, mField.IsIdentity, mField.IsKey, mField.Description, mField.UserType, mField.SQLName)
                         NewField.Table = pObject.ObjectName
                         Dim TypeObject As TypeObject = db.Types.FindType(mField.Name, Table.Name)
                         TypeObject.Fields.Add(NewField)

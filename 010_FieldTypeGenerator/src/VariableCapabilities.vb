@@ -115,7 +115,36 @@ Public Class VariableCapabilities
         End Get
     End Property
 
+    ''' <summary>
+    ''' Narrows the flags to the conversions System.Convert allows from the named type (a name
+    ''' GenerationObject.GetVBType returns). A String may be parsed into any type.
+    ''' </summary>
     Public Sub SetCapabilities(ByVal TypeName As String)
+
+        Select Case TypeName
+            Case "String"
+            Case "Byte", "SByte", "Int16", "Int32", "Int64", "UInt16", "UInt32", "UInt64"
+                mvarCanBeDateTime = False
+            Case "Boolean", "Single", "Double", "Decimal"
+                mvarCanBeChar = False
+                mvarCanBeDateTime = False
+            Case Else
+                ' DateTime converts only to itself and String; GUID and Byte() only to String.
+                mvarCanBeBoolean = False
+                mvarCanBeByte = False
+                mvarCanBeChar = False
+                mvarCanBeDateTime = (TypeName = "DateTime")
+                mvarCanBeDecimal = False
+                mvarCanBeDouble = False
+                mvarCanBeInt16 = False
+                mvarCanBeInt32 = False
+                mvarCanBeInt64 = False
+                mvarCanBeSByte = False
+                mvarCanBeSingle = False
+                mvarCanBeUInt16 = False
+                mvarCanBeUInt32 = False
+                mvarCanBeUInt64 = False
+        End Select
 
     End Sub
 

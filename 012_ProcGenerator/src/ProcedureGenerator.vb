@@ -910,11 +910,11 @@ Public Class ProcedureGenerator
                'We use the parameter Procedure name to store the @@PROCEDURENAME item in the file.
                procScript = procScript.Replace("@@PROCEDURENAME", procName)
 
+               'We use the parameter @@SELECTPARAMETERS for the select fields, before @@PARAMETERS, which it contains
+               procScript = procScript.Replace("@@SELECTPARAMETERS", SelectReturnParameterSQL(oGenObject))
+
                'We use the parameter @@PARAMATERS for the filter fields
                procScript = procScript.Replace("@@PARAMETERS", SelectInputParameterSQL(oGenObject))
-
-               'We use the parameter @@SELECTPARAMETERS for the select fields
-               procScript = procScript.Replace("@@SELECTPARAMETERS", SelectReturnParameterSQL(oGenObject))
 
                'We use the parameter @@TABLES for the table or function
                procScript = procScript.Replace("@@TABLES", GetSelectTablesSQL(oGenObject))

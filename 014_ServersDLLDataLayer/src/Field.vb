@@ -619,9 +619,9 @@ Public Class Field
                         Exit Select
                     End If
 
-                    ' This assignment only checks that the text parses as a date in the current
-                    ' culture. The original text is what gets kept and then quoted.
-                    Dim lDate As DateTime = pDefaultNullValue
+                    ' This assignment only checks that the text, quotes aside, parses as a date in
+                    ' the current culture. The original text is what gets kept and then quoted.
+                    Dim lDate As DateTime = pDefaultNullValue.ToString.Replace("""", "")
 
                     If Not pDefaultNullValue.ToString.StartsWith("""") Then
                         pDefaultNullValue = """"c + pDefaultNullValue
@@ -811,7 +811,7 @@ Public Class Field
                     End If
                     ' The date is reformatted with the current culture and wrapped in quotes, so
                     ' the stored text depends on the machine's regional settings.
-                    pLength = """" + Convert.ToDateTime(pLength).ToString + """"
+                    pLength = """" + Convert.ToDateTime(pLength.ToString.Replace("""", "")).ToString + """"
                 Catch lException As Exception
                     Throw New InvalidCastException("Invalid value")
                 End Try

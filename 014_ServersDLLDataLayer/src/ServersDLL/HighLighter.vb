@@ -69,9 +69,9 @@ Public Class HighLighter
                     ' the altered portion of string
                     lngEndPos += Len("<FONT COLOR=" & Chr(34) & strColour & Chr(34) & ">" & "</FONT>")
 
-                    ' due to the altered string, increase the start position to the first char
-                    ' of the next token
-                    lngStartPos = lngEndPos + 1
+                    ' due to the altered string, move the start position to the first char
+                    ' after the token: a delimiter, or the next line after a comment
+                    lngStartPos = lngEndPos
                 ElseIf lngEndPos = lngStartPos Then
                     Script = Left(Script, lngStartPos - 1) & "<FONT COLOR=" & Chr(34) & strColour & Chr(34) & ">" & Mid(Script, lngStartPos, 1) & "</FONT>" & Mid(Script, lngEndPos)
 

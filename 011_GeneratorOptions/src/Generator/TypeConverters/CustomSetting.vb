@@ -98,6 +98,7 @@ Class RegionsConverter : Inherits System.ComponentModel.ExpandableObjectConverte
                         ' Index 8 is the last one read, so parts after the ninth are ignored.
                         SSO.ConstantsRegionName = value2(8)
                     End If
+                    Return SSO
 
                 End If
 
@@ -204,6 +205,7 @@ Class NamespacesConverter : Inherits System.ComponentModel.ExpandableObjectConve
                         CheckForSpaces(value2(4))
                         SSO.TypesNameSpace = (value2(4))
                     End If
+                    Return SSO
 
                 End If
 
@@ -492,6 +494,7 @@ Class SqlGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableObj
                     If IsNothing(value2(37)) = False Then
                         SSO.ApplyDefaultsToNullParameters = CType(value2(37), Boolean)
                     End If
+                    Return SSO
 
                 End If
 
@@ -533,14 +536,14 @@ Class SqlGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableObj
         Dim checkResult As Integer
 
         ' make sure that the first character does not start with a numeric
-        If Not (CDbl(Mid$(sString, 1, 1)) > 47) AndAlso Asc(Mid$(sString, 1, 1)) >= 58 Then
+        If Not (Mid$(sString, 1, 1) Like "#") Then
             checkResult = 0
         Else
             checkResult = 1
         End If
 
         ' return error
-        If Asc(CStr(CBool(checkResult))) <> 0 Then Throw New ArgumentException("The prefix for " + sType + " contains invalid characters as it starts with a number")
+        If CBool(checkResult) Then Throw New ArgumentException("The prefix for " + sType + " contains invalid characters as it starts with a number")
 
         ' check the rest of the string
         Dim currentChar As Char
@@ -690,6 +693,7 @@ Class CodeGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableOb
                     If IsNothing(value2(15)) = False Then
                         SSO.CreateConverters = CType(value2(15), Boolean)
                     End If
+                    Return SSO
                 End If
 
             Catch e As Exception
@@ -729,14 +733,14 @@ Class CodeGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableOb
         Dim checkResult As Integer
 
         ' make sure that the first character does not start with a numeric
-        If Not (CDbl(Mid(sString, 1, 1)) > 47) AndAlso Asc(Mid(sString, 1, 1)) >= 58 Then
+        If Not (Mid(sString, 1, 1) Like "#") Then
             checkResult = 0
         Else
             checkResult = 1
         End If
 
         ' return error
-        If Asc(CStr(CBool(checkResult))) <> 0 Then Throw New ArgumentException("The variable prefix for " + sType + " contains invalid characters as it starts with a number")
+        If CBool(checkResult) Then Throw New ArgumentException("The variable prefix for " + sType + " contains invalid characters as it starts with a number")
 
         ' check the rest of the string
         Dim currentChar As Char

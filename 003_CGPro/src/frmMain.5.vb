@@ -197,7 +197,7 @@ Partial Public Class frmMain
         ' Returns Nothing if building the node failed.
         Return oReturn
     End Function
-    Public Function CreateViewNode(ByVal oView As View) As UltraTreeNode
+    Public Function CreateViewNode(ByVal oView As ServersDLL.DataLayer.View) As UltraTreeNode
         Dim oReturn As UltraTreeNode
         Try
             Dim oNode As New UltraTreeNode

@@ -434,9 +434,9 @@ Partial Public Class frmMain
                 Return False
             End If
             moWorkingServers = Nothing
-            ' Split at the last backslash and keep it on the directory, e.g. "C:\Work\Sales.xml"
+            ' Split at the last path separator and keep it on the directory, e.g. "C:\Work\Sales.xml"
             ' gives "C:\Work\" and "Sales.xml".
-            sPath = osd.FileName.Substring(0, osd.FileName.LastIndexOf("\") + 1)
+            sPath = osd.FileName.Substring(0, osd.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
             sFile = osd.FileName.Substring(sPath.Length)
             If sPath.Trim <> "" Then
                 If sFile.Trim <> "" Then
@@ -485,7 +485,7 @@ Partial Public Class frmMain
                 Return False
             End If
 
-            sPath = osd.FileName.Substring(0, osd.FileName.LastIndexOf("\") + 1)
+            sPath = osd.FileName.Substring(0, osd.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
             sFile = osd.FileName.Substring(sPath.Length)
             If sPath.Trim <> "" Then
                 If sFile.Trim <> "" Then

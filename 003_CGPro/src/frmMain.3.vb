@@ -75,8 +75,8 @@ Partial Public Class frmMain
 
         ' Whether Menu.xml exists under common application data decides between the normal start
         ' and product activation.
+        msHelpLocation = Application.StartupPath & "\Help\CGPro.chm"
         If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\CGPro\Menu.xml") Then
-            msHelpLocation = Application.StartupPath & "\Help\CGPro.chm"
             moSplash.DaysRemaining = "None"
             moSplash.Show()
             ' Lets the splash screen paint before the menu is loaded.
@@ -167,6 +167,8 @@ Partial Public Class frmMain
             For Each oServer In oHoldCollection
                 For Each oDatabase In oServer.DatabaseCollection
                     LoadDatabase(oDatabase.Type, oDatabase.ConnectionString, Application.StartupPath & "\TSQL.xml", "")
+                    moOldServers = oHoldCollection
+                    ReInstateUserOptions(oDatabase.ID)
                 Next
             Next
 

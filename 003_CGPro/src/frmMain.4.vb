@@ -62,10 +62,10 @@ Partial Public Class frmMain
             tlbMain.Buttons.Add(oButton)
 
             'Get the equivalent data in the dataset.  
-            If Not File.Exists(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\CGPro\Menu.xml") Then
+            If Not File.Exists(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\CGPro\Menu.xml") Then
                 Return
             Else
-                MenuFile = New StreamReader(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\CGPro\Menu.xml")
+                MenuFile = New StreamReader(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\CGPro\Menu.xml")
                 sReadFile = MenuFile.ReadToEnd
                 MenuFile.Close()
                 Dim oActivation As Activation
@@ -84,13 +84,14 @@ Partial Public Class frmMain
                 If oLickey Is Nothing OrElse oLickey.ProcessorID <> oActivation.ProcessorID OrElse oLickey.SerialNo <> oActivation.SerialNo Then
                     MsgBox("The License key is invalid")
                     Try
-                        IO.File.Delete(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\CGPro\Menu.xml")
+                        IO.File.Delete(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\CGPro\Menu.xml")
                     Catch ex As Exception
 
                     End Try
                     ' Application.Exit does not stop this method, so Exit Sub is still needed to
-                    ' skip loading the menu.
-                    Application.Exit()
+                    ' skip loading the menu. Posted, so a form still in its Load ends after it: Mono
+                    ' fails to show a main form with a menu that Exit closed during its Load.
+                    BeginInvoke(New MethodInvoker(AddressOf Application.Exit))
                     Exit Sub
 
                 End If
@@ -189,10 +190,12 @@ Partial Public Class frmMain
         oBackColor = System.Drawing.Color.FromArgb(253, 67, 176)
 
         If File.Exists(Path) Then
-            Dim oButtonImage As System.Drawing.Image = System.Drawing.Image.FromFile(Path)
+            ' Read through a stream: Mono's Image.FromFile hands the path to libgdiplus, which
+            ' does not map the backslash paths that the program's own file access maps.
+            Dim oButtonImage As System.Drawing.Image = System.Drawing.Image.FromStream(File.OpenRead(Path))
             imlMain.Images.Add(oButtonImage, oBackColor)
 
-            oButtonImage = System.Drawing.Image.FromFile(GreyScalePath)
+            oButtonImage = System.Drawing.Image.FromStream(File.OpenRead(GreyScalePath))
             imlMain.Images.Add(oButtonImage, oBackColor)
 
             Dim oButton As ToolBarButton = New ToolBarButton

@@ -199,7 +199,7 @@ Partial Public Class frmMain
 
             ' The empty Catch keeps a failed report from hiding the original error. The Finally
             ' always shows the message, whether or not sending was enabled or succeeded.
-            If moGenerateOptions.SendErrorsToVELTEREL = True Then
+            If moGenerateOptions.SendErrorsToRFG = True Then
                 productErrorService.InsertProductErrors("CG Pro", "1.0.0.0", Exc.ToString)
             End If
         Catch

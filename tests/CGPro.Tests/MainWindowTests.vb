@@ -409,7 +409,7 @@ Public Class MainWindowDatabaseTests
     End Sub
 
     <Fact>
-    Public Sub RefreshDatabaseAndRefreshAll_ReloadIt()
+    Public Sub RefreshDatabaseAndRefreshAll_ReloadItKeepingTheUserOptions()
         SetField("msProjectFile", "Empty.xml")
         File.Create(msRoot & "Empty.xml").Close()
         Assert.True(CBool(Run("LoadProject")))
@@ -424,7 +424,10 @@ Public Class MainWindowDatabaseTests
         Assert.False(oReloaded.GenerateDeleteProcedure)
         Assert.Equal("20", oReloaded.Fields.FindByName("name").MaxLength)
         Click("mnuRefresh_All2")
-        Assert.NotSame(oReloaded, Node("Databases", msDatabase, "Tables", "customer").Tag)
+        Dim oAgain As Table = CType(Node("Databases", msDatabase, "Tables", "customer").Tag, Table)
+        Assert.NotSame(oReloaded, oAgain)
+        Assert.False(oAgain.GenerateDeleteProcedure)
+        Assert.Equal("20", oAgain.Fields.FindByName("name").MaxLength)
         Assert.Equal(1, CType(Member("moServerCollection"), ServerCollection)(0).DatabaseCollection.Count)
     End Sub
 

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports ServersDLL.DataLayer
 Imports GeneratorOptions.GeneratorOptions
-Imports CodeGenerationOptions = GeneratorOptions.CodeGenerationOptionsHelper.CodeGenerationOptions
+Imports CodeGenerationOptions = GeneratorOptions.CodeGenerateOptions
 Imports AddinsDLL
 
 Public Class Addin
@@ -14,7 +14,7 @@ Public Class Addin
     Public Event ReportMessage(ByVal pMessage As String)
 
     Private mServerCollection As ServerCollection
-    Private mOptions As GeneratorOptions
+    Private mOptions As GeneratorOptions.GeneratorOptions
     Private strTab As String = vbTab
     Private mTemplate As Template
     Private mReturnBoolean As Boolean = False
@@ -47,7 +47,7 @@ Public Class Addin
         ' CType throws InvalidCastException if the host passes objects of other types. Nothing
         ' passes through unchanged.
         mServerCollection = CType(oServer, ServerCollection)
-        mOptions = CType(oOptions, GeneratorOptions)
+        mOptions = CType(oOptions, GeneratorOptions.GeneratorOptions)
         AccessKey = Key
     End Sub
 

@@ -781,14 +781,17 @@ Public Class Addin
 #Region "GetColour"
     ''' <summary>
     ''' A named colour becomes "System.Drawing.Color.Name", for example
-    ''' "System.Drawing.Color.White". Any other colour becomes FromArgb(a,r,g,b), for example
+    ''' "System.Drawing.Color.White", and a system colour "System.Drawing.SystemColors.Name", for
+    ''' example "System.Drawing.SystemColors.Window". Any other colour becomes FromArgb(a,r,g,b), for example
     ''' FromArgb(255,200,220,240).
     ''' </summary>
     Private Function GetColour(ByVal pColour As System.Drawing.Color) As String
 
         Dim sOutput As String
 
-        If pColour.IsNamedColor = True Then
+        If pColour.IsSystemColor = True Then
+            Return ("System.Drawing.SystemColors." & pColour.Name)
+        ElseIf pColour.IsNamedColor = True Then
             Return ("System.Drawing.Color." & pColour.Name)
         Else
             sOutput = "System.Drawing.Color" & _

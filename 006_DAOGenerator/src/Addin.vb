@@ -9,11 +9,11 @@ Public Class Addin
     Inherits AddinsDLL.AddIns
 
 
-    Public Event ShowWindow(ByVal pForm As System.Windows.Forms.Form)
-    Public Event Finished(ByVal oServer As Object)
-    Public Event ReportProgress(ByVal pCurrent As Integer)
-    Public Event ReportError(ByVal ex As Exception)
-    Public Event ReportMessage(ByVal pMessage As String)
+    Public Shadows Event ShowWindow(ByVal pForm As System.Windows.Forms.Form)
+    Public Shadows Event Finished(ByVal oServer As Object)
+    Public Shadows Event ReportProgress(ByVal pCurrent As Integer)
+    Public Shadows Event ReportError(ByVal ex As Exception)
+    Public Shadows Event ReportMessage(ByVal pMessage As String)
 
     Private c_Servers As ServersDLL.DataLayer.ServerCollection
     Private c_Options As GeneratorOptions.GeneratorOptions

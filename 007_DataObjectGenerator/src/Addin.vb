@@ -5,11 +5,11 @@
 ''' </summary>
 Public Class Addin
     Inherits AddinsDLL.AddIns
-    Public Event ShowWindow(ByVal pForm As System.Windows.Forms.Form)
-    Public Event ReportMessage(ByVal pMessage As String)
-    Public Event Finished(ByVal oServer As Object)
-    Public Event ReportError(ByVal ex As Exception)
-    Public Event ReportProgress(ByVal pCurrent As Integer)
+    Public Shadows Event ShowWindow(ByVal pForm As System.Windows.Forms.Form)
+    Public Shadows Event ReportMessage(ByVal pMessage As String)
+    Public Shadows Event Finished(ByVal oServer As Object)
+    Public Shadows Event ReportError(ByVal ex As Exception)
+    Public Shadows Event ReportProgress(ByVal pCurrent As Integer)
     Private mdsDataObjects As New DataSet
     Private moServers As ServersDLL.DataLayer.ServerCollection
     Private moOptions As GeneratorOptions.GeneratorOptions

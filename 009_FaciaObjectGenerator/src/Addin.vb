@@ -3,11 +3,11 @@ Imports GeneratorOptions
 
 Public Class Addin : Inherits AddIns
 
-    Public Event ShowWindow(ByVal pForm As System.Windows.Forms.Form)
-    Public Event Finished(ByVal oServer As Object)
-    Public Event ReportError(ByVal ex As Exception)
-    Public Event ReportMessage(ByVal pMessage As String)
-    Public Event ReportProgress(ByVal pCurrent As Int32)
+    Public Shadows Event ShowWindow(ByVal pForm As System.Windows.Forms.Form)
+    Public Shadows Event Finished(ByVal oServer As Object)
+    Public Shadows Event ReportError(ByVal ex As Exception)
+    Public Shadows Event ReportMessage(ByVal pMessage As String)
+    Public Shadows Event ReportProgress(ByVal pCurrent As Int32)
 
     Private Servers As ServersDLL.DataLayer.ServerCollection
     Private MainDatabase As ServersDLL.DataLayer.Database
@@ -398,7 +398,7 @@ Public Class Addin : Inherits AddIns
                 ' plain converter, applied to the row value's ToString().
                 If Options.CodeGenerationOptions.UseTypes AndAlso oField.Type <> "uniqueidentifier" Then
                     sAssignmentsSource &= Template.GetItem("TypeAssignment")
-                    oType = Me.MainDatabase.Types.FindType(oField.Name, oField.Table)
+                    oType = Me.MainDatabase.Types.FindType(oField.Name, Inp_oGenerationObject.ObjectName)
                     sAssignmentsSource = sAssignmentsSource.Replace("@@TYPE", oType.Name)
                 Else
                     sAssignmentsSource &= Template.GetItem("Assignment")
@@ -416,7 +416,7 @@ Public Class Addin : Inherits AddIns
 
                     If Options.CodeGenerationOptions.UseTypes AndAlso oField.Type <> "uniqueidentifier" Then
                         sAssignmentsSource &= Template.GetItem("TypeAssignment")
-                        oType = Me.MainDatabase.Types.FindType(oField.Name, oField.Table)
+                        oType = Me.MainDatabase.Types.FindType(oField.Name, Inp_oGenerationObject.ObjectName)
                         sAssignmentsSource = sAssignmentsSource.Replace("@@TYPE", oType.Name)
                     Else
                         sAssignmentsSource &= Template.GetItem("Assignment")

@@ -120,17 +120,17 @@ Public Class Documentor
         End If
 
         If sObjType = "View" Then
-            Database.Tables.SetDescription(oXMLNode.SelectSingleNode("objectName").InnerText.Trim, oXMLNode.SelectSingleNode("userDescription").InnerText.Trim)
+            Database.Views.SetDescription(oXMLNode.SelectSingleNode("objectName").InnerText.Trim, oXMLNode.SelectSingleNode("userDescription").InnerText.Trim)
             Exit Sub
         End If
 
         If sObjType = "Stored_Function" Then
-            Database.Tables.SetDescription(oXMLNode.SelectSingleNode("objectName").InnerText.Trim, oXMLNode.SelectSingleNode("userDescription").InnerText.Trim)
+            Database.StoredFunctions.SetDescription(oXMLNode.SelectSingleNode("objectName").InnerText.Trim, oXMLNode.SelectSingleNode("userDescription").InnerText.Trim)
             Exit Sub
         End If
 
         If sObjType = "Stored_Procedures" Then
-            Database.Tables.SetDescription(oXMLNode.SelectSingleNode("objectName").InnerText.Trim, oXMLNode.SelectSingleNode("userDescription").InnerText.Trim)
+            Database.StoredProcedures.SetDescription(oXMLNode.SelectSingleNode("objectName").InnerText.Trim, oXMLNode.SelectSingleNode("userDescription").InnerText.Trim)
             Exit Sub
         End If
 

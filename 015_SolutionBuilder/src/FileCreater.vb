@@ -69,6 +69,7 @@ Public Class FileCreater
                 ' classes.
                 If oServer.DatabaseCollection.RemotingWebConfig.Trim <> "" Then
                     ' Save the remoting Web Config...
+                    CreateDirectoryAndSubDirectory(sDirectory, "DAO\")
                     CreateFile(sDirectory & "DAO\", "Web.Config", oServer.DatabaseCollection.RemotingWebConfig)
                 End If
                 ' Get the directory for vdir and stuff
@@ -111,8 +112,8 @@ Public Class FileCreater
                     ' before the files are written again. sDirectory already ends in "\", so
                     ' the path contains a doubled separator, which Windows path handling
                     ' accepts.
-                    If File.Exists(sDirectory & "\UI\" & Me.c_oOptions.ProjectName & "UserInterface." & CodeSuffix(CodeType.ProjectSuffix) & ".webinfo") Then
-                        File.Delete(sDirectory & "\UI\" & Me.c_oOptions.ProjectName & "UserInterface." & CodeSuffix(CodeType.ProjectSuffix) & ".webinfo")
+                    If System.IO.File.Exists(sDirectory & "\UI\" & Me.c_oOptions.ProjectName & "UserInterface." & CodeSuffix(CodeType.ProjectSuffix) & ".webinfo") Then
+                        System.IO.File.Delete(sDirectory & "\UI\" & Me.c_oOptions.ProjectName & "UserInterface." & CodeSuffix(CodeType.ProjectSuffix) & ".webinfo")
                     End If
 
                     ' One generation object is reused; BaseObject is swapped for each table,
@@ -212,23 +213,23 @@ Public Class FileCreater
 
                             ' Copy Logo File for About box (if available)
                             If Me.c_oOptions.InterfaceGenerationOptions.LogoFilename <> "" Then
-                                If File.Exists(Me.c_oOptions.InterfaceGenerationOptions.LogoFilename) Then
+                                If System.IO.File.Exists(Me.c_oOptions.InterfaceGenerationOptions.LogoFilename) Then
                                     ' An existing logo is left in place. File.Copy without the
                                     ' overwrite flag would throw if the target already
                                     ' existed.
-                                    If Not File.Exists(sDirectory & "UI\bin\" & GetLogoFileName()) Then
-                                        File.Copy(Me.c_oOptions.InterfaceGenerationOptions.LogoFilename, sDirectory & "UI\bin\" & GetLogoFileName())
+                                    If Not System.IO.File.Exists(sDirectory & "UI\bin\" & GetLogoFileName()) Then
+                                        System.IO.File.Copy(Me.c_oOptions.InterfaceGenerationOptions.LogoFilename, sDirectory & "UI\bin\" & GetLogoFileName())
                                     End If
                                 End If
                             End If
 
                             ' Copy Excel Template file (if available)
-                            If File.Exists(Application.StartupPath & "\ExcelTemplate.xml") = True _
-                                AndAlso File.Exists(sDirectory & "UI\bin\ExcelTemplate.xml") = False _
+                            If System.IO.File.Exists(Application.StartupPath & "\ExcelTemplate.xml") = True _
+                                AndAlso System.IO.File.Exists(sDirectory & "UI\bin\ExcelTemplate.xml") = False _
                                 Then
                                 ' The Excel template is copied only if it ships next to the
                                 ' executable and is not already in the target bin folder.
-                                File.Copy(Application.StartupPath & "\ExcelTemplate.xml", sDirectory & "UI\bin\ExcelTemplate.xml")
+                                System.IO.File.Copy(Application.StartupPath & "\ExcelTemplate.xml", sDirectory & "UI\bin\ExcelTemplate.xml")
                             End If
                         End If
 
@@ -1159,7 +1160,7 @@ Public Class FileCreater
         Dim p As Process
         ' Process.Start on the .sln path opens it with whatever program Windows has associated
         ' with that file type.
-        If File.Exists(SolutionFile) = True Then
+        If System.IO.File.Exists(SolutionFile) = True Then
             p = New Process
             Process.Start(SolutionFile)
         Else

@@ -58,7 +58,7 @@ Public Class FieldTypeTests
 
         ' The VB.NET it writes compiles with the VB compiler, and a type converts as its column allows.
         Dim sFolder As String = IO.Path.GetDirectoryName(GetType(Object).Assembly.Location)
-        Dim oCompilation As VisualBasicCompilation = VisualBasicCompilation.Create("ShopTypes", {VisualBasicSyntaxTree.ParseText(oDatabase.TypeScript)},
+        Dim oCompilation As VisualBasicCompilation = VisualBasicCompilation.Create("FieldTypeTestTypes", {VisualBasicSyntaxTree.ParseText(oDatabase.TypeScript)},
             {MetadataReference.CreateFromFile(GetType(Object).Assembly.Location), MetadataReference.CreateFromFile(IO.Path.Combine(sFolder, "System.dll")), MetadataReference.CreateFromFile(GetType(Microsoft.VisualBasic.Constants).Assembly.Location)},
             New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary))
         Using oStream As New IO.MemoryStream

@@ -300,7 +300,7 @@ Public Class Addin
                     strCallingVariables.Append(go.GetLanguageItem("Nothing") & ", ")
                 End If
             Next
-            strTemp = strTemp.Replace("@@PARAMETERS", GetCallingVariables(go))
+            strTemp = strTemp.Replace("@@PARAMETERS", GetCallingVariables(go, pSP))
             strTemp = strTemp.Replace("@@FUNCTIONPARAMETERS", Trim(strFunctionParameters))
             Return strTemp
         Else
@@ -588,14 +588,15 @@ Public Class Addin
         Return strTemp
     End Function
 
-    Private Function GetCallingVariables(ByVal go As GenerationObject) As String
+    Private Function GetCallingVariables(ByVal go As GenerationObject, ByVal pSP As StoredProc) As String
         Dim strTemp As String
         Dim fld As Field
 
         ' The names built here must match the variables declared by GetVariables. Dates use
         ' StringPrefix there and here, and typed fields use ObjectPrefix. Binary fields pass
-        ' Nothing so positions follow SortFields. With no fields the result stays Nothing.
-        For Each fld In go.SortFields
+        ' Nothing so positions follow the procedure's parameters. With none the result stays Nothing.
+        For Each sparm As Parameters In go.SortParameters(pSP.Parameters)
+            fld = go.Fields.FindByName(go.GetNameFromParameter(sparm))
             If Not go.IsBinaryArray(fld.Type) Then
                 If mOptions.CodeGenerationOptions.UseTypes = False OrElse fld.Type = "uniqueidentifier" Then
                     If go.FieldIsDate(fld.Type) = False Then

@@ -45,8 +45,8 @@ Friend Module GeneratorRun
     End Function
 
     ''' <summary>The sample with its stored procedures (012) and, UseTypes on, its types (010).</summary>
-    Friend Function Prepared(ByVal oOptions As GeneratorOptions.GeneratorOptions) As ServerCollection
-        Dim oServers As ServerCollection = SampleData.Servers()
+    Friend Function Prepared(ByVal oOptions As GeneratorOptions.GeneratorOptions, Optional ByVal oServers As ServerCollection = Nothing) As ServerCollection
+        If oServers Is Nothing Then oServers = SampleData.Servers()
         Dim oProcs As New ProcGenerator.ProcedureGenerator(New ServersDLL.HighLighter(SampleData.TokenFile), oOptions, New GenerationObject(oOptions))
         For Each oServer As Server In oServers
             For Each oDatabase As Database In oServer.DatabaseCollection

@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports Xunit
 
 ''' <summary>
-''' The data access, data object, facade, web page, web service and Windows form add-ins through
+''' The stored procedure, data access, data object, facade, web page, web service and Windows form add-ins through
 ''' the host: the real frmMain.DoAction loads each from Addins\, binds the events that the add-in
 ''' declares by name, and the add-in refuses a key that is not a key, reports it and finishes
 ''' without generating.
@@ -12,6 +12,7 @@ Public Class GeneratorHostTests
     Inherits MainWindowTestBase
 
     <Theory>
+    <InlineData("ProcGenerator.dll")>
     <InlineData("DAOGenerator.dll")>
     <InlineData("DataObjectGenerator.dll")>
     <InlineData("FaciaObjectGenerator.dll")>
@@ -43,6 +44,7 @@ Public Class GeneratorHostTests
         Assert.Null(oServer.DatabaseCollection(0).Tables(0).UserInterfaceObject)
         Assert.Null(oServer.DatabaseCollection(0).Tables(0).WebServices)
         Assert.Null(oServer.MainFormScript)
+        Assert.Null(oServer.DatabaseCollection(0).StoredProcedureScript)
     End Sub
 
 End Class

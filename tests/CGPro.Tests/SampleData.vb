@@ -129,4 +129,23 @@ Public Module SampleData
         Return oServers
     End Function
 
+    ''' <summary>Adds supplier (identity key, a defaulted NOT NULL column last, nullable columns between) and part, whose supplierid refers to it.</summary>
+    Public Sub AddSuppliers(ByVal oDatabase As Database)
+        Dim oHighLighter As New HighLighter(TokenFile)
+        Dim sMin As String = "-2147483648", sMax As String = "2147483647"
+        Dim oFields As New FieldCollection
+        oFields.Add(NewField("supplier", "supplierid", "int", 0, 10, 0, "", False, True, True, False, sMin, sMax))
+        oFields.Add(NewField("supplier", "suppliername", "varchar", 60, 0, 0, "", False, False, False, False, "0", "60"))
+        oFields.Add(NewField("supplier", "city", "varchar", 40, 0, 0, "", True, False, False, False, "0", "40"))
+        oFields.Add(NewField("supplier", "rating", "int", 0, 10, 0, "", True, False, False, False, sMin, sMax))
+        oFields.Add(NewField("supplier", "createdon", "datetime", 0, 0, 0, "(getdate())", False, False, False, False, "", ""))
+        oDatabase.Tables.Add(NewTable(oHighLighter, "supplier", oFields, "CREATE TABLE supplier (supplierid int IDENTITY PRIMARY KEY, suppliername varchar(60) NOT NULL, city varchar(40) NULL, rating int NULL, createdon datetime NOT NULL DEFAULT getdate())" & vbCrLf))
+        oFields = New FieldCollection
+        oFields.Add(NewField("part", "partid", "int", 0, 10, 0, "", False, True, True, False, sMin, sMax))
+        oFields.Add(NewField("part", "supplierid", "int", 0, 10, 0, "", False, False, False, True, sMin, sMax))
+        oFields.Add(NewField("part", "partname", "varchar", 50, 0, 0, "", False, False, False, False, "0", "50"))
+        oDatabase.Tables.Add(NewTable(oHighLighter, "part", oFields, "CREATE TABLE part (partid int IDENTITY PRIMARY KEY, supplierid int NOT NULL REFERENCES supplier (supplierid), partname varchar(50) NOT NULL)" & vbCrLf))
+        oDatabase.Relationships.Add(New Relationship(JoinType.TypeLeftJoin, "supplierid", "part", "supplierid", "supplier"))
+    End Sub
+
 End Module

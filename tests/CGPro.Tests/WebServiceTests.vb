@@ -58,7 +58,11 @@ Public Class WebServiceTests
         Assert.NotNull(oServers(0).DatabaseCollection(0).Tables(0).WebServices)
     End Sub
 
-    ''' <summary>The services' code-behind compiles as the web project against System.Web.Services and the data access layer.</summary>
+    ''' <summary>
+    ''' The services' code-behind compiles as the web project against System.Web.Services and the data access
+    ''' layer, also for supplier, whose defaulted NOT NULL column follows its nullable ones: each argument of
+    ''' the Select call is the variable of the select procedure's parameter in that position.
+    ''' </summary>
     <Theory>
     <InlineData(True)>
     <InlineData(False)>
@@ -66,9 +70,19 @@ Public Class WebServiceTests
         Dim oOptions As GeneratorOptions.GeneratorOptions = GeneratorRun.Options()
         oOptions.CodeGenerationOptions.UseTypes = bTypes
         oOptions.CodeGenerationOptions.UseDeriveParameters = bTypes
-        Dim oServers As ServerCollection = FrontEndRun.Layers(oOptions)
+        Dim oSample As ServerCollection = SampleData.Servers()
+        SampleData.AddSuppliers(oSample(0).DatabaseCollection(0))
+        Dim oServers As ServerCollection = FrontEndRun.Layers(oOptions, oSample)
         WebServices(oServers, oOptions)
         Dim oDatabase As Database = oServers(0).DatabaseCollection(0)
+        Dim oSupplier As Table = oDatabase.Tables.FindByName("supplier")
+        Dim oSelect As StoredProc = oSupplier.StoredProcs.Cast(Of StoredProc).First(Function(p) p.Name.StartsWith("spSelect"))
+        Dim sArguments As String() = Text.RegularExpressions.Regex.Match(oSupplier.WebServices.CodeBehind, "\.Review\(\w+, (.*)\)").Groups(1).Value.Split({", "}, StringSplitOptions.None)
+        Assert.Equal(oSelect.Parameters.Count, sArguments.Length)
+        For i As Integer = 0 To sArguments.Length - 1
+            Assert.EndsWith(oSelect.Parameters(i).Name.TrimStart("@"c), sArguments(i))
+            Assert.Contains("Dim " & sArguments(i) & " As ", oSupplier.WebServices.CodeBehind)
+        Next
         Dim sDirectory As String = FrontEndRun.NewDirectory()
         Try
             Dim sLayers As String() = FrontEndRun.CompileLayers(sDirectory, oDatabase)

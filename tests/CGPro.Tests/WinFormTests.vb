@@ -28,8 +28,8 @@ Friend Module FrontEndRun
     End Sub
 
     ''' <summary>The sample with procedures, types, data access, data objects and facades.</summary>
-    Friend Function Layers(ByVal oOptions As GeneratorOptions.GeneratorOptions) As ServerCollection
-        Dim oServers As ServerCollection = GeneratorRun.Prepared(oOptions)
+    Friend Function Layers(ByVal oOptions As GeneratorOptions.GeneratorOptions, Optional ByVal oSample As ServerCollection = Nothing) As ServerCollection
+        Dim oServers As ServerCollection = GeneratorRun.Prepared(oOptions, oSample)
         GeneratorRun.DataAccess(oServers, oOptions)
         GeneratorRun.DataObjects(oServers, oOptions)
         GeneratorRun.Facades(oServers, oOptions)

@@ -3,6 +3,8 @@ Imports System.Reflection
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 Imports System.Xml
+Imports Microsoft.CodeAnalysis
+Imports Microsoft.CodeAnalysis.VisualBasic
 Imports ServersDLL.DataLayer
 Imports Xunit
 
@@ -113,6 +115,11 @@ Public Class SolutionBuilderTests
         Dim oServers As ServerCollection = FrontEndRun.Layers(oOptions)
         FrontEndRun.WindowsForms(oServers, oOptions)
         Dim oDatabase As Database = oServers(0).DatabaseCollection(0)
+        ' The database's server: a port on this machine that notes the application's connection.
+        Dim oServer As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oServer.Start()
+        Dim sServer As String = "127.0.0.1," & CType(oServer.LocalEndpoint, Net.IPEndPoint).Port
+        oDatabase.ConnectionString = New ConnectionString.SQLConnectionString(sServer, "Shop", ConnectionString.ConnectionType.Supplied, "shopuser", "shoppass")
 
         Dim sSolutions() As String
         Using oMain As CGPro.frmMain = MainWindow(oServers, oOptions)
@@ -137,7 +144,7 @@ Public Class SolutionBuilderTests
         Assert.Equal(oDatabase.TypeScript, SavedFile("Types\ShopTypes.vb"))
         Assert.Equal(oDatabase.StoredProcedureScript, SavedFile("Scripts\ShopScript.sql"))
         Assert.Equal(oServers(0).MainFormScript, SavedFile("UI\mdiShop.vb"))
-        Assert.Contains("<string>Data Source=localhost;Initial Catalog=Shop;User ID=shopuser;Password=shoppass;</string>", SavedFile("UI\bin\Settings.xml"))
+        Assert.Contains("<string>Data Source=" & sServer & ";Initial Catalog=Shop;User ID=shopuser;Password=shoppass;</string>", SavedFile("UI\bin\Settings.xml"))
         Assert.Equal(File.ReadAllText(Application.StartupPath & "/ExcelTemplate.xml"), SavedFile("UI\bin\ExcelTemplate.xml"))
 
         Dim oProjects As Dictionary(Of String, String()) = SolutionProjects()
@@ -146,6 +153,30 @@ Public Class SolutionBuilderTests
         Assert.Equal(sAccessFiles.ToArray, ProjectItems("DAO\ShopDataAccessObjects.vbproj", "//File/@RelPath"))
         Assert.Equal(New String() {oProjects("ShopTypes")(1), oProjects("ShopFaciaObjects")(1), oProjects("ShopDataObjects")(1)}, ProjectItems("UI\ShopUserInterface.vbproj", "//Reference/@Project"))
         Assert.Equal(New String() {oProjects("ShopTypes")(1), oProjects("ShopDataAccessObjects")(1), oProjects("ShopDataObjects")(1)}, ProjectItems("FO\ShopFaciaObjects.vbproj", "//Reference/@Project"))
+
+        ' Compiled into UI\bin beside its Settings.xml and started there, the application opens the
+        ' Orders form, whose Load fills the Customer combo through the facade and data access from the
+        ' database's server as saved.
+        Dim sBin As String = Path.Combine(msFolder, "UI", "bin")
+        Dim oSources As New List(Of String) From {oServers(0).MainFormScript, oServers(0).AboutScript, oServers(0).SupportingScript}
+        oSources.AddRange(GeneratorRun.Objects(oDatabase).SelectMany(Function(o) {o.UserInterfaceObject.Script, o.FindUserInterfaceObject.Script}))
+        Dim sUI As String = FrontEndRun.Compile(sBin, "ShopUserInterface", oSources, FrontEndRun.WindowsImports, FrontEndRun.CompileLayers(sBin, oDatabase))
+        Dim sOpener As String = "Module OpenOrders" & vbCrLf & "Sub Main()" & vbCrLf & "Try" & vbCrLf & "Call New ShopUserInterface.frmOrdersUi().Show()" & vbCrLf &
+            "Catch ex As System.Exception" & vbCrLf & "System.Console.WriteLine(ex.GetBaseException.Message)" & vbCrLf & "End Try" & vbCrLf & "End Sub" & vbCrLf & "End Module"
+        Dim oReferences As IEnumerable(Of MetadataReference) = {GetType(Object), GetType(Form), GetType(Microsoft.VisualBasic.Constants), GetType(System.ComponentModel.Component)}.Select(Function(t) MetadataReference.CreateFromFile(t.Assembly.Location)).Concat({MetadataReference.CreateFromFile(sUI)})
+        Assert.True(VisualBasicCompilation.Create("OpenOrders", {VisualBasicSyntaxTree.ParseText(sOpener)}, oReferences, New VisualBasicCompilationOptions(OutputKind.ConsoleApplication)).Emit(Path.Combine(sBin, "OpenOrders.exe")).Success)
+        Dim oStart As New ProcessStartInfo("mono", "OpenOrders.exe") With {.WorkingDirectory = sBin, .UseShellExecute = False, .RedirectStandardOutput = True}
+        Using oProcess As Process = Process.Start(oStart)
+            Dim bConnected As Boolean
+            For i As Integer = 1 To 300
+                bConnected = oServer.Pending
+                If bConnected OrElse oProcess.HasExited Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            oServer.Stop()
+            Assert.True(bConnected, oProcess.StandardOutput.ReadToEnd)
+            oProcess.WaitForExit()
+        End Using
     End Sub
 
     <Fact>

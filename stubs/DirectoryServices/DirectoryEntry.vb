@@ -88,7 +88,8 @@ Namespace Global.System.DirectoryServices
         Public Sub CommitChanges()
             Dim oDocument As XmlDocument = Load()
             For Each sName As String In mDeleted
-                For Each oEntry As XmlElement In New ArrayList(oDocument.DocumentElement.ChildNodes)
+                For i As Integer = oDocument.DocumentElement.ChildNodes.Count - 1 To 0 Step -1
+                    Dim oEntry As XmlElement = CType(oDocument.DocumentElement.ChildNodes(i), XmlElement)
                     Dim sPath As String = oEntry.GetAttribute("Path").ToLower & "/"
                     If sPath.StartsWith((mPath & "/" & sName & "/").ToLower) Then oDocument.DocumentElement.RemoveChild(oEntry)
                 Next
@@ -110,6 +111,7 @@ Namespace Global.System.DirectoryServices
                     oThis.AppendChild(oProperty)
                 Next
             Next
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(StoreFile))
             oDocument.Save(StoreFile)
         End Sub
 

@@ -15,21 +15,21 @@ Public Class SolutionBuilderTests
     Implements IDisposable
 
     Private ReadOnly msFolder As String = Path.Combine(Path.GetTempPath(), "SolutionBuilderTests" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly msMetabase As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "IISMetabase.xml")
-    Private ReadOnly msSavedMetabase As String = msFolder & ".metabase"
+    ' The user's data folder, where the IIS stand-in keeps its store: missing until the first save.
+    Private ReadOnly msDataHome As String = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
+    Private ReadOnly msMetabase As String = Path.Combine(msFolder, "data", "IISMetabase.xml")
     Private WithEvents moDialogTimer As New Timer With {.Interval = 200}
     Private ReadOnly moMessages As New List(Of String)
 
     Public Sub New()
         Directory.CreateDirectory(msFolder)
-        If File.Exists(msMetabase) Then File.Move(msMetabase, msSavedMetabase)
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.GetDirectoryName(msMetabase))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         moDialogTimer.Dispose()
         Directory.Delete(msFolder, True)
-        If File.Exists(msMetabase) Then File.Delete(msMetabase)
-        If File.Exists(msSavedMetabase) Then File.Move(msSavedMetabase, msMetabase)
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", msDataHome)
     End Sub
 
     Private Shared Function NewOptions(ByVal bUseTypes As Boolean, ByVal bUseRemoting As Boolean) As GeneratorOptions.GeneratorOptions
@@ -94,16 +94,20 @@ Public Class SolutionBuilderTests
         Return oItems.ToArray
     End Function
 
-    ' Presses Create on each IIS dialog that the save opens (it lists the stand-in's web site) and
-    ' closes each message box, keeping its text.
+    ' Presses Create on each IIS dialog that the save opens (it lists the stand-in's web site), and Yes
+    ' on each message box that asks, closing the others, keeping their text; the newest window first.
     Private Sub moDialogTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles moDialogTimer.Tick
-        For Each oForm As Form In Application.OpenForms
+        For Each oForm As Form In Application.OpenForms.Cast(Of Form).Reverse()
             If TypeOf oForm Is SolutionBuilder.IISSettings AndAlso oForm.Visible Then
-                CType(oForm.Controls.Find("btnCreate", True)(0), Button).PerformClick()
+                ' Create, or Cancel when Create failed; posted, so that the timer goes on ticking under
+                ' a message box that Create opens.
+                oForm.Tag = If(oForm.Tag Is Nothing, "btnCreate", "btnCancel")
+                oForm.BeginInvoke(New MethodInvoker(AddressOf CType(oForm.Controls.Find(CStr(oForm.Tag), True)(0), Button).PerformClick))
                 Exit For
             ElseIf oForm.GetType.Name = "MessageBoxForm" Then
                 moMessages.Add(CStr(oForm.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(oForm)))
-                oForm.Close()
+                Dim oYes As Button = oForm.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")
+                If oYes Is Nothing Then oForm.Close() Else oYes.PerformClick()
                 Exit For
             End If
         Next
@@ -215,16 +219,21 @@ Public Class SolutionBuilderTests
         If eType = GeneratedAppType.Web Then WebAppTests.WebPages(oServers, oOptions) Else WebServiceTests.WebServices(oServers, oOptions)
         moDialogTimer.Start()
 
-        Using oMain As CGPro.frmMain = MainWindow(oServers, oOptions)
-            GeneratorRun.CallPrivate(oMain, "SaveTree")
-        End Using
+        ' Saved twice: the second save overwrites the virtual directory.
+        For i As Integer = 1 To 2
+            Using oMain As CGPro.frmMain = MainWindow(oServers, oOptions)
+                GeneratorRun.CallPrivate(oMain, "SaveTree")
+            End Using
+        Next
 
+        Assert.Equal(New String() {"A virtual directory with the same name already exists, do you wish to overwrite it?"}, moMessages.ToArray)
         Dim sProject As String = If(eType = GeneratedAppType.Web, "ShopUserInterface", "ShopServices")
         Dim oProjects As Dictionary(Of String, String()) = SolutionProjects()
         Assert.Equal("http://LocalHost/Shop/" & sProject & ".vbproj", oProjects(sProject)(0))
         Dim oMetabase As New XmlDocument
         oMetabase.Load(msMetabase)
         Assert.Equal(msFolder & "\UI", oMetabase.SelectSingleNode("//Entry[@Path='W3SVC/1/Root/Shop']/Property[@Name='Path']").InnerText)
+        Assert.Equal(1, oMetabase.SelectNodes("//Entry[@Path='W3SVC/1/Root/Shop']").Count)
         Assert.Equal(oServers(0).SupportingScript, SavedFile("UI\Web.Config"))
         Dim sFiles() As String = ProjectItems("UI\" & sProject & ".vbproj", "//File/@RelPath")
         For Each oObject As BaseTable In GeneratorRun.Objects(oServers(0).DatabaseCollection(0))

@@ -51,12 +51,9 @@ Public Class FaciaObjectGeneratorTests
         Compile("ShopFaciaObjects", oObjects.Where(Function(o) o.FaciaObject IsNot Nothing).Select(Function(o) o.FaciaObject.Script), oTypes, oData, oAccess)
     End Sub
 
-    ' The imports of every project that StudioProjectTemplate.xml gives the solution builder.
-    Private Shared ReadOnly ProjectImports As GlobalImport() = GlobalImport.Parse("Microsoft.VisualBasic", "System", "System.Collections", "System.Data", "System.Diagnostics").ToArray()
-
     Private Shared Function Compile(ByVal sName As String, ByVal oSources As IEnumerable(Of String), ByVal ParamArray oReferences() As MetadataReference) As MetadataReference
         Dim oFramework As IEnumerable(Of MetadataReference) = {GetType(Object), GetType(Uri), GetType(System.Data.DataSet), GetType(System.Xml.XmlDocument), GetType(Microsoft.VisualBasic.Constants)}.Select(Function(t) CType(MetadataReference.CreateFromFile(t.Assembly.Location), MetadataReference))
-        Dim oCompilation As VisualBasicCompilation = VisualBasicCompilation.Create(sName, oSources.Select(Function(s) VisualBasicSyntaxTree.ParseText(s)), oFramework.Concat(oReferences), New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary, rootNamespace:=sName, globalImports:=ProjectImports))
+        Dim oCompilation As VisualBasicCompilation = VisualBasicCompilation.Create(sName, oSources.Select(Function(s) VisualBasicSyntaxTree.ParseText(s)), oFramework.Concat(oReferences), New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary, rootNamespace:=sName, globalImports:=GlobalImport.Parse(FrontEndRun.ProjectImports)))
         Dim oImage As New IO.MemoryStream
         Dim oResult As Emit.EmitResult = oCompilation.Emit(oImage)
         Assert.True(oResult.Success, sName & ":" & vbCrLf & String.Join(vbCrLf, oResult.Diagnostics.Where(Function(d) d.Severity = DiagnosticSeverity.Error)))

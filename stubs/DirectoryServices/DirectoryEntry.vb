@@ -1,4 +1,4 @@
-' Stand-in for System.DirectoryServices as IISSettings and IISManager (015_SolutionBuilder) call it
+' Stand-in for System.DirectoryServices as IISSettings and IISManager (SolutionBuilder) call it
 ' on the IIS metabase (IIS://host/W3SVC, IIS://host/W3SVC/n/Root, IIS://host/Schema/AppIsolated).
 ' There is no IIS here and Mono's DirectoryServices is LDAP only. This plain stand-in serves this
 ' machine only, keeps one web site (1, "Default Web Site") and the virtual directories created

@@ -1,4 +1,4 @@
-' Stand-in for System.Windows.Forms.Help, compiled into 003 CGPro beside frmMain: Mono's
+' Stand-in for System.Windows.Forms.Help, compiled into CGPro beside frmMain: Mono's
 ' Help.ShowHelpIndex is an empty stub, so Help > Index opened nothing. ShowHelp hands on to
 ' Mono's own Help, which starts the viewer named in MONO_HELP_VIEWER on the file; ShowHelpIndex
 ' opens the same file there, as the viewer shows its index beside the pages.

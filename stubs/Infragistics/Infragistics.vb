@@ -1,7 +1,7 @@
-' Stand-in for the Infragistics Windows Forms controls that 003 CGPro's main window uses (UltraTree,
+' Stand-in for the Infragistics Windows Forms controls that CGPro's main window uses (UltraTree,
 ' UltraProgressBar and the dock manager's panes), which are a commercial library that can't be had.
 ' Built on the Windows Forms controls: the tree is a TreeView whose nodes carry a key, a tag, a
-' check state and a node style; only the members frmMain calls. Compiled into 003 CGPro.
+' check state and a node style; only the members frmMain calls. Compiled into CGPro.
 Imports System.Windows.Forms
 
 Namespace Global.Infragistics.Win.UltraWinTree

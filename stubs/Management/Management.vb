@@ -1,5 +1,5 @@
 ' Stand-in for the WMI queries of System.Management (ManagementObjectSearcher.Get throws
-' NotImplementedException under Mono). Compiled into the part that calls it (003 CGPro, for
+' NotImplementedException under Mono). Compiled into the part that calls it (CGPro, for
 ' CGSecurity.Activation), where it takes the place of the framework's types without changing
 ' the calls. It answers the device classes that the program asks for from this machine:
 ' Win32_Processor.ProcessorId from /proc/cpuinfo (CPUID leaf 1: feature flags then signature,

@@ -1,5 +1,5 @@
 ' Stand-in for System.Data.OleDb with the SQLOLEDB provider, which do not run here (Mono's OleDb
-' throws NotImplementedException, and there is no SQL Server). Only the members that 013_ZalraNex
+' throws NotImplementedException, and there is no SQL Server). Only the members that ZalraNex
 ' calls. It hands every call on to PostgreSQL through Npgsql; the SQL Server catalog that the
 ' loaders query (sysobjects, syscolumns, ..., sp_helptext and the schema rowsets) comes from
 ' sqlserver-catalog.sql beside this file, loaded into the database's "sys" schema.

@@ -1,4 +1,4 @@
-' Stand-in for the two web services that CGPro calls (003 ProductErrors/WebServices.vb): the
+' Stand-in for the two web services that CGPro calls (CGPro's ProductErrors/WebServices.vb): the
 ' activation licence server and the product-errors service. A small SOAP 1.1 server on 127.0.0.1.
 ' The clients keep their own URLs; the http_proxy setting points them at this server.
 ' The licence server here always refuses: it answers every activation with a SOAP fault.

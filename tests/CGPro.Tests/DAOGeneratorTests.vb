@@ -5,8 +5,8 @@ Imports Xunit
 
 ''' <summary>
 ''' Runs the generators on SampleData.Servers() the way their add-ins do after the key check:
-''' stored procedures (012), field types (010), then data access (006), data objects (007) and
-''' facades (009). Each add-in's own private steps are called; the key check itself is never passed.
+''' stored procedures, field types, then data access, data objects and
+''' facades. Each add-in's own private steps are called; the key check itself is never passed.
 ''' </summary>
 Friend Module GeneratorRun
 
@@ -44,7 +44,7 @@ Friend Module GeneratorRun
         Next
     End Function
 
-    ''' <summary>The sample with its stored procedures (012) and, UseTypes on, its types (010).</summary>
+    ''' <summary>The sample with its stored procedures and, UseTypes on, its types.</summary>
     Friend Function Prepared(ByVal oOptions As GeneratorOptions.GeneratorOptions, Optional ByVal oServers As ServerCollection = Nothing) As ServerCollection
         If oServers Is Nothing Then oServers = SampleData.Servers()
         Dim oProcs As New ProcGenerator.ProcedureGenerator(New ServersDLL.HighLighter(SampleData.TokenFile), oOptions, New GenerationObject(oOptions))

@@ -3,7 +3,7 @@ Imports ServersDLL.DataLayer
 
 ''' <summary>
 ''' The shared sample model for tests: one server with the database Shop, built the way the SQL
-''' Server loaders of 013 build it (SQL Server type names, lengths, loader flags and bounds).
+''' Server loaders of ZalraNex build it (SQL Server type names, lengths, loader flags and bounds).
 ''' </summary>
 Public Module SampleData
 

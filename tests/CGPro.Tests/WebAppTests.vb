@@ -4,7 +4,7 @@ Imports Xunit
 
 Public Class WebAppTests
 
-    ''' <summary>016 CreateWebAppGenerator after its Support check.</summary>
+    ''' <summary>WebAppGenerator's CreateWebAppGenerator after its Support check.</summary>
     Friend Shared Sub WebPages(ByVal oServers As ServerCollection, ByVal oOptions As GeneratorOptions.GeneratorOptions)
         Dim oAddin As New WebAppGenerator.Addin
         oAddin.Initialize(oServers, oOptions, "")
@@ -58,7 +58,7 @@ Public Class WebAppTests
         Assert.Null(oServers(0).MainFormScript)
     End Sub
 
-    ''' <summary>The pages' code-behind compiles as the web project against System.Web and part 2's layers.</summary>
+    ''' <summary>The pages' code-behind compiles as the web project against System.Web and the data layers.</summary>
     <Theory>
     <InlineData(True)>
     <InlineData(False)>

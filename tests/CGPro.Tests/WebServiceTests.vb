@@ -4,7 +4,7 @@ Imports Xunit
 
 Public Class WebServiceTests
 
-    ''' <summary>017 Execute after its Support check.</summary>
+    ''' <summary>WebServiceGenerator's Execute after its Support check.</summary>
     Friend Shared Sub WebServices(ByVal oServers As ServerCollection, ByVal oOptions As GeneratorOptions.GeneratorOptions)
         Dim oAddin As New WebServiceGenerator.Addin
         Dim oGen As New AddinsDLL.GenerationObject(oOptions)

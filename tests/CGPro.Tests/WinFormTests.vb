@@ -6,8 +6,8 @@ Imports ServersDLL.DataLayer
 Imports Xunit
 
 ''' <summary>
-''' Runs the front-end generators (016 web pages, 017 web services, 018 Windows forms) the way their
-''' add-ins do after the key check, over the sample with the layers of parts 1 and 2, and compiles
+''' Runs the front-end generators (web pages, web services, Windows forms) the way their
+''' add-ins do after the key check, over the sample with its procedures, types and data layers, and compiles
 ''' what they generate with the VB compiler as the projects the solution builder makes of it.
 ''' </summary>
 Friend Module FrontEndRun
@@ -36,7 +36,7 @@ Friend Module FrontEndRun
         Return oServers
     End Function
 
-    ''' <summary>018 Generate after its Support check.</summary>
+    ''' <summary>WinFormGenerator's Generate after its Support check.</summary>
     Friend Sub WindowsForms(ByVal oServers As ServerCollection, ByVal oOptions As GeneratorOptions.GeneratorOptions)
         Dim oAddin As New WinFormGenerator.Addin
         Dim oGen As New AddinsDLL.GenerationObject(oOptions)
@@ -135,7 +135,7 @@ Public Class WinFormTests
 
     ''' <summary>
     ''' The forms, main window, About window and supporting classes compile as the Windows project
-    ''' against the layers of part 2, with types and derived parameters (the defaults) and without;
+    ''' against the data layers, with types and derived parameters (the defaults) and without;
     ''' with the defaults the Customer data form opens with a control per column.
     ''' </summary>
     <Theory>

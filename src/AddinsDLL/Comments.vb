@@ -5,23 +5,23 @@ Imports System.Windows.Forms.Application
 ''' descriptions and padding lines to a fixed width.
 ''' </summary>
 Public Class Comments
-	Private mo As GeneratorOptions.GeneratorOptions
+	Private moOptions As GeneratorOptions.GeneratorOptions
 	Public Sub New(ByVal pGenerationOptions As GeneratorOptions.GeneratorOptions)
-		mo = pGenerationOptions
+		moOptions = pGenerationOptions
 	End Sub
 
 	Public Function GetComment(ByVal CommentType As String, ByVal pFunctioName As String, ByVal pAuthor As String, ByVal pDescription As String, ByVal pIndentTabs As Integer, ByVal pLanguage As String) As String
 		' The template file is read from the application startup folder on every call.
-		Dim lo As New Template(pLanguage, StartupPath & "\Comments.xml", mo)
+		Dim loTemplate As New Template(pLanguage, StartupPath & "\Comments.xml", moOptions)
 		Dim lcComment As String
-		lcComment = lo.GetItem(CommentType)
+		lcComment = loTemplate.GetItem(CommentType)
 		lcComment = lcComment.Replace("@@CREATIONDATE", Now.ToLongDateString)
 		lcComment = lcComment.Replace("@@FUNCTIONNAME", pFunctioName)
 		' The author always comes from the generation options' user name.
-		lcComment = lcComment.Replace("@@AUTHOR", mo.CodeGenerationOptions.GenerationUserName)
+		lcComment = lcComment.Replace("@@AUTHOR", moOptions.CodeGenerationOptions.GenerationUserName)
 		' Because @@DESCRIPTION is replaced before @@INDENT, any @@INDENT text inside the
 		' description is expanded too.
-		lcComment = lcComment.Replace("@@DESCRIPTION", ApplyLineLimit(pDescription, pIndentTabs, pLanguage, lo))
+		lcComment = lcComment.Replace("@@DESCRIPTION", ApplyLineLimit(pDescription, pIndentTabs, pLanguage, loTemplate))
 		lcComment = lcComment.Replace("@@INDENT", GetIndent(pIndentTabs))
 		Return AlignRight(lcComment, pIndentTabs, pLanguage)
 	End Function

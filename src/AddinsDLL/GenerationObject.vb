@@ -675,8 +675,7 @@ Public Class GenerationObject
 
     End Function
     Public Function GetLanguageItem(ByVal Item As String) As String
-        Dim sRetVal As String = mTemplate.GetItem(Item)
-        Return sRetVal
+        Return mTemplate.GetItem(Item)
     End Function
     Public Function IsBinaryArray(ByVal sType As String) As Boolean
         Select Case sType
@@ -1524,11 +1523,11 @@ Public Class GenerationObject
     ''' Only the first primary key column is returned, so a composite key yields just its first
     ''' field. A table with no key returns Nothing.
     ''' </summary>
-    Public Function GetKeyField(ByVal pGenObject As Table) As Field
+    Public Function GetKeyField(ByVal pTable As Table) As Field
 
         Dim oField As Field
 
-        For Each oField In pGenObject.Fields
+        For Each oField In pTable.Fields
             If oField.IsPrimaryKey = True Then
                 Return oField
             End If

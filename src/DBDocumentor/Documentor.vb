@@ -10,8 +10,8 @@ Public Class Documentor
     ''' SaveDescriptions works on this collection, while LoadDescriptions uses the collection passed
     ''' to it.
     ''' </summary>
-    Public Sub New(ByVal Objects As ServerCollection)
-        moServers = Objects
+    Public Sub New(ByVal Servers As ServerCollection)
+        moServers = Servers
     End Sub
 
     Public Sub LoadDescriptions(ByVal Servers As ServerCollection, ByVal DocumentationPath As String)
@@ -47,7 +47,7 @@ Public Class Documentor
     ''' Restores descriptions from one comments file onto the given database. A missing or
     ''' unloadable file leaves every description as it was.
     ''' </summary>
-    Private Sub LoadDatabaseDescriptions(ByVal FilePath As String, ByRef Database As Database, ByVal Servers As ServersDLL.DataLayer.Server)
+    Private Sub LoadDatabaseDescriptions(ByVal FilePath As String, ByRef Database As Database, ByVal Server As ServersDLL.DataLayer.Server)
 
         Dim oXMLDoc As New XmlDocument
         ' With no resolver, Load does not fetch external DTDs or entities that the file may refer

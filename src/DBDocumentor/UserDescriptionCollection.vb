@@ -29,7 +29,7 @@ Public Class UserDescriptionCollection
 
         For i As Integer = 0 To List.Count - 1
             With CType(List(i), UserDescription)
-                If CType(.ObjectName, String) = CType(oItem.ObjectName, String) AndAlso _
+                If .ObjectName = oItem.ObjectName AndAlso _
                     .ObjectType = oItem.ObjectType Then
                     List.RemoveAt(i)
                     List.Insert(i, oItem)

@@ -89,7 +89,6 @@ namespace Security
 
         public string GetSafeXMLFile(string FileName)
         {
-            SecurityClass security = this;
             int endPos;
             int startPos;
             System.IO.StreamReader reader = new System.IO.StreamReader(FileName);
@@ -100,7 +99,7 @@ namespace Security
             {
                 endPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "</connectiondatabase>");
                 startPos = checked(startPos + (Microsoft.VisualBasic.Strings.Len("<connectiondatabase>") - 1));
-                content = checked(content.Substring(0, startPos) + security.Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
+                content = checked(content.Substring(0, startPos) + Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
                 startPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "<connectiondatabase>");
             }
             startPos = Microsoft.VisualBasic.Strings.InStr(1, content, "<connectionserver>");
@@ -108,7 +107,7 @@ namespace Security
             {
                 endPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "</connectionserver>");
                 startPos = checked(startPos + (Microsoft.VisualBasic.Strings.Len("<connectionserver>") - 1));
-                content = checked(content.Substring(0, startPos) + security.Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
+                content = checked(content.Substring(0, startPos) + Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
                 startPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "<connectionserver>");
             }
             startPos = Microsoft.VisualBasic.Strings.InStr(1, content, "<connectionport>");
@@ -116,7 +115,7 @@ namespace Security
             {
                 endPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "</connectionport>");
                 startPos = checked(startPos + (Microsoft.VisualBasic.Strings.Len("<connectionport>") - 1));
-                content = checked(content.Substring(0, startPos) + security.Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
+                content = checked(content.Substring(0, startPos) + Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
                 startPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "<connectionport>");
             }
             startPos = Microsoft.VisualBasic.Strings.InStr(1, content, "<connectionusername>");
@@ -124,7 +123,7 @@ namespace Security
             {
                 endPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "</connectionusername>");
                 startPos = checked(startPos + (Microsoft.VisualBasic.Strings.Len("<connectionusername>") - 1));
-                content = checked(content.Substring(0, startPos) + security.Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
+                content = checked(content.Substring(0, startPos) + Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
                 startPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "<connectionusername>");
             }
             startPos = Microsoft.VisualBasic.Strings.InStr(1, content, "<connectionpassword>");
@@ -132,7 +131,7 @@ namespace Security
             {
                 endPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "</connectionpassword>");
                 startPos = checked(startPos + (Microsoft.VisualBasic.Strings.Len("<connectionpassword>") - 1));
-                content = checked(content.Substring(0, startPos) + security.Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
+                content = checked(content.Substring(0, startPos) + Decrypt(content.Substring(startPos, endPos - startPos - 1)) + content.Substring(endPos - 1));
                 startPos = Microsoft.VisualBasic.Strings.InStr(startPos, content, "<connectionpassword>");
             }
             return content;

@@ -597,7 +597,7 @@ Public Class Field
 
             Case "char", "nchar", "ntext", "nvarchar", "varchar", "text"
                 If pDefaultNullValue Is Nothing Then
-                    pDefaultNullValue = New String("")
+                    pDefaultNullValue = ""
                 End If
                 ' Wraps the text in double quotes unless it already has them. So abc becomes
                 ' "abc", and an already quoted value is left alone, which lets Clone pass it

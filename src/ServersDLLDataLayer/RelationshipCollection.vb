@@ -28,14 +28,12 @@ Public Class RelationshipCollection
 
   Public Sub LoadXML(ByVal oNode As XmlNode)
 
-    Dim jType As JoinType
-
     ' Every loaded relationship gets a new ID. A missing child element throws when its text is
     ' read.
     For Each it As XmlNode In oNode.SelectNodes("relationships/relationship")
 
       ' The join type is matched to the enum name ignoring case; a name with no match throws.
-      Dim R As Relationship = New Relationship(CType([Enum].Parse(jType.GetType(), it.SelectSingleNode("jointype").InnerText, True),
+      Dim R As Relationship = New Relationship(CType([Enum].Parse(GetType(JoinType), it.SelectSingleNode("jointype").InnerText, True),
                                                          JoinType),
                                                          it.SelectSingleNode("leftfield").InnerText,
                                                          it.SelectSingleNode("lefttable").InnerText,

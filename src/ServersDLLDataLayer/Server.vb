@@ -365,9 +365,9 @@ Public Class ServerCollection
     ''' FileMode.Create truncates an existing file. ASCII encoding writes each non-ASCII
     ''' character as '?'.
     ''' </summary>
-    Private Sub save(ByVal sFileName As String, ByVal x As String)
+    Private Sub save(ByVal sFileName As String, ByVal sXML As String)
         Dim oFs As New FileStream(sFileName, FileMode.Create)
-        oFs.Write(System.Text.Encoding.ASCII.GetBytes(x), 0, System.Text.Encoding.ASCII.GetByteCount(x))
+        oFs.Write(System.Text.Encoding.ASCII.GetBytes(sXML), 0, System.Text.Encoding.ASCII.GetByteCount(sXML))
         oFs.Close()
     End Sub
 

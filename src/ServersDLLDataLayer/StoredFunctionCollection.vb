@@ -135,16 +135,16 @@ Public Class StoredFunctionCollection
     ''' </summary>
     Public Function Clone() As StoredFunctionCollection
         Dim oStoredFunction As StoredFunction
-        Dim oStoredProcedureCollection As StoredFunctionCollection
+        Dim oStoredFunctionCollection As StoredFunctionCollection
 
-        oStoredProcedureCollection = New StoredFunctionCollection()
+        oStoredFunctionCollection = New StoredFunctionCollection()
         Dim i As IEnumerator
         i = List.GetEnumerator()
         While i.MoveNext()
             oStoredFunction = CType(i.Current, StoredFunction)
-            oStoredProcedureCollection.Add(oStoredFunction.Clone())
+            oStoredFunctionCollection.Add(oStoredFunction.Clone())
         End While
-        Return oStoredProcedureCollection
+        Return oStoredFunctionCollection
     End Function
 #End Region
 

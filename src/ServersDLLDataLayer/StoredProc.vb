@@ -390,7 +390,6 @@ Public Class StoredProc
            Dim oHighLighter As New HighLighter(TokenFile)
            Dim oXMLNode As System.Xml.XmlNode
            Dim oStoredProc As StoredProc
-           Dim strScript As String
            ' The path is relative to oNode, so the caller passes the parent of the <procedures>
            ' element.
            For Each oXMLNode In oNode.SelectNodes("procedures/storedProcedure")
@@ -398,7 +397,6 @@ Public Class StoredProc
                ' are read without a check, so each <storedProcedure> entry must contain them.
                If Not oXMLNode.SelectSingleNode("name") Is Nothing Then
                    If Not oXMLNode.SelectSingleNode("script") Is Nothing Then
-                       strScript = oXMLNode.SelectSingleNode("script").InnerText
                        ' The procedure gets a new GUID, an empty parameter collection and the
                        ' UnKnown type. The saved <id> is not read.
                        oStoredProc = New StoredProc(oHighLighter, oXMLNode.SelectSingleNode("name").InnerText, oXMLNode.SelectSingleNode("script").InnerText, New ParametersCollection)

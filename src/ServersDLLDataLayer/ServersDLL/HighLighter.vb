@@ -110,7 +110,7 @@ Public Class HighLighter
     Private Function ContainsSpecialToken(ByVal strScript As String, ByVal Slice As String, ByRef lngStartPos As Long, ByRef lngEndPos As Long, _
                 ByRef strColour As String) As Boolean
         Dim dr As DataRow
-        Dim alStartPosDuplic As New ArrayList
+        Dim alStartCombinations As New ArrayList
 
         ' ******************************
         ' This function will only check
@@ -124,13 +124,13 @@ Public Class HighLighter
                 ' Only combinations beginning with the current character are candidates, kept in
                 ' table 1 row order.
                 If CStr(dr("Startcombination")).StartsWith(Slice) Then
-                    alStartPosDuplic.Add(dr("Startcombination"))
+                    alStartCombinations.Add(dr("Startcombination"))
                 End If
             Next
 
             ' now for each start combination that matched, check if it is in the
             ' supplied string and also get the end combination
-            For Each TestSlice As String In alStartPosDuplic
+            For Each TestSlice As String In alStartCombinations
                 ' The candidate is compared against the text at lngStartPos, not at the current
                 ' character.
                 If Mid(strScript, lngStartPos, Len(TestSlice)) = TestSlice Then

@@ -69,8 +69,8 @@ Public Class Addin
                 Case 0
                     ProcessStrongTypes()
             End Select
-        Catch my As Exception
-            RaiseEvent ReportError(my)
+        Catch ex As Exception
+            RaiseEvent ReportError(ex)
         End Try
     End Sub
 
@@ -85,7 +85,7 @@ Public Class Addin
 
         ' GenerationObject is built from the options, so Initialize must have run first.
         Dim mObject As New GenerationObject(mOptions)
-        Dim NetTypes As Server
+        Dim NetServer As Server
         Dim ProcessedInComs As Boolean = False
 
         Try
@@ -110,56 +110,56 @@ Public Class Addin
                 CountItems()
 
                 ' for every type in the server
-                For Each NetTypes In mServers
-                    For Each dbName As Database In NetTypes.DatabaseCollection
+                For Each NetServer In mServers
+                    For Each db As Database In NetServer.DatabaseCollection
 
-                        Dim wtc As New StringBuilder
+                        Dim sbTypeScript As New StringBuilder
 
                         ' header
-                        wtc.Append(mTemplate.GetItem("ExtraImports"))
+                        sbTypeScript.Append(mTemplate.GetItem("ExtraImports"))
                         ' COM interop code goes only into the first database's script across all
                         ' servers, so the generated code holds it once.
                         If ProcessedInComs = False Then
-                            wtc.Append(mTemplate.GetItem("ComInterop"))
+                            sbTypeScript.Append(mTemplate.GetItem("ComInterop"))
                         End If
                         ProcessedInComs = True
 
                         ' Only the header is in the builder at this point, so @@VERSION inside the
                         ' type scripts appended later is left untouched.
-                        wtc.Replace("@@VERSION", mOptions.ApplicationVersion.ToString)
+                        sbTypeScript.Replace("@@VERSION", mOptions.ApplicationVersion.ToString)
 
                         ' namespaces
                         If mOptions.Namespaces.UseNamesSpaces = True AndAlso (mOptions.Namespaces.TypesNameSpace IsNot Nothing) AndAlso mOptions.Namespaces.TypesNameSpace.Trim > "" Then
-                            wtc.Append(mObject.StartNameSpace.Replace("@@NAMESPACE", mOptions.Namespaces.TypesNameSpace & vbCrLf))
+                            sbTypeScript.Append(mObject.StartNameSpace.Replace("@@NAMESPACE", mOptions.Namespaces.TypesNameSpace & vbCrLf))
                         End If
 
-                        NumberOfObjects = dbName.Types.Count
+                        NumberOfObjects = db.Types.Count
 
                         ' process every type object in the current server
-                        For Each TypeObject As TypeObject In dbName.Types
+                        For Each TypeObject As TypeObject In db.Types
                             ' ProcessType also stores each type's script on the TypeObject itself.
-                            wtc.Append(ProcessType(TypeObject, mObject) & vbCrLf)
+                            sbTypeScript.Append(ProcessType(TypeObject, mObject) & vbCrLf)
                             moveProcessTypesBar()
                         Next
 
                         ' namespaces
                         If mOptions.Namespaces.UseNamesSpaces = True AndAlso (mOptions.Namespaces.TypesNameSpace IsNot Nothing) AndAlso mOptions.Namespaces.TypesNameSpace.Trim > "" Then
-                            wtc.Append(vbCrLf & mObject.EndNameSpace)
+                            sbTypeScript.Append(vbCrLf & mObject.EndNameSpace)
                         End If
 
                         ' One script per database: imports, optional interop, the namespace
                         ' wrapper, and every type class in collection order.
-                        dbName.TypeScript = wtc.ToString
+                        db.TypeScript = sbTypeScript.ToString
 
                     Next
                 Next
 
             End If
 
-        Catch my As Exception
+        Catch ex As Exception
             ' Errors are reported, not thrown. Finished is raised in every case, including expiry,
             ' UseTypes being off, and failure.
-            RaiseEvent ReportError(my)
+            RaiseEvent ReportError(ex)
         Finally
             RaiseEvent Finished(mServers)
         End Try
@@ -816,8 +816,7 @@ Public Class Addin
                     For Each mField As Field In Table.Fields
                         Dim NewField As New Field(mField.Name & "Original", mField.Type, mField.Length, mField.Precision, mField.Scale, mField.DefaultValue, mField.IsNullable, mField.IsPrimaryKey, mField.IsIdentity, mField.IsKey, mField.Description, mField.UserType, mField.SQLName)
                         NewField.Table = pObject.ObjectName
-                        Dim TypeObject As TypeObject = db.Types.FindType(mField.Name, Table.Name)
-                        TypeObject.Fields.Add(NewField)
+                        db.Types.FindType(mField.Name, Table.Name).Fields.Add(NewField)
 
                     Next
                 End If
@@ -1160,10 +1159,8 @@ Public Class Addin
     Private Sub ProcessRelatedField(ByVal pField As Field, ByVal pDatabase As Database, ByVal pRightField As Field)
 
         ' find the type that was used in the right field
-        Dim tempType As TypeObject = pDatabase.Types.FindType(pRightField.Name, pRightField.Table)
-
         ' add the left field (we presume that any other fields will already be in the type object)
-        tempType.Fields.Add(pField)
+        pDatabase.Types.FindType(pRightField.Name, pRightField.Table).Fields.Add(pField)
 
     End Sub
 

@@ -80,8 +80,8 @@ Public Class Addin
             RaiseEvent ReportMessage("Generating stored procedures")
             'Start generation
             CountItems()
-            For Each dn As ServersDLL.DataLayer.Server In oServers
-                For Each db As ServersDLL.DataLayer.Database In dn.DatabaseCollection
+            For Each oServer As ServersDLL.DataLayer.Server In oServers
+                For Each db As ServersDLL.DataLayer.Database In oServer.DatabaseCollection
                     For Each tbl As ServersDLL.DataLayer.Table In db.Tables
                         ' Existing procedures are cleared so a rerun replaces them instead of
                         ' adding to them; a missing collection is created so the generator has
@@ -108,7 +108,7 @@ Public Class Addin
                     Next
                 Next
                 ' Runs once per server, after every database on it has been cleared.
-                oGenerator.Generate(dn, ProcType.SQLALL)
+                oGenerator.Generate(oServer, ProcType.SQLALL)
             Next
 
 
@@ -128,8 +128,8 @@ Public Class Addin
         ' Resetting both totals stops counts from an earlier run carrying into this one.
         mintCurrent = 0
         mintMax = 0
-        For Each dn As ServersDLL.DataLayer.Server In oServers
-            For Each db As ServersDLL.DataLayer.Database In dn.DatabaseCollection
+        For Each oServer As ServersDLL.DataLayer.Server In oServers
+            For Each db As ServersDLL.DataLayer.Database In oServer.DatabaseCollection
                 For Each tbl As ServersDLL.DataLayer.Table In db.Tables
                     mintMax += 4
                 Next

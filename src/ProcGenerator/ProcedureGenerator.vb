@@ -99,7 +99,7 @@ Public Class ProcedureGenerator
        ''' with the two tabs that stood before AND plus two CR LF pairs, and
        ''' GetSelectWhereClauseSQL removes these.
        ''' </summary>
-       Private Function CleanInsertSP(ByVal pDBScript As String) As String
+       Private Function CleanWhereScript(ByVal pDBScript As String) As String
            Dim strToArr As String
            Dim arrText As String() = pDBScript.Split(ControlChars.Cr)
            If arrText.Length > 1 Then
@@ -798,9 +798,6 @@ Public Class ProcedureGenerator
                oSP = New StoredProc(mHighLighter, procName, "", New ParametersCollection)
 
                If mOptions.SQLGenerationOptions.UseProcedures Then
-                   'This is so that we can parse the keywords in Drop.
-                   Dim strToATemplate As String = mCurrentTemplate.GetItem("Drop")
-
                    'Running a Drop on the template.
                    procScript = mCurrentTemplate.GetItem("Drop")
                    'We are inserting a parameter on @@PROCNAME
@@ -879,10 +876,7 @@ Public Class ProcedureGenerator
        ''' </summary>
        Private Function GetWhereSQL(ByVal oGenObject As AddinsDLL.GenerationObject, ByVal qField As Field) As String
 
-           Dim sReturn As String
-           sReturn = GetTabs(2) & "(" & vbCrLf & GetTabs(3) & qField.SQLName & " = " & GetParameterSQLName(oGenObject, qField) & vbCrLf & GetTabs(2) & ")" & vbCrLf & GetTabs(2) & "AND" & vbCrLf
-
-           Return sReturn
+           Return GetTabs(2) & "(" & vbCrLf & GetTabs(3) & qField.SQLName & " = " & GetParameterSQLName(oGenObject, qField) & vbCrLf & GetTabs(2) & ")" & vbCrLf & GetTabs(2) & "AND" & vbCrLf
        End Function
 
 #End Region
@@ -897,9 +891,6 @@ Public Class ProcedureGenerator
            procName = oGenObject.GetContextName(ContextNameEnum.Select)
            oSP = New StoredProc(mHighLighter, procName, "", New ParametersCollection)
            If mOptions.SQLGenerationOptions.UseProcedures Then
-               'This is so that we can parse the keywords in Drop.
-               Dim strToATemplate As String = mCurrentTemplate.GetItem("Drop")
-
                'Running a Drop on the template.
                procScript = mCurrentTemplate.GetItem("Drop")
                'We are inserting a parameter on @@PROCNAME
@@ -1049,9 +1040,9 @@ Public Class ProcedureGenerator
                    End If
                End If
            Next
-           sReturn = CleanInsertSP(sReturn)
+           sReturn = CleanWhereScript(sReturn)
            If sReturn.Trim() > "" Then
-               ' After CleanInsertSP the text ends ")\r\n\t\t\r\n\r\n". Removing 6 characters
+               ' After CleanWhereScript the text ends ")\r\n\t\t\r\n\r\n". Removing 6 characters
                ' drops the two tabs and two line breaks left where the final AND stood, keeping
                ' the last ")" and one line break. When no field qualifies the text is empty and
                ' no Where clause is emitted at all.
@@ -1123,9 +1114,7 @@ Public Class ProcedureGenerator
        ''' True here and with False for the SQL text in GetParameterSQLName.
        ''' </summary>
        Private Function CreateParameterFromField(ByVal qField As Field, ByVal oGenObject As GenerationObject) As Parameters
-           Dim spParams As Parameters
-           spParams = New Parameters(oGenObject.GetParameterName(qField, True), qField.Type, qField.Length, oGenObject.FieldIsNullable(qField), oGenObject.GetParameterName(qField, True))
-           Return spParams
+           Return New Parameters(oGenObject.GetParameterName(qField, True), qField.Type, qField.Length, oGenObject.FieldIsNullable(qField), oGenObject.GetParameterName(qField, True))
        End Function
 
        ''' <summary>
@@ -1133,9 +1122,7 @@ Public Class ProcedureGenerator
        ''' in the link-table update SQL.
        ''' </summary>
        Private Function CreateOrigParameterFromField(ByVal qField As Field, ByVal oGenObject As GenerationObject) As Parameters
-           Dim spParams As Parameters
-           spParams = New Parameters(oGenObject.GetParameterName(qField, True) & "Original", qField.Type, qField.Length, oGenObject.FieldIsNullable(qField), oGenObject.GetParameterName(qField, True) & "Original")
-           Return spParams
+           Return New Parameters(oGenObject.GetParameterName(qField, True) & "Original", qField.Type, qField.Length, oGenObject.FieldIsNullable(qField), oGenObject.GetParameterName(qField, True) & "Original")
        End Function
 
        Private Function FieldIsSimpleString(ByVal oField As Field) As Boolean
@@ -1223,7 +1210,7 @@ Public Class ProcedureGenerator
        ''' all its databases. In each database, tables are named before views and functions. On a
        ''' clash the object handled first keeps the plain name.
        ''' </summary>
-       Private Sub CreateUniqueTableNames(ByRef DBso As Server)
+       Private Sub CreateUniqueTableNames(ByRef oServer As Server)
            Dim bIsUnique As Boolean
            Dim oDatabase As Database
            Dim oTable As Table
@@ -1242,7 +1229,7 @@ Public Class ProcedureGenerator
            ' Keyed by object ID. Add throws on a repeated key, so IDs must be distinct across the
            ' server.
            mTableNamesHash = New Collections.Hashtable
-           For Each oDatabase In DBso.DatabaseCollection
+           For Each oDatabase In oServer.DatabaseCollection
                'Loops thru all the tables and creates a base name.
                For Each oTable In oDatabase.Tables
                    bIsUnique = False
@@ -1377,7 +1364,7 @@ Public Class ProcedureGenerator
        ''' the cleaned name is a reserved word or starts with a digit, so "1Sales" with "c" gives
        ''' "c1Sales". The trimmed name must not be empty, or Substring(0, 1) throws.
        ''' </summary>
-       Private Function CleanSQLName(ByVal psName As String, ByVal psStoredProcedureType As String) As String
+       Private Function CleanSQLName(ByVal psName As String, ByVal psPrefix As String) As String
            Dim cCount As Integer
            Dim strBuilder As New System.Text.StringBuilder
            'trim the string value to remove any white space and any formatting character.
@@ -1399,7 +1386,7 @@ Public Class ProcedureGenerator
            ' The digit test reads the first character of the trimmed input. Cleaning leaves
            ' digits unchanged, so this is also the first character of the cleaned name.
            If IsReservedWord(strBuilder.ToString) OrElse (Asc(psName.Substring(0, 1)) > 47 AndAlso Asc(psName.Substring(0, 1)) < 58) Then
-               Return psStoredProcedureType & strBuilder.ToString
+               Return psPrefix & strBuilder.ToString
            Else
                Return strBuilder.ToString
            End If

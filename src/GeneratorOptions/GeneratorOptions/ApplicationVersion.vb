@@ -6,7 +6,7 @@ Namespace GeneratorOptions
 ''' A four-part version number written as Major.Minor.Build.Private. Clone and Equals work on all
 ''' four parts.
 ''' </summary>
-<TypeConverter(GetType(B.ApplicationVersionConverter))> Public Class ApplicationVersion
+<TypeConverter(GetType(Generator.TypeConverters.ApplicationVersionConverter))> Public Class ApplicationVersion
 
     ''' <summary>
     ''' Int16 parts range from -32768 to 32767, and the setters accept negatives. A new instance is

@@ -214,7 +214,7 @@ Namespace GeneratorOptions
 
             Dim f_objDoc As Xml.XmlDocument = New Xml.XmlDocument
             Dim f_objNodeList As XmlNodeList
-            Dim f_cSystemDrawing As New ColorConverter
+            Dim f_objColorConverter As New ColorConverter
             Dim f_objNode As XmlNode
 
             ' A missing file is not an error. Nothing is changed, so a new instance keeps its
@@ -360,16 +360,16 @@ Namespace GeneratorOptions
                         Case "logo filename" : mvarUIGenerateOptions.LogoFilename = f_objNode.SelectSingleNode("value").InnerText
                         ' ColorConverter turns a colour name or number string back into a Color.
                         ' Text it cannot read throws and stops the load.
-                        Case "logo transparency colour" : mvarUIGenerateOptions.LogoTransparencyColour = DirectCast(f_cSystemDrawing.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
-                        Case "alternating grid item colour" : mvarUIGenerateOptions.AlternatingGridItemColour = DirectCast(f_cSystemDrawing.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
-                        Case "grid caption colour" : mvarUIGenerateOptions.GridCaptionColour = DirectCast(f_cSystemDrawing.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
+                        Case "logo transparency colour" : mvarUIGenerateOptions.LogoTransparencyColour = DirectCast(f_objColorConverter.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
+                        Case "alternating grid item colour" : mvarUIGenerateOptions.AlternatingGridItemColour = DirectCast(f_objColorConverter.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
+                        Case "grid caption colour" : mvarUIGenerateOptions.GridCaptionColour = DirectCast(f_objColorConverter.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
                         Case "date picker prefix" : mvarUIGenerateOptions.DatePickerPrefix = f_objNode.SelectSingleNode("value").InnerText
                         Case "label prefix" : mvarUIGenerateOptions.LabelPrefix = f_objNode.SelectSingleNode("value").InnerText
                         Case "show guids" : mvarUIGenerateOptions.ShowGUIDsinInterface = CBool(f_objNode.SelectSingleNode("value").InnerText)
                         Case "combo box prefix" : mvarUIGenerateOptions.ComboBoxPrefix = f_objNode.SelectSingleNode("value").InnerText
                         Case "check box prefix" : mvarUIGenerateOptions.CheckBoxPrefix = f_objNode.SelectSingleNode("value").InnerText
-                        Case "background colour" : mvarUIGenerateOptions.BackgroundColour = DirectCast(f_cSystemDrawing.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
-                        Case "button colour" : mvarUIGenerateOptions.ButtonColour = DirectCast(f_cSystemDrawing.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
+                        Case "background colour" : mvarUIGenerateOptions.BackgroundColour = DirectCast(f_objColorConverter.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
+                        Case "button colour" : mvarUIGenerateOptions.ButtonColour = DirectCast(f_objColorConverter.ConvertFromString(f_objNode.SelectSingleNode("value").InnerText), System.Drawing.Color)
                         Case "horizontal scroll bar prefix" : mvarUIGenerateOptions.HorizontalScrollBarPrefix = f_objNode.SelectSingleNode("value").InnerText
                         Case "vertical scroll bar prefix" : mvarUIGenerateOptions.VerticalScrollBarPrefix = f_objNode.SelectSingleNode("value").InnerText
                         Case "panel prefix" : mvarUIGenerateOptions.PanelPrefix = f_objNode.SelectSingleNode("value").InnerText

@@ -26,7 +26,7 @@ Namespace GeneratorOptions
     Private _LogoFilename As String
     Private _LogoTransparencyColour As Color = Color.White
     Private _AlternatingGridItemColour As Color = SystemColors.ActiveCaptionText
-    Private _GridCaptionBorderColour As Color = SystemColors.ActiveCaption
+    Private _GridCaptionColour As Color = SystemColors.ActiveCaption
     Private _DatePickerPrefix As String = "dp"
     Private _LabelPrefix As String = "lbl"
     Private _ShowGUIDs As Boolean = False
@@ -199,12 +199,12 @@ Namespace GeneratorOptions
     Browsable(True)> _
     Public Property GridCaptionColour() As Color
         Get
-            ' This property is stored in _GridCaptionBorderColour. GetXML, Clone and Equals all
+            ' This property is stored in _GridCaptionColour. GetXML, Clone and Equals all
             ' use that field for it.
-            Return _GridCaptionBorderColour
+            Return _GridCaptionColour
         End Get
         Set(ByVal Value As Color)
-            _GridCaptionBorderColour = Value
+            _GridCaptionColour = Value
         End Set
     End Property
 
@@ -381,11 +381,11 @@ Namespace GeneratorOptions
     ''' </summary>
     Public Function GetXML() As String
         Dim X As String
-        Dim Y As System.Drawing.ColorConverter
+        Dim oColourConverter As System.Drawing.ColorConverter
         ' Colours are written through ColorConverter. Named colours, including the system colour
         ' defaults, come out by name (Color.White gives "White"). Other colours come out as their
         ' component numbers.
-        Y = New System.Drawing.ColorConverter
+        oColourConverter = New System.Drawing.ColorConverter
         X = vbTab & "<option><id>menu prefix</id><value>" & _MenuPrefix & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>text box prefix</id><value>" & _TextBoxPrefix & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>grid prefix</id><value>" & _GridPrefix & "</value></option>" & vbNewLine
@@ -393,17 +393,17 @@ Namespace GeneratorOptions
         X = X & vbTab & "<option><id>button prefix</id><value>" & _ButtonPrefix & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>form prefix</id><value>" & _FormPrefix & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>logo filename</id><value>" & _LogoFilename & "</value></option>" & vbNewLine
-        X = X & vbTab & "<option><id>logo transparency colour</id><value>" & Y.ConvertToString(_LogoTransparencyColour) & "</value></option>" & vbNewLine
-        X = X & vbTab & "<option><id>alternating grid item colour</id><value>" & Y.ConvertToString(_AlternatingGridItemColour) & "</value></option>" & vbNewLine
-        X = X & vbTab & "<option><id>grid caption colour</id><value>" & Y.ConvertToString(_GridCaptionBorderColour) & "</value></option>" & vbNewLine
+        X = X & vbTab & "<option><id>logo transparency colour</id><value>" & oColourConverter.ConvertToString(_LogoTransparencyColour) & "</value></option>" & vbNewLine
+        X = X & vbTab & "<option><id>alternating grid item colour</id><value>" & oColourConverter.ConvertToString(_AlternatingGridItemColour) & "</value></option>" & vbNewLine
+        X = X & vbTab & "<option><id>grid caption colour</id><value>" & oColourConverter.ConvertToString(_GridCaptionColour) & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>date picker prefix</id><value>" & _DatePickerPrefix & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>label prefix</id><value>" & _LabelPrefix & "</value></option>" & vbNewLine
         ' Boolean.ToString gives "True" or "False".
         X = X & vbTab & "<option><id>show guids</id><value>" & _ShowGUIDs.ToString & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>combo box prefix</id><value>" & _ComboBoxPrefix & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>check box prefix</id><value>" & _CheckBoxPrefix & "</value></option>" & vbNewLine
-        X = X & vbTab & "<option><id>background colour</id><value>" & Y.ConvertToString(_BackgroundColour) & "</value></option>" & vbNewLine
-        X = X & vbTab & "<option><id>button colour</id><value>" & Y.ConvertToString(_ButtonColour) & "</value></option>" & vbNewLine
+        X = X & vbTab & "<option><id>background colour</id><value>" & oColourConverter.ConvertToString(_BackgroundColour) & "</value></option>" & vbNewLine
+        X = X & vbTab & "<option><id>button colour</id><value>" & oColourConverter.ConvertToString(_ButtonColour) & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>horizontal scroll bar prefix</id><value>" & _HorizontalScrollBarPrefix & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>vertical scroll bar prefix</id><value>" & _VerticalScrollBarPrefix & "</value></option>" & vbNewLine
         X = X & vbTab & "<option><id>panel prefix</id><value>" & _PanelPrefix & "</value></option>" & vbNewLine
@@ -427,7 +427,7 @@ Namespace GeneratorOptions
         Clone.ComboBoxPrefix = _ComboBoxPrefix
         Clone.DatePickerPrefix = _DatePickerPrefix
         Clone.FormPrefix = _FormPrefix
-        Clone.GridCaptionColour = _GridCaptionBorderColour
+        Clone.GridCaptionColour = _GridCaptionColour
         Clone.GridPrefix = _GridPrefix
         Clone.ImagePrefix = _ImagePrefix
         Clone.LabelPrefix = _LabelPrefix
@@ -460,7 +460,7 @@ Namespace GeneratorOptions
         If Value.ComboBoxPrefix <> _ComboBoxPrefix Then Return False
         If Value.DatePickerPrefix <> _DatePickerPrefix Then Return False
         If Value.FormPrefix <> _FormPrefix Then Return False
-        If Value.GridCaptionColour.Equals(_GridCaptionBorderColour) = False Then Return False
+        If Value.GridCaptionColour.Equals(_GridCaptionColour) = False Then Return False
         If Value.GridPrefix <> _GridPrefix Then Return False
         If Value.ImagePrefix <> _ImagePrefix Then Return False
         If Value.LabelPrefix <> _LabelPrefix Then Return False

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 
-Namespace B
+Namespace Generator.TypeConverters
     ''' <summary>
     ''' Lets the property grid show the application version as an expandable entry and accept it as
     ''' Major.Minor.Build.Private text.

@@ -47,12 +47,11 @@ Class RegionsConverter : Inherits System.ComponentModel.ExpandableObjectConverte
             ' parts are given, is rethrown as an ArgumentException that quotes the input.
             Try
 
-                Dim stmp As String = CType(value, String)
                 Dim value2() As String
                 ' Because "." is the separator, a region name can never contain a dot. Two dots in
                 ' a row give an empty part, which is assigned as an empty name rather than
                 ' skipped.
-                value2 = Split(stmp, ".")
+                value2 = Split(CType(value, String), ".")
 
                 If IsNothing(value2) = False Then
 
@@ -118,7 +117,6 @@ Class RegionsConverter : Inherits System.ComponentModel.ExpandableObjectConverte
         ' Is the specified value of this object type?
 
         If destinationType Is GetType(String) AndAlso TypeOf value Is GeneratorOptions.GenerateRegions Then
-            Dim OBJ As GeneratorOptions.GenerateRegions = CType(value, GeneratorOptions.GenerateRegions)
 
 
             Return ""
@@ -169,9 +167,8 @@ Class NamespacesConverter : Inherits System.ComponentModel.ExpandableObjectConve
         If TypeOf value Is String Then
             Try
 
-                Dim stmp As String = CType(value, String)
                 Dim value2() As String
-                value2 = Split(stmp, ".")
+                value2 = Split(CType(value, String), ".")
 
                 If IsNothing(value2) = False Then
 
@@ -230,7 +227,6 @@ Class NamespacesConverter : Inherits System.ComponentModel.ExpandableObjectConve
         ' Is the specified value of this object type?
 
         If destinationType Is GetType(String) AndAlso TypeOf value Is GeneratorOptions.NameSpaces Then
-            Dim OBJ As GeneratorOptions.NameSpaces = CType(value, GeneratorOptions.NameSpaces)
 
 
             Return ""
@@ -292,9 +288,8 @@ Class SqlGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableObj
         If TypeOf value Is String Then
             Try
 
-                Dim stmp As String = CType(value, String)
                 Dim value2() As String
-                value2 = Split(stmp, ".")
+                value2 = Split(CType(value, String), ".")
 
                 If IsNothing(value2) = False Then
 
@@ -517,7 +512,6 @@ Class SqlGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableObj
         ' Is the specified value of this object type?
 
         If destinationType Is GetType(String) AndAlso TypeOf value Is GeneratorOptions.SQLGenerateOptions Then
-            Dim OBJ As GeneratorOptions.SQLGenerateOptions = CType(value, GeneratorOptions.SQLGenerateOptions)
 
 
             Return ""
@@ -547,9 +541,9 @@ Class SqlGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableObj
 
         ' check the rest of the string
         Dim currentChar As Char
-        Dim strLength As System.CharEnumerator = sString.GetEnumerator
-        While strLength.MoveNext
-            currentChar = strLength.Current
+        Dim oCharacters As System.CharEnumerator = sString.GetEnumerator
+        While oCharacters.MoveNext
+            currentChar = oCharacters.Current
 
             ' Codes 97 to 122 are "a" to "z", 65 to 90 are "A" to "Z", 95 is "_" and 48 to 57 are
             ' "0" to "9". A character passes at the first range it falls in. Anything else throws,
@@ -609,9 +603,8 @@ Class CodeGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableOb
         If TypeOf value Is String Then
             Try
 
-                Dim stmp As String = CType(value, String)
                 Dim value2() As String
-                value2 = Split(stmp, ".")
+                value2 = Split(CType(value, String), ".")
 
                 If IsNothing(value2) = False Then
 
@@ -620,7 +613,7 @@ Class CodeGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableOb
 
                     If IsNothing(value2(0)) = False Then
                         CheckVariablePrefix(value2(0), "Boolean")
-                        SSO.BooleanPrefix = CType(value2(0), String)
+                        SSO.BooleanPrefix = value2(0)
                     End If
 
                     If IsNothing(value2(1)) = False Then
@@ -713,7 +706,6 @@ Class CodeGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableOb
         ' Is the specified value of this object type?
 
         If destinationType Is GetType(String) AndAlso TypeOf value Is GeneratorOptions.CodeGenerateOptions Then
-            Dim OBJ As GeneratorOptions.CodeGenerateOptions = CType(value, GeneratorOptions.CodeGenerateOptions)
 
 
             Return ""
@@ -744,9 +736,9 @@ Class CodeGenerateOptionsConverter : Inherits System.ComponentModel.ExpandableOb
 
         ' check the rest of the string
         Dim currentChar As Char
-        Dim varPrefix As System.CharEnumerator = sString.GetEnumerator
-        While varPrefix.MoveNext
-            currentChar = varPrefix.Current
+        Dim oCharacters As System.CharEnumerator = sString.GetEnumerator
+        While oCharacters.MoveNext
+            currentChar = oCharacters.Current
 
             ' Codes 97 to 122 are "a" to "z", 65 to 90 are "A" to "Z", 95 is "_" and 48 to 57 are
             ' "0" to "9". Any other character throws.

@@ -25,11 +25,10 @@ Namespace Generator.TypeConverters
         Public Overrides Function ConvertFrom(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
             If TypeOf value Is String Then
                 Try
-                    Dim v As String = CType(value, String)
                     ' Fields are positional, indices 0 to 19, so no field may contain a dot; every
                     ' dot starts a new field. Fewer than 20 fields makes an index fail, and the
                     ' Catch reports it as an ArgumentException.
-                    Dim d() As String = Split(v, ".")
+                    Dim d() As String = Split(CType(value, String), ".")
 
 
                     If Not IsNothing(d) Then
@@ -125,18 +124,17 @@ Namespace Generator.TypeConverters
         End Function
         Public Overrides Function ConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As System.Type) As Object
             If destinationType Is GetType(String) AndAlso TypeOf value Is GeneratorOptions.UIGenerateOptions Then
-                Dim so As GeneratorOptions.UIGenerateOptions = CType(value, GeneratorOptions.UIGenerateOptions)
                 Return ""
             End If
             Return MyBase.ConvertTo(context, culture, value, destinationType)
         End Function
 
         'Ensures that the prefixes used in the UIGenerate options are valid
-        Private Sub _validatePrefix(ByVal b As String, ByVal controlName As String)
+        Private Sub _validatePrefix(ByVal sPrefix As String, ByVal controlName As String)
             Dim badstart As Integer = 0
             ' Codes 48 to 57 are the digits 0 to 9. An empty prefix makes Asc throw, so an empty
             ' field is rejected too.
-            If (Asc(Mid(b, 1, 1))) > 47 AndAlso (Asc(Mid(b, 1, 1))) < 58 Then
+            If (Asc(Mid(sPrefix, 1, 1))) > 47 AndAlso (Asc(Mid(sPrefix, 1, 1))) < 58 Then
                 badstart = 1
             End If
             If badstart = 1 Then
@@ -144,9 +142,9 @@ Namespace Generator.TypeConverters
             End If
 
             Dim c As Char
-            Dim i As System.CharEnumerator = b.GetEnumerator()
-            While i.MoveNext()
-                c = i.Current
+            Dim oCharacters As System.CharEnumerator = sPrefix.GetEnumerator()
+            While oCharacters.MoveNext()
+                c = oCharacters.Current
 
                 ' Allows a to z (97 to 122), A to Z (65 to 90), underscore (95) and digits (48 to
                 ' 57); any other character, including non-ASCII letters, is rejected.
@@ -172,12 +170,12 @@ Namespace GeneratorOptions
         Private ds As New DataSet
 
         Public Sub New()
-            Me.PopulateMessageDictionary()
+            Me.PopulateLanguageDictionary()
         End Sub
 
         Public Overrides Function GetStandardValues(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.ComponentModel.TypeConverter.StandardValuesCollection
             If langs.Length = 0 Then
-                Me.PopulateMessageDictionary()
+                Me.PopulateLanguageDictionary()
             End If
             Return New StandardValuesCollection(langs)
         End Function
@@ -193,7 +191,7 @@ Namespace GeneratorOptions
             Return True
         End Function
 
-        Private Sub PopulateMessageDictionary()
+        Private Sub PopulateLanguageDictionary()
             Dim ht As New Hashtable
             ReDim langs(0)
             ' Language.xml must sit in the program's startup folder; the "language" column of its

@@ -31,7 +31,7 @@ Partial Public Class frmMain
         Me.mnuHelp = New MenuItem("&Help")
         Me.mnuHelpContents = New MenuItem("&Contents")
         Me.mnuHelpIndex = New MenuItem("&Index")
-        Me.MenuItem25 = New MenuItem("&Search")
+        Me.mnuHelpSearch = New MenuItem("&Search")
         Me.mnuHelpActivate = New MenuItem("&Activate")
         Me.mnuHelpAbout = New MenuItem("A&bout")
         Me.ContextMenu2 = New System.Windows.Forms.ContextMenu
@@ -68,11 +68,11 @@ Partial Public Class frmMain
         Me.mnuFile.MenuItems.AddRange(New MenuItem() {Me.mnuFileNewProject, Me.mnuFileOpenProject, Me.mnuFileCloseProject, New MenuItem("-"), Me.mnuFileSaveCGPro, Me.mnuFileSaveProject, Me.mnuFileSaveProjectAndOpenInDotNet, New MenuItem("-"), Me.mnuFileRecentProjects, New MenuItem("-"), Me.mnuFileExit})
         Me.mnuProject.MenuItems.AddRange(New MenuItem() {Me.mnuProjectAddDatabase, Me.mnuProjectProjectProperties})
         Me.mnuOptions.MenuItems.AddRange(New MenuItem() {Me.mnuOptionsSetCurrent, Me.mnuOptionsRestoreDefaults, Me.mnuClearUserOptions})
-        Me.mnuHelp.MenuItems.AddRange(New MenuItem() {Me.mnuHelpContents, Me.mnuHelpIndex, Me.MenuItem25, New MenuItem("-"), Me.mnuHelpActivate, Me.mnuHelpAbout})
+        Me.mnuHelp.MenuItems.AddRange(New MenuItem() {Me.mnuHelpContents, Me.mnuHelpIndex, Me.mnuHelpSearch, New MenuItem("-"), Me.mnuHelpActivate, Me.mnuHelpAbout})
         Me.mnuMain.MenuItems.AddRange(New MenuItem() {Me.mnuFile, Me.mnuProject, Me.mnuBuild, Me.mnuOptions, Me.mnuHelp})
         Me.ContextMenu2.MenuItems.AddRange(New MenuItem() {Me.mnuContextAddDatabase, Me.mnuRefresh_All2, New MenuItem("-"), Me.MenuItem5, Me.MenuItem10})
         Me.ContextMenu3.MenuItems.AddRange(New MenuItem() {Me.mnuRefresh_Database, Me.mnuRemove_Database, Me.mnuClearUserSettings, New MenuItem("-"), Me.MenuItem2, Me.MenuItem8})
-        AddHandler Me.MenuItem25.Click, AddressOf Me.mnuHelpSearch_Click
+        AddHandler Me.mnuHelpSearch.Click, AddressOf Me.mnuHelpSearch_Click
         AddHandler Me.MenuItem5.Click, AddressOf Me.mnuSelectAll_Click
         AddHandler Me.MenuItem2.Click, AddressOf Me.mnuSelectAll_Click
         AddHandler Me.MenuItem10.Click, AddressOf Me.mnuDeselectAll_Click
@@ -105,7 +105,7 @@ Partial Public Class frmMain
         Me._frmMainUnpinnedTabAreaBottom.Height = 0
         Me._frmMainAutoHideControl.Visible = False
 
-        ' The message and the progress bar lie over the status bar (Form1_Load brings them to the
+        ' The message and the progress bar lie over the status bar (frmMain_Load brings them to the
         ' front).
         Me.StatusBar1.Height = 22
         Me.lblMessage.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left

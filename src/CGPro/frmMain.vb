@@ -90,7 +90,7 @@ Partial Public Class frmMain
     Friend WithEvents mnuHelpContents As System.Windows.Forms.MenuItem
     Friend WithEvents mnuHelpIndex As System.Windows.Forms.MenuItem
     Friend WithEvents pgbProgress As UltraProgressBar
-    Friend WithEvents MenuItem25 As MenuItem
+    Friend WithEvents mnuHelpSearch As MenuItem
     Friend WithEvents mnuHelpAbout As MenuItem
     Friend WithEvents DockableWindow1 As DockableWindow
     Friend WithEvents mnuProjectAddDatabase As MenuItem

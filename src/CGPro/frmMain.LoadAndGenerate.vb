@@ -42,7 +42,7 @@ Partial Public Class frmMain
     End Function
 
 
-    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub frmMain_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         RemoveHandlers()
         ShowMessage("Closing, Please wait")
         ' When CloseProject returns False, the close is cancelled and the form stays open.
@@ -55,7 +55,7 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' The status bar goes to the back so the message label and the progress bar are drawn over
         ' it.
         StatusBar1.SendToBack()
@@ -244,14 +244,14 @@ Partial Public Class frmMain
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub utTree_AfterCheck(ByVal sender As Object, ByVal e As Infragistics.Win.UltraWinTree.NodeEventArgs) Handles utTree.AfterCheck
-        ' UnSelect changes the check state of other nodes, which raises AfterCheck again;
+        ' CascadeCheckState changes the check state of other nodes, which raises AfterCheck again;
         ' mbChecking stops those nested events from cascading a second time.
         If Not mbChecking Then
-            UnSelect(e.TreeNode)
+            CascadeCheckState(e.TreeNode)
         End If
     End Sub
 
-    Private Sub UnSelect(ByVal tNode As UltraTreeNode)
+    Private Sub CascadeCheckState(ByVal tNode As UltraTreeNode)
         mbChecking = True
         Me.Cursor = Cursors.WaitCursor
         ' A checked node passes only its direct children that show a checkbox to CheckSubNode; an
@@ -286,7 +286,7 @@ Partial Public Class frmMain
             utTree.SelectedNodes.Clear()
             utTree.GetNodeFromPoint(e.X, e.Y).Selected = True
 
-            ExecuteMenu(utTree.SelectedNodes(0).Level)
+            SetTreeContextMenu(utTree.SelectedNodes(0).Level)
         End If
     End Sub
 
@@ -362,7 +362,7 @@ Partial Public Class frmMain
         Try
             HideOrShowMenu(False, False)  'turn off the menu
             Application.DoEvents()  'Lets the screen show that we are loading projects
-            Dim oServer As UltraTreeNode
+            Dim oDatabaseNode As UltraTreeNode
 
             Select Case pType
 
@@ -393,10 +393,10 @@ Partial Public Class frmMain
             ' Exit Sub inside the Try still runs the Finally block, so the menu is switched back
             ' on even when no database was loaded.
             If moLoader.Database Is Nothing Then Exit Sub
-            oServer = New UltraTreeNode
+            oDatabaseNode = New UltraTreeNode
 
-            oServer.Text = moLoader.Database.Name
-            oServer.Override.NodeStyle = Infragistics.Win.UltraWinTree.NodeStyle.CheckBox
+            oDatabaseNode.Text = moLoader.Database.Name
+            oDatabaseNode.Override.NodeStyle = Infragistics.Win.UltraWinTree.NodeStyle.CheckBox
 
             ' Add the Select Node
             If utTree.Nodes(0).Nodes.Count = 0 Then
@@ -407,8 +407,8 @@ Partial Public Class frmMain
                 utTree.Nodes(0).Nodes.Add(moServerCollection(0).ID, "Databases")
             End If
             ' Add the new database
-            utTree.Nodes(0).Nodes(0).Nodes.Add(oServer)
-            oServer.Selected = True
+            utTree.Nodes(0).Nodes(0).Nodes.Add(oDatabaseNode)
+            oDatabaseNode.Selected = True
             moDatabase = moLoader.Database
             LoadDatabaseIntoTree(moDatabase, utTree.SelectedNodes(0))
 
@@ -473,7 +473,7 @@ Partial Public Class frmMain
     ''' </summary>
     ''' <param name="iLevel">iLevel identifies if perform a Subroutine, function or stored proc</param>
     ''' <remarks></remarks>
-    Private Sub ExecuteMenu(ByVal iLevel As Integer)
+    Private Sub SetTreeContextMenu(ByVal iLevel As Integer)
 
         ' Levels 0 and 1 (the root and server nodes) get ContextMenu2 and level 2 gets
         ' ContextMenu3; deeper levels keep whichever menu was last set.
@@ -562,10 +562,10 @@ Partial Public Class frmMain
     ''' <remarks></remarks>
     Private Sub GenerateForSelectedServers()
         Dim oRepositoryNode As New UltraTreeNode
-        ' A fresh, empty collection is filled by CheckNode from each server node under the root.
+        ' A fresh, empty collection is filled by AddCheckedNodes from each server node under the root.
         moWorkingServers = New ServerCollection(LoadServerType.File, "", Application.StartupPath & "\TSQL.XML")
         For Each oRepositoryNode In utTree.Nodes(0).Nodes()
-            CheckNode(oRepositoryNode)
+            AddCheckedNodes(oRepositoryNode)
         Next
     End Sub
 

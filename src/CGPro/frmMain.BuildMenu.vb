@@ -416,13 +416,13 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' oServer must be a ServerCollection. If the cast fails, the Catch skips removing the
+    ''' oServers must be a ServerCollection. If the cast fails, the Catch skips removing the
     ''' handlers.
     ''' </summary>
-    Private Sub FinishedHandler(ByVal oServer As Object)
+    Private Sub FinishedHandler(ByVal oServers As Object)
         Try
             lblMessage.Text = "Finished Processing"
-            moWorkingServers = CType(oServer, ServerCollection)
+            moWorkingServers = CType(oServers, ServerCollection)
 
             pgbProgress.Visible = False
 
@@ -467,7 +467,7 @@ Partial Public Class frmMain
     ''' A checked node is added as a whole and its children are not searched. Only the subtrees of
     ''' unchecked nodes are searched for checked descendants.
     ''' </summary>
-    Private Sub CheckNode(ByVal oNode As Infragistics.Win.UltraWinTree.UltraTreeNode)
+    Private Sub AddCheckedNodes(ByVal oNode As Infragistics.Win.UltraWinTree.UltraTreeNode)
         Dim oChild As Infragistics.Win.UltraWinTree.UltraTreeNode
         With oNode
             If .CheckedState = CheckState.Checked Then
@@ -476,7 +476,7 @@ Partial Public Class frmMain
                 Dim Enumerator As Infragistics.Win.UltraWinTree.NodeEnumerator = oNode.Nodes.GetEnumerator
                 While Enumerator.MoveNext()
                     oChild = Enumerator.Current
-                    CheckNode(oChild)
+                    AddCheckedNodes(oChild)
                 End While
             End If
         End With

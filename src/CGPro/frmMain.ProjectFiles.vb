@@ -39,11 +39,11 @@ Partial Public Class frmMain
 
                 ElseIf TypeOf Node.Tag Is ServersDLL.DataLayer.StoredFunction Then
 
-                    Dim oSP As StoredFunction = Node.Tag
-                    sMyScript = oSP.DisplayScript
-                    Name = oSP.Name
+                    Dim oFunction As StoredFunction = Node.Tag
+                    sMyScript = oFunction.DisplayScript
+                    Name = oFunction.Name
                     PropertyObject = Node.Tag
-                    oSP = Nothing
+                    oFunction = Nothing
 
                 ElseIf TypeOf Node.Tag Is View Then
 
@@ -555,12 +555,12 @@ Partial Public Class frmMain
                 If mbSaveRequired OrElse (Not moLoadedOptions Is Nothing _
                     AndAlso Not moGenerateOptions Is Nothing _
                     AndAlso Not moLoadedOptions.Equals(moGenerateOptions)) Then
-                    Dim mResult As MsgBoxResult = MsgBox("Would you like to save the changes to your project?", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Question)
-                    If mResult = MsgBoxResult.Yes Then
+                    Dim oResult As MsgBoxResult = MsgBox("Would you like to save the changes to your project?", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Question)
+                    If oResult = MsgBoxResult.Yes Then
                         moServerCollection.SaveLoadedServers(msProjectDirectory & msProjectFile)
                         moGenerateOptions.SaveXML(msProjectDirectory & "Options.xml")
                         bCloseAllowed = True
-                    ElseIf mResult = MsgBoxResult.No Then
+                    ElseIf oResult = MsgBoxResult.No Then
                         bCloseAllowed = True
                     Else
                         ' Cancel keeps the project open. The False result also stops the

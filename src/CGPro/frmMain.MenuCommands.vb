@@ -114,7 +114,7 @@ Partial Public Class frmMain
             Dim removeOldProjects As Boolean = False
             Dim indexTrue As Integer = -1
 
-            Dim ds2 As New DataSet
+            Dim oExistingProjects As New DataSet
 
             ' With no saved list, the recent-projects menu and the dataset are left as they are.
             If Not File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RecentProjects.xml") Then
@@ -134,9 +134,9 @@ Partial Public Class frmMain
                 Exit Sub
             End If
 
-            ' The clone copies only the schema; ds2 receives just the rows whose project still
+            ' The clone copies only the schema; oExistingProjects receives just the rows whose project still
             ' exists.
-            ds2.Tables.Add(moRecentProjectsDataset.Tables(0).Clone)
+            oExistingProjects.Tables.Add(moRecentProjectsDataset.Tables(0).Clone)
 
             Dim oMenuItem As MenuItem
 
@@ -153,10 +153,10 @@ Partial Public Class frmMain
                     Me.mnuFileRecentProjects.MenuItems.Add(oMenuItem)
                     index = index + 1
 
-                    Dim r2 As DataRow = ds2.Tables(0).NewRow()
-                    r2.Item("projectfile") = row.Item("projectfile")
-                    r2.Item("projectdirectory") = row.Item("projectdirectory")
-                    ds2.Tables(0).Rows.Add(r2)
+                    Dim oExistingRow As DataRow = oExistingProjects.Tables(0).NewRow()
+                    oExistingRow.Item("projectfile") = row.Item("projectfile")
+                    oExistingRow.Item("projectdirectory") = row.Item("projectdirectory")
+                    oExistingProjects.Tables(0).Rows.Add(oExistingRow)
                 Else
                     removeOldProjects = True
                 End If
@@ -165,7 +165,7 @@ Partial Public Class frmMain
             ' The file is rewritten only when a missing project was dropped. The pruned copy then
             ' replaces the in-memory list so that row positions match the menu items.
             If removeOldProjects Then
-                moRecentProjectsDataset = ds2
+                moRecentProjectsDataset = oExistingProjects
                 moRecentProjectsDataset.WriteXml(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RecentProjects.xml")
             End If
         Catch e As Exception
@@ -359,7 +359,7 @@ Partial Public Class frmMain
     ''' "0"/"0", date types get empty strings, and sized types take the column's own Length.
     ''' Unlisted types fall back to the int range.
     ''' </summary>
-    Private Sub GetFieldMinMaxValues(ByRef Column As ServersDLL.DataLayer.Field)
+    Private Sub SetFieldMinMaxValues(ByRef Column As ServersDLL.DataLayer.Field)
         Select Case Column.Type
             Case "tinyint"
                 Column.MinLength = "0"
@@ -457,7 +457,7 @@ Partial Public Class frmMain
                 If oDatabase.ID = Key OrElse Key = "" Then
                     For Each oTable As ServersDLL.DataLayer.Table In oDatabase.Tables()
                         For Each column As ServersDLL.DataLayer.Field In oTable.Fields()
-                            GetFieldMinMaxValues(column)
+                            SetFieldMinMaxValues(column)
                             column.DefaultNullValue = column.GetDefaultNullValue
                         Next
                         ' Resetting also turns all four procedure flags back on for every table
@@ -468,9 +468,9 @@ Partial Public Class frmMain
                         oTable.GenerateUpdateProcedure = True
                     Next
                     For Each oView As ServersDLL.DataLayer.View In oDatabase.Views()
-                        For Each foreignkey As ServersDLL.DataLayer.Field In oView.Fields
-                            GetFieldMinMaxValues(foreignkey)
-                            foreignkey.DefaultNullValue = foreignkey.GetDefaultNullValue
+                        For Each column As ServersDLL.DataLayer.Field In oView.Fields
+                            SetFieldMinMaxValues(column)
+                            column.DefaultNullValue = column.GetDefaultNullValue
                         Next
                         oView.GenerateDeleteProcedure = True
                         oView.GenerateInsertProcedure = True

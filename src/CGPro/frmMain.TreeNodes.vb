@@ -168,20 +168,20 @@ Partial Public Class frmMain
     ''' Strips every square bracket, including any inside the name itself. For example,
     ''' "[dbo].[Order]" becomes "dbo.Order".
     ''' </summary>
-    Private Function GetFieldName(ByVal SQLName As String) As String
+    Private Function StripBrackets(ByVal SQLName As String) As String
         Return SQLName.Replace("[", "").Replace("]", "")
     End Function
     Public Function CreateTableNode(ByVal oTable As Table) As UltraTreeNode
         Dim oReturn As UltraTreeNode
         Try
             Dim oNode As New UltraTreeNode
-            oNode.Text = GetFieldName(oTable.SQLName)
+            oNode.Text = StripBrackets(oTable.SQLName)
             oNode.Tag = oTable
             oNode.Override.NodeStyle = NodeStyle.CheckBox
 
             For Each oField As Field In oTable.Fields
                 Dim oChildNode As New UltraTreeNode
-                oChildNode.Text = GetFieldName(oField.SQLName)
+                oChildNode.Text = StripBrackets(oField.SQLName)
                 oChildNode.Tag = oField
                 ' Field nodes get fresh GUID keys so they never clash with object ID keys or with
                 ' same-named fields in other objects.
@@ -202,13 +202,13 @@ Partial Public Class frmMain
         Try
             Dim oNode As New UltraTreeNode
             oNode.Key = oView.ID
-            oNode.Text = GetFieldName(oView.Name)
+            oNode.Text = StripBrackets(oView.Name)
             oNode.Tag = oView
             oNode.Override.NodeStyle = NodeStyle.CheckBox
 
             For Each oField As Field In oView.Fields
                 Dim oChildNode As New UltraTreeNode
-                oChildNode.Text = GetFieldName(oField.SQLName)
+                oChildNode.Text = StripBrackets(oField.SQLName)
                 oChildNode.Tag = oField
                 oChildNode.Key = System.Guid.NewGuid.ToString
                 oNode.Nodes.Add(oChildNode)
@@ -250,7 +250,7 @@ Partial Public Class frmMain
         Try
             Dim oNode As New UltraTreeNode
             oNode.Key = oFunction.ID
-            oNode.Text = GetFieldName(oFunction.SQLName)
+            oNode.Text = StripBrackets(oFunction.SQLName)
             oNode.Tag = oFunction
             oNode.Override.NodeStyle = NodeStyle.CheckBox
 
@@ -262,12 +262,12 @@ Partial Public Class frmMain
             oNode.Nodes.Add(oChildNode)
 
             For Each oParams As Parameters In oFunction.Parameters
-                Dim oParentNode As New UltraTreeNode
-                oParentNode.Text = GetFieldName(oParams.SQLName)
-                oParentNode.Key = System.Guid.NewGuid.ToString
-                oParentNode.Tag = oParams
-                oNode.Nodes(0).Nodes.Add(oParentNode)
-                oParentNode = Nothing
+                Dim oParamNode As New UltraTreeNode
+                oParamNode.Text = StripBrackets(oParams.SQLName)
+                oParamNode.Key = System.Guid.NewGuid.ToString
+                oParamNode.Tag = oParams
+                oNode.Nodes(0).Nodes.Add(oParamNode)
+                oParamNode = Nothing
             Next oParams
 
             ' Reached as Nodes(1) below, so it must be added second.
@@ -277,12 +277,12 @@ Partial Public Class frmMain
             oNode.Nodes.Add(oChildNode)
 
             For Each oParams As Parameters In oFunction.ReturnParameters
-                Dim oParentNode As New UltraTreeNode
-                oParentNode.Text = GetFieldName(oParams.SQLName)
-                oParentNode.Key = System.Guid.NewGuid.ToString
-                oParentNode.Tag = oParams
-                oNode.Nodes(1).Nodes.Add(oParentNode)
-                oParentNode = Nothing
+                Dim oParamNode As New UltraTreeNode
+                oParamNode.Text = StripBrackets(oParams.SQLName)
+                oParamNode.Key = System.Guid.NewGuid.ToString
+                oParamNode.Tag = oParams
+                oNode.Nodes(1).Nodes.Add(oParamNode)
+                oParamNode = Nothing
             Next oParams
             oReturn = oNode
         Catch ex As Exception
@@ -300,23 +300,23 @@ Partial Public Class frmMain
     Public Sub SetupTreeview(ByRef oNode As UltraTreeNode)
         Try
             oNode.Nodes.Clear()
-            Dim otbl As New UltraTreeNode
-            otbl.Text = "Tables"
-            otbl.Key = System.Guid.NewGuid.ToString
-            otbl.Override.NodeStyle = NodeStyle.CheckBox
-            oNode.Nodes.Add(otbl)
-            otbl = New UltraTreeNode
-            otbl.Text = "Views"
-            otbl.Key = System.Guid.NewGuid.ToString
-            otbl.Override.NodeStyle = NodeStyle.CheckBox
-            oNode.Nodes.Add(otbl)
+            Dim oCategoryNode As New UltraTreeNode
+            oCategoryNode.Text = "Tables"
+            oCategoryNode.Key = System.Guid.NewGuid.ToString
+            oCategoryNode.Override.NodeStyle = NodeStyle.CheckBox
+            oNode.Nodes.Add(oCategoryNode)
+            oCategoryNode = New UltraTreeNode
+            oCategoryNode.Text = "Views"
+            oCategoryNode.Key = System.Guid.NewGuid.ToString
+            oCategoryNode.Override.NodeStyle = NodeStyle.CheckBox
+            oNode.Nodes.Add(oCategoryNode)
             ' Added without a checkbox style, unlike the other three categories.
             oNode.Nodes.Add(System.Guid.NewGuid.ToString, "Stored Procedures")
-            otbl = New UltraTreeNode
-            otbl.Text = "User Defined Functions"
-            otbl.Key = System.Guid.NewGuid.ToString
-            otbl.Override.NodeStyle = NodeStyle.CheckBox
-            oNode.Nodes.Add(otbl)
+            oCategoryNode = New UltraTreeNode
+            oCategoryNode.Text = "User Defined Functions"
+            oCategoryNode.Key = System.Guid.NewGuid.ToString
+            oCategoryNode.Override.NodeStyle = NodeStyle.CheckBox
+            oNode.Nodes.Add(oCategoryNode)
         Catch ex As Exception
             ErrorWebService(ex)
         End Try
@@ -410,14 +410,14 @@ Partial Public Class frmMain
             Dim oWindow As ScriptWindow
             oWindow = GetWindow()
             oWindow.MdiParent = Me
-            Dim oName As String
+            Dim sName As String
             Dim oObj As Object
             If utTree.SelectedNodes.Count > 0 Then
                 ' Root nodes have no script. They show empty HTML and put the generator options in
                 ' the property grid instead.
                 If Not utTree.SelectedNodes(0).Parent Is Nothing Then
-                    sScript = GetDisplayScript(utTree.SelectedNodes(0), oName, oObj)
-                    oWindow.ScriptName = oName
+                    sScript = GetDisplayScript(utTree.SelectedNodes(0), sName, oObj)
+                    oWindow.ScriptName = sName
                     PropertyGrid1.SelectedObject = oObj
                     PropertyGrid1.ExpandAllGridItems()
                 Else

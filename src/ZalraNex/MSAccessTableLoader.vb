@@ -69,7 +69,7 @@ Public Class MSAccessTableLoader
                 ' passes the name as the provider stores it.
                 If UCase(.Item("TABLE_NAME")) = TableName.ToUpper Then
                     Dim sName As String = CStr(.Item("COLUMN_NAME"))
-                    Dim sType As String = DradaVoDataType(CLng(.Item("DATA_TYPE")))
+                    Dim sType As String = GetBestTextMatchFromDataType(CLng(.Item("DATA_TYPE")))
                     ' A null length, precision or scale becomes 0, so 0 also means the provider
                     ' reported no value, as for a non-character column.
                     If Not IsDBNull(oRow.Item("CHARACTER_MAXIMUM_LENGTH")) Then

@@ -58,7 +58,7 @@ Public Class SQLFunctionLoader
         FillUDT()
         objConn.Close()
 
-        ' KeyWords.xml is read from the application folder; if it has no table or no rows, IsField
+        ' KeyWords.xml is read from the application folder; if it has no table or no rows, IsKeyWord
         ' treats every name as a non-keyword.
         objKeyWordDataSet.ReadXml(Application.StartupPath & "\KeyWords.xml")
     End Sub
@@ -375,7 +375,7 @@ Public Class SQLFunctionLoader
     ''' <param name="KeyWord">The STring to be Tested</param>
     ''' <returns>Boolean Confirming if value is a KeyWord</returns>
     ''' <remarks></remarks>
-    Private Function IsField(ByVal KeyWord As String) As Boolean
+    Private Function IsKeyWord(ByVal KeyWord As String) As Boolean
         If objKeyWordDataSet Is Nothing OrElse objKeyWordDataSet.Tables.Count = 0 OrElse objKeyWordDataSet.Tables(0).Rows.Count = 0 Then Return False
         Dim objRow As DataRow
         For Each objRow In objKeyWordDataSet.Tables(0).Rows
@@ -424,7 +424,7 @@ Public Class SQLFunctionLoader
         ' The prefix is added for a keyword or a leading digit, e.g. "@2nd Value" with prefix "P"
         ' gives "P2nd_Value". A name that is empty after trimming and removing the @ throws here
         ' on Substring.
-        If IsField(NewName.ToString) OrElse (Asc(OldName.Substring(0, 1)) > 47 AndAlso Asc(OldName.Substring(0, 1)) < 58) Then
+        If IsKeyWord(NewName.ToString) OrElse (Asc(OldName.Substring(0, 1)) > 47 AndAlso Asc(OldName.Substring(0, 1)) < 58) Then
             Return Prefix & NewName.ToString
         Else
             Return NewName.ToString

@@ -107,10 +107,10 @@ Public Class SQLTableLoader
         Dim DefaultValue As String = ""
         Dim IsNullable As Boolean = False
         Dim IsPK As Boolean = False
-        Dim IsUdtField As Boolean = False
-        Dim IsIndexField As Boolean = False
+        Dim IsFKField As Boolean = False
+        Dim IsIdentityField As Boolean = False
         Dim Description As String = ""
-        Dim fieldNameNoPrefix As String
+        Dim UserTypeName As String
         For Each r In mColumns.Rows
             If UCase(r("TABLE_NAME")) = TableName.ToUpper Then
                 ColumnName = r("COLUMN_NAME")
@@ -125,18 +125,18 @@ Public Class SQLTableLoader
                     If Not IsDBNull(r("COLUMN_DEFAULT")) Then DefaultValue = r("COLUMN_DEFAULT") Else DefaultValue = ""
                     IsNullable = r("IS_NULLABLE")
                     IsPK = Me.IsPK(TableName, r("COLUMN_NAME"))
-                    IsUdtField = IsFK(TableName, r("COLUMN_NAME"))
-                    IsIndexField = isIndex(TableName, r("COLUMN_NAME"))
+                    IsFKField = IsFK(TableName, r("COLUMN_NAME"))
+                    IsIdentityField = isIndex(TableName, r("COLUMN_NAME"))
                     If Not IsDBNull(r("DESCRIPTION")) Then Description = r("DESCRIPTION") Else Description = ""
                     ' Falls back to the base type name when the column is not a user-defined
                     ' type.
-                    fieldNameNoPrefix = getUDTtype(r("TABLE_NAME"), ColumnName, columnDataType)
+                    UserTypeName = getUDTtype(r("TABLE_NAME"), ColumnName, columnDataType)
 
                     ' ColumnName is replaced only after all lookups, which need the raw
                     ' database name.
                     ColumnName = _getTableNaming(r("COLUMN_NAME"), "C")
                     _SQLName = _getSafeName(r("COLUMN_NAME"))
-                    Dim f As New Field(ColumnName, columnDataType, CharLength, NumericPrecision, NumericScale, DefaultValue, IsNullable, IsPK, IsIndexField, IsUdtField, Description, fieldNameNoPrefix, _SQLName)
+                    Dim f As New Field(ColumnName, columnDataType, CharLength, NumericPrecision, NumericScale, DefaultValue, IsNullable, IsPK, IsIdentityField, IsFKField, Description, UserTypeName, _SQLName)
                     f.Table = _getTableNaming(TableName, "T")
                     SetFieldLengthBoundaries(f)
                     fc.Add(f)

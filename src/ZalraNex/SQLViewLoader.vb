@@ -208,7 +208,7 @@ Public Class SQLViewLoader
             If UCase(row("TABLE_NAME")) = TableName.ToUpper Then
                 Dim stDataType As String
                 Dim stcolumnName As String
-                Dim ColumnDefault As String
+                Dim UserTypeName As String
                 Dim Description As String
                 Dim stSQLName As String
                 stcolumnName = CStr(row("COLUMN_NAME"))
@@ -251,7 +251,7 @@ Public Class SQLViewLoader
 
                     ' Holds the user-defined type name when the column has one, else the base type
                     ' name.
-                    ColumnDefault = ViewColumnUDTName(CStr(row("TABLE_NAME")), _
+                    UserTypeName = ViewColumnUDTName(CStr(row("TABLE_NAME")), _
                                                 stcolumnName, stDataType)
                     stSQLName = GetSQLName(stcolumnName)
                     stcolumnName = GetValidName(stcolumnName, "C")
@@ -267,7 +267,7 @@ Public Class SQLViewLoader
                            blnIsIdentity, _
                            blnIsForeignKey, _
                            Description, _
-                           ColumnDefault, _
+                           UserTypeName, _
                            stSQLName)
 
                     Field.Table = GetValidName(TableName, "T")

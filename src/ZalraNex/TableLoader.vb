@@ -77,7 +77,7 @@ Public MustInherit Class TableLoader
     ''' Returns the first provider type with this DATA_TYPE and BEST_MATCH set. If none matches, or
     ''' the provider types were not read, it returns Nothing.
     ''' </summary>
-    Friend Function DradaVoDataType(ByVal lDataType As Long) As String
+    Friend Function GetBestTextMatchFromDataType(ByVal lDataType As Long) As String
         If Not mProviderTypes Is Nothing Then
             For Each dr As DataRow In mProviderTypes.Rows
                 With dr

@@ -54,7 +54,7 @@ Public Class FileCreater
             Throw New ArgumentException("There is no generated code to save")
         End If
         Dim oGenObject As New AddinsDLL.GenerationObject(oOptions)
-        Dim friend_FileCreaterDialog As IISSettings
+        Dim oIISSettings As IISSettings
         Try
             For Each oServer In pc_oServers
                 ' Get App Location....
@@ -75,35 +75,35 @@ Public Class FileCreater
                 ' Get the directory for vdir and stuff
                 If oServer.GeneratedApplicationType = GeneratedAppType.ASPX_Files OrElse oServer.GeneratedApplicationType = GeneratedAppType.ASMX_Files Then
                     ' Get the virtual directory for ASPX files.
-                    friend_FileCreaterDialog = New IISSettings(Me.c_oOptions.ProjectName, sDirectory & "UI")
+                    oIISSettings = New IISSettings(Me.c_oOptions.ProjectName, sDirectory & "UI")
                     If oServer.GeneratedApplicationType = GeneratedAppType.ASPX_Files Then
-                        friend_FileCreaterDialog.IISTitle = "Web Application"
+                        oIISSettings.IISTitle = "Web Application"
                     Else
-                        friend_FileCreaterDialog.IISTitle = "Web Service"
+                        oIISSettings.IISTitle = "Web Service"
                     End If
-                    friend_FileCreaterDialog.ShowDialog()
-                    Me.pc_sIISVirtualDirectory = friend_FileCreaterDialog.DirectoryLocation
+                    oIISSettings.ShowDialog()
+                    Me.pc_sIISVirtualDirectory = oIISSettings.DirectoryLocation
                     ' If the location is left empty the whole save stops and returns Nothing.
                     ' Files already written for earlier servers in this loop stay on disk.
                     If Me.pc_sIISVirtualDirectory.Trim = "" Then
                         Return Nothing
                     End If
-                    friend_FileCreaterDialog = Nothing
+                    oIISSettings = Nothing
                 End If
 
                 If Me.c_oOptions.CodeGenerationOptions.UseRemoting = True Then
                     ' Get the directory for vdir and stuff
-                    friend_FileCreaterDialog = New IISSettings(Me.c_oOptions.ProjectName & "DAO", sDirectory & "DAO")
-                    friend_FileCreaterDialog.IISTitle = "Remoting Data Access Objects"
-                    friend_FileCreaterDialog.ShowDialog()
-                    Me.c_sDAODirectory = friend_FileCreaterDialog.DirectoryLocation
+                    oIISSettings = New IISSettings(Me.c_oOptions.ProjectName & "DAO", sDirectory & "DAO")
+                    oIISSettings.IISTitle = "Remoting Data Access Objects"
+                    oIISSettings.ShowDialog()
+                    Me.c_sDAODirectory = oIISSettings.DirectoryLocation
                     ' As above, an empty remoting location stops the save. c_sDAODirectory is
                     ' what later replaces @@DAOURL in facade scripts and @@URL in web-service
                     ' code-behind.
                     If Me.c_sDAODirectory.Trim = "" Then
                         Return Nothing
                     End If
-                    friend_FileCreaterDialog = Nothing
+                    oIISSettings = Nothing
                 End If
 
                 ' Just save each table/view/stored procedure outside of our loop...
@@ -282,7 +282,7 @@ Public Class FileCreater
         ' because no project is added.
         Dim oProjectCollection As New ProjectCollection
         Dim sProjectGUID As String
-        Dim sOutputPath As String
+        Dim sMobileProjectName As String
         Dim oMobileFiles As FileCollection
         Dim sMobileGUID As String = GetMobileGUID()
         Dim sVersion As String
@@ -290,7 +290,7 @@ Public Class FileCreater
         sProjectGUID = System.Guid.NewGuid.ToString
 
 
-        sOutputPath = sProjectName & "MobileInterface"
+        sMobileProjectName = sProjectName & "MobileInterface"
 
         ' The version string written into the projects depends only on this option. Any value
         ' other than ".Net 2003" takes the second string. The same rule appears in
@@ -307,7 +307,7 @@ Public Class FileCreater
             If oMobileFiles.Count <> 0 Then
                 ' AddMobileFiles always adds modMain and the startup form, so once it runs
                 ' this count is never zero.
-                oProjectCollection.Add(New MobileProject(sVersion, sProjectGUID, sOutputPath, sOutputPath, c_oOptions, Me.pc_sIISVirtualDirectory, getMobileReferences(oServer, oOptions), oMobileFiles, sOutputPath, "Mobile\", c_oTemplate))
+                oProjectCollection.Add(New MobileProject(sVersion, sProjectGUID, sMobileProjectName, sMobileProjectName, c_oOptions, Me.pc_sIISVirtualDirectory, getMobileReferences(oServer, oOptions), oMobileFiles, sMobileProjectName, "Mobile\", c_oTemplate))
             End If
         End If
 
@@ -329,7 +329,7 @@ Public Class FileCreater
         ' Create solution file in :- ProjectFolder\vbproj.sln
         ' Create VBProject Folder for each project
         ' Configure views files based on generated type
-        Dim sOutputPath As String
+        Dim sOutputType As String
         ' Builds the project set for one server in a fixed order: UI, Types, DataObjects,
         ' DataAccessObjects, FaciaObjects. The UI project is added only if UI files were
         ' written, Types only when bAddTypes is set, and each other layer only when its flag
@@ -344,7 +344,7 @@ Public Class FileCreater
         Dim sTypesGUID As String
         Dim sSolutionGUID As String
         Dim bTypesGenerated As Boolean
-        Dim oAssembly As String
+        Dim sStartupObject As String
         Dim oReferenceCollection As ReferenceCollection
         Dim oAssetCollection As FileCollection
         Dim sVersion As String
@@ -384,10 +384,10 @@ Public Class FileCreater
             ' Build Projects
             Select Case oServer.GeneratedApplicationType
                 Case GeneratedAppType.WinForms
-                    oAssembly = sProjectName & "UserInterface." & "mdi" & sProjectName
+                    sStartupObject = sProjectName & "UserInterface." & "mdi" & sProjectName
                     ' "WinExe", "web" and "Library" are passed on as the output type of each
                     ' project.
-                    sOutputPath = "WinExe"
+                    sOutputType = "WinExe"
                     sVBFolder = "UI\"
                     sName = sProjectName & "UserInterface"
                     oAssetCollection = New FileCollection
@@ -404,11 +404,11 @@ Public Class FileCreater
                     ' The project is always created once c_bUI is set. The same holds for the
                     ' web projects, because Styles.css and Web.Config are always added.
                     If oAssetCollection.Count <> 0 Then
-                        oProjectCollection.Add(New Project(sVersion, sUIGUID, sName, sName, oAssembly, oReferenceCollection, oAssetCollection, sOutputPath, sVBFolder, sName, "UI\", c_oTemplate, c_oOptions))
+                        oProjectCollection.Add(New Project(sVersion, sUIGUID, sName, sName, sStartupObject, oReferenceCollection, oAssetCollection, sOutputType, sVBFolder, sName, "UI\", c_oTemplate, c_oOptions))
                     End If
 
                 Case GeneratedAppType.ASPX_Files
-                    sOutputPath = "web"
+                    sOutputType = "web"
                     ' For web projects the project folder is the virtual directory returned by
                     ' the IIS dialog, not a folder under the project directory.
                     sVBFolder = Me.pc_sIISVirtualDirectory
@@ -424,11 +424,11 @@ Public Class FileCreater
                     oReferenceCollection.Add(New Reference(sProjectName & "DataObjects", sDataGUID, sSolutionGUID, c_oOptions))
                     Call Me.AddASPXPages(oServer, oAssetCollection, oOptions)
                     If oAssetCollection.Count <> 0 Then
-                        oProjectCollection.Add(New Project(sVersion, sUIGUID, sName, sName, oAssembly, oReferenceCollection, oAssetCollection, sOutputPath, sVBFolder, sName, "UI\", c_oTemplate, c_oOptions))
+                        oProjectCollection.Add(New Project(sVersion, sUIGUID, sName, sName, sStartupObject, oReferenceCollection, oAssetCollection, sOutputType, sVBFolder, sName, "UI\", c_oTemplate, c_oOptions))
                     End If
 
                 Case GeneratedAppType.ASMX_Files
-                    sOutputPath = "web"
+                    sOutputType = "web"
                     sVBFolder = Me.pc_sIISVirtualDirectory
                     sName = sProjectName & "Services"
                     oAssetCollection = New FileCollection
@@ -442,7 +442,7 @@ Public Class FileCreater
                     oReferenceCollection.Add(New Reference(sProjectName & "DataAccessObjects", sDAOGUID, sSolutionGUID, c_oOptions))
                     Call Me.AddASMXPages(oServer, oAssetCollection, oOptions)
                     If oAssetCollection.Count <> 0 Then
-                        oProjectCollection.Add(New Project(sVersion, sUIGUID, sName, sName, oAssembly, oReferenceCollection, oAssetCollection, sOutputPath, sVBFolder, sName, "UI\", c_oTemplate, c_oOptions))
+                        oProjectCollection.Add(New Project(sVersion, sUIGUID, sName, sName, sStartupObject, oReferenceCollection, oAssetCollection, sOutputType, sVBFolder, sName, "UI\", c_oTemplate, c_oOptions))
                     End If
                 Case Else
 
@@ -452,9 +452,9 @@ Public Class FileCreater
         ' Every project gets a Types reference when bAddTypes is set. The Types project itself
         ' is added only if some database has a non-blank TypeScript.
         If bAddTypes = True Then
-            oAssembly = ""
+            sStartupObject = ""
 
-            sOutputPath = "Library"
+            sOutputType = "Library"
             sVBFolder = "Types\"
             sName = sProjectName & "Types"
             oAssetCollection = New FileCollection
@@ -475,14 +475,14 @@ Public Class FileCreater
             Next
 
             If bTypesGenerated = True Then
-                oProjectCollection.Add(New Project(sVersion, sTypesGUID, sName, sName, oAssembly, oReferenceCollection, oAssetCollection, sOutputPath, sVBFolder, sName, sVBFolder, c_oTemplate, c_oOptions))
+                oProjectCollection.Add(New Project(sVersion, sTypesGUID, sName, sName, sStartupObject, oReferenceCollection, oAssetCollection, sOutputType, sVBFolder, sName, sVBFolder, c_oTemplate, c_oOptions))
             End If
 
         End If
 
         If Me.c_bDO = True Then
-            oAssembly = ""
-            sOutputPath = "Library"
+            sStartupObject = ""
+            sOutputType = "Library"
             sVBFolder = "DO\"
             sName = sProjectName & "DataObjects"
             oAssetCollection = New FileCollection
@@ -497,13 +497,13 @@ Public Class FileCreater
 
             Call Me.AddDataObjects(oServer, oAssetCollection)
             If oAssetCollection.Count <> 0 Then
-                oProjectCollection.Add(New Project(sVersion, sDataGUID, sName, sName, oAssembly, oReferenceCollection, oAssetCollection, sOutputPath, sVBFolder, sName, sVBFolder, c_oTemplate, c_oOptions))
+                oProjectCollection.Add(New Project(sVersion, sDataGUID, sName, sName, sStartupObject, oReferenceCollection, oAssetCollection, sOutputType, sVBFolder, sName, sVBFolder, c_oTemplate, c_oOptions))
             End If
         End If
 
         If Me.c_bDAO = True Then
-            oAssembly = ""
-            sOutputPath = "Library"
+            sStartupObject = ""
+            sOutputType = "Library"
             sVBFolder = "DAO\"
             sName = sProjectName & "DataAccessObjects"
             oAssetCollection = New FileCollection
@@ -518,13 +518,13 @@ Public Class FileCreater
 
             Call Me.AddDataAccessObjects(oServer, oAssetCollection)
             If oAssetCollection.Count <> 0 Then
-                oProjectCollection.Add(New Project(sVersion, sDAOGUID, sName, sName, oAssembly, oReferenceCollection, oAssetCollection, sOutputPath, sVBFolder, sName, sVBFolder, c_oTemplate, c_oOptions))
+                oProjectCollection.Add(New Project(sVersion, sDAOGUID, sName, sName, sStartupObject, oReferenceCollection, oAssetCollection, sOutputType, sVBFolder, sName, sVBFolder, c_oTemplate, c_oOptions))
             End If
         End If
 
         If Me.c_bFO = True Then
-            oAssembly = ""
-            sOutputPath = "Library"
+            sStartupObject = ""
+            sOutputType = "Library"
             sVBFolder = "FO\"
             sName = sProjectName & "FaciaObjects"
             oAssetCollection = New FileCollection
@@ -543,7 +543,7 @@ Public Class FileCreater
 
             Call Me.AddFaciaObjects(oServer, oAssetCollection)
             If oAssetCollection.Count <> 0 Then
-                oProjectCollection.Add(New Project(sVersion, sFaciaGUID, sName, sName, oAssembly, oReferenceCollection, oAssetCollection, sOutputPath, sVBFolder, sName, sVBFolder, c_oTemplate, c_oOptions))
+                oProjectCollection.Add(New Project(sVersion, sFaciaGUID, sName, sName, sStartupObject, oReferenceCollection, oAssetCollection, sOutputType, sVBFolder, sName, sVBFolder, c_oTemplate, c_oOptions))
             End If
         End If
         ' Create Solution File
@@ -716,26 +716,26 @@ Public Class FileCreater
         For Each oDatabase In oServer.DatabaseCollection
             For Each oTable In oDatabase.Tables
                 ' Add User Interface Item
-                If CType(oTable, BaseTable).WebServices Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & CType(oTable, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Filter" & CType(oTable, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oTable, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
+                If oTable.WebServices Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & oTable.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Filter" & oTable.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oTable.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
                 End If
             Next
             For Each oView In oDatabase.Views
                 ' Add User Interface Item
-                If CType(oView, BaseTable).WebServices Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & CType(oView, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Filter" & CType(oView, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oView, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
+                If oView.WebServices Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & oView.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Filter" & oView.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oView.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
                 End If
             Next
             For Each oStoredFunction In oDatabase.StoredFunctions
                 ' Add User Interface Item
-                If CType(oStoredFunction, BaseTable).WebServices Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & CType(oStoredFunction, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Filter" & CType(oStoredFunction, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oStoredFunction, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
+                If oStoredFunction.WebServices Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & oStoredFunction.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Filter" & oStoredFunction.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oStoredFunction.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Form", oOptions))
                 End If
             Next
 
@@ -755,23 +755,23 @@ Public Class FileCreater
         For Each oDatabase In oServer.DatabaseCollection
             For Each oTable In oDatabase.Tables
                 ' Add User Interface Item
-                If CType(oTable, BaseTable).WebServices Is Nothing = False Then
-                    oAssetCollection.Add(New ASPXFile(CType(oTable, BaseTable).GenerateName & ".asmx", oOptions))
-                    oAssetCollection.Add(New ASPXVBFile(CType(oTable, BaseTable).GenerateName & ".asmx." & CodeSuffix(CodeType.CodeSuffix), CType(oTable, BaseTable).GenerateName & ".asmx", oOptions))
+                If oTable.WebServices Is Nothing = False Then
+                    oAssetCollection.Add(New ASPXFile(oTable.GenerateName & ".asmx", oOptions))
+                    oAssetCollection.Add(New ASPXVBFile(oTable.GenerateName & ".asmx." & CodeSuffix(CodeType.CodeSuffix), oTable.GenerateName & ".asmx", oOptions))
                 End If
             Next
             For Each oView In oDatabase.Views
                 ' Add User Interface Item
-                If CType(oView, BaseTable).WebServices Is Nothing = False Then
-                    oAssetCollection.Add(New ASPXFile(CType(oView, BaseTable).GenerateName & ".asmx", oOptions))
-                    oAssetCollection.Add(New ASPXVBFile(CType(oView, BaseTable).GenerateName & ".asmx." & CodeSuffix(CodeType.CodeSuffix), CType(oView, BaseTable).GenerateName & ".asmx", oOptions))
+                If oView.WebServices Is Nothing = False Then
+                    oAssetCollection.Add(New ASPXFile(oView.GenerateName & ".asmx", oOptions))
+                    oAssetCollection.Add(New ASPXVBFile(oView.GenerateName & ".asmx." & CodeSuffix(CodeType.CodeSuffix), oView.GenerateName & ".asmx", oOptions))
                 End If
             Next
             For Each oStoredFunction In oDatabase.StoredFunctions
                 ' Add User Interface Item
-                If CType(oStoredFunction, BaseTable).WebServices Is Nothing = False Then
-                    oAssetCollection.Add(New ASPXFile(CType(oStoredFunction, BaseTable).GenerateName & ".asmx", oOptions))
-                    oAssetCollection.Add(New ASPXVBFile(CType(oStoredFunction, BaseTable).GenerateName & ".asmx." & CodeSuffix(CodeType.CodeSuffix), CType(oStoredFunction, BaseTable).GenerateName & ".asmx", oOptions))
+                If oStoredFunction.WebServices Is Nothing = False Then
+                    oAssetCollection.Add(New ASPXFile(oStoredFunction.GenerateName & ".asmx", oOptions))
+                    oAssetCollection.Add(New ASPXVBFile(oStoredFunction.GenerateName & ".asmx." & CodeSuffix(CodeType.CodeSuffix), oStoredFunction.GenerateName & ".asmx", oOptions))
                 End If
             Next
 
@@ -792,35 +792,35 @@ Public Class FileCreater
         For Each oDatabase In oServer.DatabaseCollection
             For Each oTable In oDatabase.Tables
                 ' Add User Interface Item
-                If CType(oTable, BaseTable).UserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & CType(oTable, BaseTable).GenerateName & ".aspx", oOptions))
-                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & CType(oTable, BaseTable).GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & CType(oTable, BaseTable).GenerateName & ".aspx", oOptions))
+                If oTable.UserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & oTable.GenerateName & ".aspx", oOptions))
+                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & oTable.GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & oTable.GenerateName & ".aspx", oOptions))
                 End If
-                If CType(oTable, BaseTable).FindUserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oTable, BaseTable).GenerateName & ".aspx", oOptions))
-                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oTable, BaseTable).GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oTable, BaseTable).GenerateName & ".aspx", oOptions))
+                If oTable.FindUserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oTable.GenerateName & ".aspx", oOptions))
+                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oTable.GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oTable.GenerateName & ".aspx", oOptions))
                 End If
             Next
             For Each oView In oDatabase.Views
                 ' Add User Interface Item
-                If CType(oView, BaseTable).UserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & CType(oView, BaseTable).GenerateName & ".aspx", oOptions))
-                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & CType(oView, BaseTable).GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & CType(oView, BaseTable).GenerateName & ".aspx", oOptions))
+                If oView.UserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & oView.GenerateName & ".aspx", oOptions))
+                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & oView.GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & oView.GenerateName & ".aspx", oOptions))
                 End If
-                If CType(oView, BaseTable).FindUserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oView, BaseTable).GenerateName & ".aspx", oOptions))
-                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oView, BaseTable).GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oView, BaseTable).GenerateName & ".aspx", oOptions))
+                If oView.FindUserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oView.GenerateName & ".aspx", oOptions))
+                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oView.GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oView.GenerateName & ".aspx", oOptions))
                 End If
             Next
             For Each oStoredFunction In oDatabase.StoredFunctions
                 ' Add User Interface Item
-                If CType(oStoredFunction, BaseTable).UserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & CType(oStoredFunction, BaseTable).GenerateName & ".aspx", oOptions))
-                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & CType(oStoredFunction, BaseTable).GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & CType(oStoredFunction, BaseTable).GenerateName & ".aspx", oOptions))
+                If oStoredFunction.UserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & oStoredFunction.GenerateName & ".aspx", oOptions))
+                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & oStoredFunction.GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & oStoredFunction.GenerateName & ".aspx", oOptions))
                 End If
-                If CType(oStoredFunction, BaseTable).FindUserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oStoredFunction, BaseTable).GenerateName & ".aspx", oOptions))
-                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oStoredFunction, BaseTable).GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oStoredFunction, BaseTable).GenerateName & ".aspx", oOptions))
+                If oStoredFunction.FindUserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New ASPXFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oStoredFunction.GenerateName & ".aspx", oOptions))
+                    oAssetCollection.Add(New ASPXVBFile(oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oStoredFunction.GenerateName & ".aspx." & CodeSuffix(CodeType.CodeSuffix), oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oStoredFunction.GenerateName & ".aspx", oOptions))
                 End If
             Next
 
@@ -850,29 +850,29 @@ Public Class FileCreater
         For Each oDatabase In oServer.DatabaseCollection
             For Each oTable In oDatabase.Tables
                 ' Add User Interface Item
-                If CType(oTable, BaseTable).UserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & CType(oTable, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oTable.UserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & oTable.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
-                If CType(oTable, BaseTable).FindUserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oTable, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oTable.FindUserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oTable.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
             For Each oView In oDatabase.Views
                 ' Add User Interface Item
-                If CType(oView, BaseTable).UserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & CType(oView, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oView.UserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & oView.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
-                If CType(oView, BaseTable).FindUserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oView, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oView.FindUserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oView.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
             For Each oStoredFunction In oDatabase.StoredFunctions
                 ' Add User Interface Item
-                If CType(oStoredFunction, BaseTable).UserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & CType(oStoredFunction, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oStoredFunction.UserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & oStoredFunction.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
-                If CType(oStoredFunction, BaseTable).FindUserInterfaceObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & CType(oStoredFunction, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oStoredFunction.FindUserInterfaceObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(c_oOptions.InterfaceGenerationOptions.FormPrefix & "Locate" & oStoredFunction.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
 
@@ -894,18 +894,18 @@ Public Class FileCreater
         Dim oStoredFunction As StoredFunction
         For Each oDatabase In oServer.DatabaseCollection
             For Each oTable In oDatabase.Tables
-                If CType(oTable, BaseTable).DataObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(CType(oTable, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oTable.DataObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(oTable.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
             For Each oView In oDatabase.Views
-                If CType(oView, BaseTable).DataObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(CType(oView, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oView.DataObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(oView.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
             For Each oStoredFunction In oDatabase.StoredFunctions
-                If CType(oStoredFunction, BaseTable).DataObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(CType(oStoredFunction, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oStoredFunction.DataObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(oStoredFunction.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
 
@@ -925,18 +925,18 @@ Public Class FileCreater
         Dim oStoredFunction As StoredFunction
         For Each oDatabase In oServer.DatabaseCollection
             For Each oTable In oDatabase.Tables
-                If CType(oTable, BaseTable).DataAccesObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(CType(oTable, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oTable.DataAccesObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(oTable.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
             For Each oView In oDatabase.Views
-                If CType(oView, BaseTable).DataAccesObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(CType(oView, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oView.DataAccesObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(oView.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
             For Each oStoredFunction In oDatabase.StoredFunctions
-                If CType(oStoredFunction, BaseTable).DataAccesObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(CType(oStoredFunction, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oStoredFunction.DataAccesObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(oStoredFunction.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
             ' This test sits inside the database loop, so with N databases the Web.Config
@@ -961,18 +961,18 @@ Public Class FileCreater
         Dim oStoredFunction As StoredFunction
         For Each oDatabase In oServer.DatabaseCollection
             For Each oTable In oDatabase.Tables
-                If CType(oTable, BaseTable).FaciaObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(CType(oTable, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oTable.FaciaObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(oTable.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
             For Each oView In oDatabase.Views
-                If CType(oView, BaseTable).FaciaObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(CType(oView, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oView.FaciaObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(oView.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
             For Each oStoredFunction In oDatabase.StoredFunctions
-                If CType(oStoredFunction, BaseTable).FaciaObject Is Nothing = False Then
-                    oAssetCollection.Add(New VBFile(CType(oStoredFunction, BaseTable).GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
+                If oStoredFunction.FaciaObject Is Nothing = False Then
+                    oAssetCollection.Add(New VBFile(oStoredFunction.GenerateName & "." & CodeSuffix(CodeType.CodeSuffix), "Code", c_oOptions))
                 End If
             Next
 
@@ -1059,15 +1059,15 @@ Public Class FileCreater
                         ' the code-behind name written below. For example, GenerateName
                         ' "Customer" with a CodeSuffix of "vb" gives "Customer.asmx.vb". Both
                         ' results are stored back on the object.
-                        CType(oGenerationObject.BaseObject, BaseTable).WebServices.Script = CType(oGenerationObject.BaseObject, BaseTable).WebServices.Script.Replace("@@LANGUAGE", Me.c_oTemplate.GetItem("ASMXLanguage"))
-                        CType(oGenerationObject.BaseObject, BaseTable).WebServices.Script = CType(oGenerationObject.BaseObject, BaseTable).WebServices.Script.Replace("@@FILENAME", CType(oGenerationObject.BaseObject, BaseTable).GenerateName & ".asmx." & CodeSuffix(CodeType.CodeSuffix))
+                        oGenerationObject.BaseObject.WebServices.Script = oGenerationObject.BaseObject.WebServices.Script.Replace("@@LANGUAGE", Me.c_oTemplate.GetItem("ASMXLanguage"))
+                        oGenerationObject.BaseObject.WebServices.Script = oGenerationObject.BaseObject.WebServices.Script.Replace("@@FILENAME", oGenerationObject.BaseObject.GenerateName & ".asmx." & CodeSuffix(CodeType.CodeSuffix))
                         CreateFile(sDirectory & "UI\", oGenerationObject.BaseObject.GenerateName & ".asmx", oGenerationObject.BaseObject.WebServices.Script)
                     End If
                     If oGenerationObject.BaseObject.WebServices.CodeBehind Is Nothing = False Then
                         If Me.c_oOptions.CodeGenerationOptions.UseRemoting = True Then
                             ' @@URL is replaced only when remoting is on; otherwise the
                             ' code-behind is written exactly as generated.
-                            CType(oGenerationObject.BaseObject, BaseTable).WebServices.CodeBehind = CType(oGenerationObject.BaseObject, BaseTable).WebServices.CodeBehind.Replace("@@URL", Me.c_sDAODirectory)
+                            oGenerationObject.BaseObject.WebServices.CodeBehind = oGenerationObject.BaseObject.WebServices.CodeBehind.Replace("@@URL", Me.c_sDAODirectory)
                         End If
                         CreateFile(sDirectory & "UI\", oGenerationObject.BaseObject.GenerateName & ".asmx." & CodeSuffix(CodeType.CodeSuffix), oGenerationObject.BaseObject.WebServices.CodeBehind)
                     End If

@@ -42,11 +42,11 @@ Public Class IISSettings
 
         ' txtServer still holds its designer text here, so the first site list comes from that
         ' server.
-        PopulateServerList(txtServer.Text)
+        PopulateSiteList(txtServer.Text)
 
     End Sub
 
-    Private Sub PopulateServerList(ByVal ServerName As String)
+    Private Sub PopulateSiteList(ByVal ServerName As String)
         Dim r As System.DirectoryServices.DirectoryEntry
         Dim d As System.DirectoryServices.DirectoryEntry
         d = New System.DirectoryServices.DirectoryEntry("IIS://" & ServerName & "/W3SVC")
@@ -87,14 +87,14 @@ Public Class IISSettings
 
     Private Function CreateIISFolder() As String
         Dim i As Integer
-        Dim t As IISManager
+        Dim oIISManager As IISManager
 
-        t = New IISManager(txtServer.Text)
+        oIISManager = New IISManager(txtServer.Text)
         i = GetSiteIndex(txtServer.Text, CStr(cboSite.SelectedItem))
         ' When no site matches, the function returns Nothing. btnCreate_Click treats that like an
         ' empty string, because Nothing = "" is True in VB.
         If i > -1 Then
-            Return t.CreateVDir(CStr(cboSite.SelectedItem), m_strVirtualDirectory, m_strIISPath, chkRoot.Checked, chkRead.Checked, chkWrite.Checked, chkExecute.Checked, chkNTML.Checked, chkDefaultDoc.Checked, chkBrowsing.Checked, i, chkScript.Checked)
+            Return oIISManager.CreateVDir(CStr(cboSite.SelectedItem), m_strVirtualDirectory, m_strIISPath, chkRoot.Checked, chkRead.Checked, chkWrite.Checked, chkExecute.Checked, chkNTML.Checked, chkDefaultDoc.Checked, chkBrowsing.Checked, i, chkScript.Checked)
         End If
     End Function
 
@@ -105,7 +105,7 @@ Public Class IISSettings
             QuickFill()
         End If
 
-        PopulateServerList(txtServer.Text)
+        PopulateSiteList(txtServer.Text)
     End Sub
 
     Private Sub btnCreate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCreate.Click

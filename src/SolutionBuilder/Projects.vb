@@ -244,9 +244,7 @@ Public Class Project
   ''' </summary>
   Public Overridable ReadOnly Property ProjectReference(ByVal oTemplate As Template) As String
     Get
-      Dim strOutput As String
-      strOutput = oTemplate.GetItem("ProjectReference").Replace("@@PROJECTGUID", mProjectGuid)
-      Return strOutput
+      Return oTemplate.GetItem("ProjectReference").Replace("@@PROJECTGUID", mProjectGuid)
     End Get
   End Property
 
@@ -304,19 +302,19 @@ Public Class Project
   ''' Builds one configuration block. True gives the Debug block and False gives the Release
   ''' block. MyBuildXML calls it once with each value.
   ''' </summary>
-  Private Function MyConfigXML(ByVal bTrueFalse As Boolean) As String
+  Private Function MyConfigXML(ByVal bDebug As Boolean) As String
     Dim strOutput As String
     Dim objTemplate As New Template("XML", Application.StartupPath & "\StudioProjectTemplate.xml", mGenObject)
     strOutput = objTemplate.GetItem("ConfigXML")
-    If bTrueFalse Then
+    If bDebug Then
       strOutput = strOutput.Replace("@@CONFIGTYPE", "Debug")
     Else
       strOutput = strOutput.Replace("@@CONFIGTYPE", "Release")
     End If
     ' Boolean.ToString gives "True" or "False". For Debug this yields DEFINEDEBUG=True and
     ' OPTIMIZE=False, and for Release the reverse. The two flags are always opposite.
-    strOutput = strOutput.Replace("@@DEFINEDEBUG", bTrueFalse.ToString)
-    strOutput = strOutput.Replace("@@OPTIMIZE", (Not bTrueFalse).ToString)
+    strOutput = strOutput.Replace("@@DEFINEDEBUG", bDebug.ToString)
+    strOutput = strOutput.Replace("@@OPTIMIZE", (Not bDebug).ToString)
     Return strOutput
   End Function
 
@@ -448,9 +446,7 @@ Public Class MobileProject
 
   Public Overrides ReadOnly Property ProjectReference(ByVal oTemplate As Template) As String
     Get
-      Dim strOutput As String
-      strOutput = oTemplate.GetItem("MobileProjectReference").Replace("@@PROJECTGUID", mProjectGuid)
-      Return strOutput
+      Return oTemplate.GetItem("MobileProjectReference").Replace("@@PROJECTGUID", mProjectGuid)
     End Get
   End Property
 
@@ -474,11 +470,9 @@ Public Class MobileProject
   End Function
 
   Private Function MyFilesXML() As String
-    Dim strOutput As String
     ' The file list is inserted directly, with no "Files" wrapper item, unlike
     ' Project.MyFilesXML.
-    strOutput = mFiles.GetXML
-    Return strOutput
+    Return mFiles.GetXML
   End Function
 
   Private Function MyLanguage() As String

@@ -40,7 +40,7 @@ Namespace IISMgrAddin
             ByVal DefaultDoc As Boolean, ByVal Browsing As Boolean, ByVal webSiteNum As Integer, ByVal Script As Boolean) As String
 
             Dim strReturnMessage As String = String.Empty
-            Dim Website1 As String
+            Dim sUrlHost As String
             Dim newDir As DirectoryEntry
             Dim vdir As DirectoryEntry
             Dim url As String
@@ -49,9 +49,9 @@ Namespace IISMgrAddin
             ' The default site is addressed by the server name; any other site name is used as the
             ' URL host as given.
             If WebSite = "Default Web Site" Then
-                Website1 = Me.m_ServerName
+                sUrlHost = Me.m_ServerName
             Else
-                Website1 = WebSite
+                sUrlHost = WebSite
             End If
 
             Dim appIsolatedEntry As DirectoryEntry = New DirectoryEntry("IIS://" & Me.m_ServerName & _
@@ -91,10 +91,10 @@ Namespace IISMgrAddin
                     End If
                 Next
                 newDir = objVirtualDir.Children.Add(VDirName, m_VirDirSchemaName)
-                strReturnMessage = "http://" & Website1 & "/" & VDirName & "/"
+                strReturnMessage = "http://" & sUrlHost & "/" & VDirName & "/"
             Else
                 newDir = objVirtualDir
-                strReturnMessage = "http://" & Website1 & "/"
+                strReturnMessage = "http://" & sUrlHost & "/"
             End If
 
             newDir.Properties("AccessRead")(0) = Read

@@ -49,7 +49,7 @@ Public Class Addin
             Select Case pOption
 
                 Case 0
-                    CreateWebAppGenerator()
+                    GenerateWebApp()
 
             End Select
         Catch Ex As Exception
@@ -77,7 +77,7 @@ Public Class Addin
     ''' built. Errors from any step go to ReportError instead of being rethrown, and Finished is
     ''' raised in every case.
     ''' </summary>
-    Private Sub CreateWebAppGenerator()
+    Private Sub GenerateWebApp()
         Dim mblnWriteFile As Boolean = False
 
         RaiseEvent ReportMessage("Generating Web Application")
@@ -104,7 +104,7 @@ Public Class Addin
                 ' selectable object.
                 If mblnWriteFile Then
                     objServer.SupportingScript = CreateSupportFiles(objServer.DatabaseCollection)
-                    objServer.MainFormScript = CreateManifest()
+                    objServer.MainFormScript = CreateStyleSheet()
 
                 End If
             Next
@@ -174,13 +174,13 @@ Public Class Addin
         Dim objS As ServersDLL.DataLayer.StoredFunction
         Dim objV As ServersDLL.DataLayer.View
         Dim mblnWriteFile As Boolean
-        Dim marrTables As ArrayList
+        Dim arrPageLinks As ArrayList
 
         objG = New AddinsDLL.GenerationObject(Options)
         mblnWriteFile = False
         ' The links cover every selectable object in all databases of the server, so each page can
         ' navigate across databases.
-        marrTables = BuildPageLinks(objServer)
+        arrPageLinks = BuildPageLinks(objServer)
 
         'EXECUTE TABLES
         For Each objT In objDB.Tables
@@ -188,8 +188,8 @@ Public Class Addin
             If objG.SelectAllowed Then
 
                 objU = New ServersDLL.DataLayer.UIObject
-                objU.Script = BuildLocateForm(objDB, objG, marrTables)
-                objT.FindUICodeBehind = BuildLocateCodeBehind(objG, objDB, marrTables)
+                objU.Script = BuildLocateForm(objDB, objG, arrPageLinks)
+                objT.FindUICodeBehind = BuildLocateCodeBehind(objG, objDB, arrPageLinks)
                 objT.FindUserInterfaceObject = objU
                 mblnWriteFile = True
             End If
@@ -201,8 +201,8 @@ Public Class Addin
             objG.BaseObject = objV
             If objG.SelectAllowed Then
                 objU = New ServersDLL.DataLayer.UIObject
-                objU.Script = BuildLocateForm(objDB, objG, marrTables)
-                objV.FindUICodeBehind = BuildLocateCodeBehind(objG, objDB, marrTables)
+                objU.Script = BuildLocateForm(objDB, objG, arrPageLinks)
+                objV.FindUICodeBehind = BuildLocateCodeBehind(objG, objDB, arrPageLinks)
                 objV.FindUserInterfaceObject = objU
                 mblnWriteFile = True
             End If
@@ -214,8 +214,8 @@ Public Class Addin
             objG.BaseObject = objS
             If objG.SelectAllowed Then
                 objU = New ServersDLL.DataLayer.UIObject
-                objU.Script = BuildLocateForm(objDB, objG, marrTables)
-                objS.FindUICodeBehind = BuildLocateCodeBehind(objG, objDB, marrTables)
+                objU.Script = BuildLocateForm(objDB, objG, arrPageLinks)
+                objS.FindUICodeBehind = BuildLocateCodeBehind(objG, objDB, arrPageLinks)
 
                 objS.FindUserInterfaceObject = objU
                 mblnWriteFile = True
@@ -231,7 +231,7 @@ Public Class Addin
     ''' Builds the search page markup. Tokens for features the options turn off are replaced with
     ''' empty text, so none remain in the output.
     ''' </summary>
-    Private Function BuildLocateForm(ByVal objDB As Database, ByVal objG As AddinsDLL.GenerationObject, ByVal marrTables As ArrayList) As String
+    Private Function BuildLocateForm(ByVal objDB As Database, ByVal objG As AddinsDLL.GenerationObject, ByVal arrPageLinks As ArrayList) As String
 
         Dim objT As AddinsDLL.Template
         Dim strF As String
@@ -271,7 +271,7 @@ Public Class Addin
             strF = strF.Replace("@@ADDNEWBUTTON", "")
 
         End If
-        strF = strF.Replace("@@PAGELINKS", BuildPageLinks(marrTables, objT))
+        strF = strF.Replace("@@PAGELINKS", BuildPageLinks(arrPageLinks, objT))
 
         strF = strF.Replace("@@DATAGRIDNAME", Options.InterfaceGenerationOptions.GridPrefix & objG.GenerationName & "Grid")
         strF = strF.Replace("@@DATACOLUMNS", BuildColumns(objG, objT))
@@ -295,8 +295,8 @@ Public Class Addin
         Dim sbItems As New StringBuilder
         Dim strControlType As String
         Dim intLines As Integer
-        Dim intHeight As Integer
-        Dim intMaxHeight As Integer
+        Dim intWidth As Integer
+        Dim intMaxWidth As Integer
 
         For Each objF In objG.Fields
             If Not objG.IsBinaryArray(objF.Type) AndAlso objF.IsInputOnly Then
@@ -309,18 +309,18 @@ Public Class Addin
                     ' Fields shorter than 500 get a single-line box sized to the text. Longer ones
                     ' get a 600-pixel multi-line box with 6 lines.
                     If objF.Length < 500 Then
-                        intHeight = FillControlWidth(objF, intLines, objT)
+                        intWidth = FillControlWidth(objF, intLines, objT)
 
                         strItem = strItem.Replace("@@MULTILINE", "")
 
                         intLines = 1
                     Else
-                        intHeight = 600
+                        intWidth = 600
                         intLines = 6
                         strItem = strItem.Replace("@@MULTILINE", objT.GetItem("MultiLine"))
                     End If
-                    If intHeight > intMaxHeight Then intMaxHeight = intHeight
-                    strItem = strItem.Replace("@@TEXTWIDTH", intHeight.ToString)
+                    If intWidth > intMaxWidth Then intMaxWidth = intWidth
+                    strItem = strItem.Replace("@@TEXTWIDTH", intWidth.ToString)
                     ' Height is (lines - 1) * 20: 0 for a single line, 100 for 6 lines.
                     strItem = strItem.Replace("@@TEXTHEIGHT", CStr((intLines - 1) * 20))
                 ElseIf strControlType = "CheckBox" Then
@@ -355,7 +355,7 @@ Public Class Addin
     Private Function BuildColumns(ByVal objG As AddinsDLL.GenerationObject, ByVal objT As AddinsDLL.Template) As String
         Dim objF As ServersDLL.DataLayer.Field
         Dim strItem As String
-        Dim strTable1Items As String
+        Dim strColumns As String
 
         For Each objF In objG.Fields
             If Not objG.IsBinaryArray(objF.Type) AndAlso Not objF.IsInputOnly Then
@@ -365,12 +365,12 @@ Public Class Addin
                 strItem = strItem.Replace("@@CELLDATAFIELD", objF.SQLName.Replace("[", "").Replace("]", ""))
                 strItem = strItem.Replace("@@CELLTITLE", objF.Name)
 
-                strTable1Items = strTable1Items & strItem
+                strColumns = strColumns & strItem
             End If
 
         Next
 
-        Return strTable1Items
+        Return strColumns
     End Function
 
 
@@ -378,12 +378,12 @@ Public Class Addin
     ''' Turns each "link|text" entry into a PageLink fragment. Entries that do not split into
     ''' exactly two parts are skipped. An empty list returns Nothing, which removes the token.
     ''' </summary>
-    Private Function BuildPageLinks(ByVal marrTables As ArrayList, ByVal objT As AddinsDLL.Template) As String
+    Private Function BuildPageLinks(ByVal arrPageLinks As ArrayList, ByVal objT As AddinsDLL.Template) As String
         Dim strTable As String
         Dim strArray() As String
         Dim strF As String
 
-        For Each strTable In marrTables
+        For Each strTable In arrPageLinks
             strArray = strTable.Split("|"c)
             If strArray.Length = 2 Then
                 strTable = objT.GetItem("PageLink")
@@ -411,33 +411,33 @@ Public Class Addin
         Dim objV As ServersDLL.DataLayer.View
         Dim objDB As ServersDLL.DataLayer.Database
 
-        Dim marrNames As New ArrayList
+        Dim arrPageLinks As New ArrayList
 
         objG = New AddinsDLL.GenerationObject(Options)
         For Each objDB In objServer.DatabaseCollection
             For Each objT In objDB.Tables
                 objG.BaseObject = objT
                 If objG.SelectAllowed Then
-                    marrNames.Add("lnk" & objG.GenerationName & "|Locate " & objG.GenerationName)
+                    arrPageLinks.Add("lnk" & objG.GenerationName & "|Locate " & objG.GenerationName)
                 End If
             Next
 
             For Each objV In objDB.Views
                 objG.BaseObject = objV
                 If objG.SelectAllowed Then
-                    marrNames.Add("lnk" & objG.GenerationName & "|Locate " & objG.GenerationName)
+                    arrPageLinks.Add("lnk" & objG.GenerationName & "|Locate " & objG.GenerationName)
                 End If
             Next
 
             For Each objS In objDB.StoredFunctions
                 objG.BaseObject = objS
                 If objG.SelectAllowed Then
-                    marrNames.Add("lnk" & objG.GenerationName & "|Locate " & objG.GenerationName)
+                    arrPageLinks.Add("lnk" & objG.GenerationName & "|Locate " & objG.GenerationName)
                 End If
             Next
         Next
 
-        Return marrNames
+        Return arrPageLinks
 
     End Function
     ''' <summary>
@@ -453,11 +453,11 @@ Public Class Addin
         Dim mblnWriteFile As Boolean
 
         Dim objG As AddinsDLL.GenerationObject
-        Dim marrTables As ArrayList
+        Dim arrPageLinks As ArrayList
 
         objG = New AddinsDLL.GenerationObject(Options)
         mblnWriteFile = False
-        marrTables = BuildPageLinks(objServer)
+        arrPageLinks = BuildPageLinks(objServer)
 
         'EXECUTE TABLES
         For Each objT In objDB.Tables
@@ -465,8 +465,8 @@ Public Class Addin
             If objG.SelectAllowed Then
 
                 objU = New ServersDLL.DataLayer.UIObject
-                objU.Script = BuildDataForm(objG, objDB, marrTables)
-                objT.UICodeBehind = BuildDataCodeBehind(objG, objDB, marrTables)
+                objU.Script = BuildDataForm(objG, objDB, arrPageLinks)
+                objT.UICodeBehind = BuildDataCodeBehind(objG, objDB, arrPageLinks)
                 objT.UserInterfaceObject = objU
                 mblnWriteFile = True
             End If
@@ -478,8 +478,8 @@ Public Class Addin
             objG.BaseObject = objV
             If objG.SelectAllowed Then
                 objU = New ServersDLL.DataLayer.UIObject
-                objU.Script = BuildDataForm(objG, objDB, marrTables)
-                objV.UICodeBehind = BuildDataCodeBehind(objG, objDB, marrTables)
+                objU.Script = BuildDataForm(objG, objDB, arrPageLinks)
+                objV.UICodeBehind = BuildDataCodeBehind(objG, objDB, arrPageLinks)
                 objV.UserInterfaceObject = objU
                 mblnWriteFile = True
             End If
@@ -491,8 +491,8 @@ Public Class Addin
             objG.BaseObject = objS
             If objG.SelectAllowed Then
                 objU = New ServersDLL.DataLayer.UIObject
-                objU.Script = BuildDataForm(objG, objDB, marrTables)
-                objS.UICodeBehind = BuildDataCodeBehind(objG, objDB, marrTables)
+                objU.Script = BuildDataForm(objG, objDB, arrPageLinks)
+                objS.UICodeBehind = BuildDataCodeBehind(objG, objDB, arrPageLinks)
                 objS.UserInterfaceObject = objU
                 mblnWriteFile = True
             End If
@@ -505,7 +505,7 @@ Public Class Addin
     ''' <summary>
     ''' Builds the data-entry page markup. The save button appears when insert or update is allowed.
     ''' </summary>
-    Private Function BuildDataForm(ByVal objG As AddinsDLL.GenerationObject, ByVal objDB As ServersDLL.DataLayer.Database, ByVal marrTables As ArrayList) As String
+    Private Function BuildDataForm(ByVal objG As AddinsDLL.GenerationObject, ByVal objDB As ServersDLL.DataLayer.Database, ByVal arrPageLinks As ArrayList) As String
         Dim objF As ServersDLL.DataLayer.Field
         Dim objT As New AddinsDLL.Template("HTML", Application.StartupPath & "\WebFormTemplate.xml", Options)
         Dim strRelatedLinks As String = ""
@@ -544,7 +544,7 @@ Public Class Addin
                             ' Each fragment's @@TABLENAME is filled right after it is appended,
                             ' before the next fragment is added.
                             strRelatedLinks &= objT.GetItem("RelatedLink")
-                            strRelatedLinks = strRelatedLinks.Replace("@@TABLENAME", CType(objDB.Tables.FindByName(objRelatedField.Table), ServersDLL.DataLayer.BaseTable).GenerateName)
+                            strRelatedLinks = strRelatedLinks.Replace("@@TABLENAME", objDB.Tables.FindByName(objRelatedField.Table).GenerateName)
                         Next
                     End If
                 Next
@@ -560,7 +560,7 @@ Public Class Addin
             strF = strF.Replace("@@SHOWRELATEDTABLE", "")
         End If
         'Page Links
-        strF = strF.Replace("@@PAGELINKS", BuildPageLinks(marrTables, objT))
+        strF = strF.Replace("@@PAGELINKS", BuildPageLinks(arrPageLinks, objT))
 
 
         strF = strF.Replace("@@DATACONTROLS", BuildDataControls(objG, objT, objDB))
@@ -579,8 +579,8 @@ Public Class Addin
         Dim strTableItems As String
         Dim strControlType As String
         Dim intLines As Integer
-        Dim intHeight As Integer
-        Dim intMaxHeight As Integer
+        Dim intWidth As Integer
+        Dim intMaxWidth As Integer
 
         For Each objF In objG.Fields
             If Not objG.IsBinaryArray(objF.Type) AndAlso Not objF.IsInputOnly Then
@@ -594,18 +594,18 @@ Public Class Addin
                     strItem = strItem.Replace("@@MAXLENGTH", GetMaxLength(objF, objT))
 
                     If objF.Length < 500 Then
-                        intHeight = FillControlWidth(objF, intLines, objT)
+                        intWidth = FillControlWidth(objF, intLines, objT)
 
                         strItem = strItem.Replace("@@MULTILINE", "")
 
                         intLines = 1
                     Else
-                        intHeight = 600
+                        intWidth = 600
                         intLines = 6
                         strItem = strItem.Replace("@@MULTILINE", objT.GetItem("MultiLine"))
                     End If
-                    If intHeight > intMaxHeight Then intMaxHeight = intHeight
-                    strItem = strItem.Replace("@@TEXTWIDTH", intHeight.ToString)
+                    If intWidth > intMaxWidth Then intMaxWidth = intWidth
+                    strItem = strItem.Replace("@@TEXTWIDTH", intWidth.ToString)
                     strItem = strItem.Replace("@@TEXTHEIGHT", CStr((intLines - 1) * 20))
                 ElseIf strControlType = "CheckBox" Then
                     strItem = objT.GetItem("WebCheckBox")
@@ -734,20 +734,20 @@ Public Class Addin
 
     ''' <summary>
     ''' Returns a text box width in pixels, at most 600. It grows a hidden Label by 10 pixels at a
-    ''' time until a run of "A"s as long as the field's maximum length fits on one line. intHeight
+    ''' time until a run of "A"s as long as the field's maximum length fits on one line. intLines
     ''' receives the number of lines the text takes at that width, from 1 to 6. Measuring uses the
     ''' Label's default font at screen resolution, so results can differ between machines.
     ''' </summary>
-    Private Function FillControlWidth(ByVal objf As ServersDLL.DataLayer.Field, ByRef intHeight As Integer, ByVal objT As AddinsDLL.Template) As Integer
-        Dim lngX As Integer
-        Dim lngY As Integer
+    Private Function FillControlWidth(ByVal objf As ServersDLL.DataLayer.Field, ByRef intLines As Integer, ByVal objT As AddinsDLL.Template) As Integer
+        Dim intChars As Integer
+        Dim intLinesFilled As Integer
         Dim g As Graphics
         Dim lbl As New Label
 
         ' Starting at 2 lines forces at least one measuring pass.
-        lngY = 2
+        intLinesFilled = 2
         Dim sz As New SizeF
-        intHeight = 1
+        intLines = 1
 
         g = lbl.CreateGraphics
         sz.Width = lbl.Width
@@ -759,13 +759,13 @@ Public Class Addin
             lbl.Width = 600
             FillControlWidth = 600
         Else
-            Do While lngY > 1
+            Do While intLinesFilled > 1
                 sz.Width = lbl.Width
                 sz.Height = lbl.Height
-                ' lngX receives the number of characters that fitted, and lngY the number of lines
+                ' intChars receives the number of characters that fitted, and intLinesFilled the number of lines
                 ' filled in the sz box at the current label width.
-                g.MeasureString(strText, lbl.Font, sz, StringFormat.GenericDefault, lngX, lngY)
-                If lngY > 1 Then lbl.Width += 10
+                g.MeasureString(strText, lbl.Font, sz, StringFormat.GenericDefault, intChars, intLinesFilled)
+                If intLinesFilled > 1 Then lbl.Width += 10
 
                 If lbl.Width > 600 Then
                     lbl.Width = 600
@@ -778,16 +778,16 @@ Public Class Addin
         End If
 
         sz.Width = lbl.Width
-        ' Measures again at the final width in a box 20 pixels high. intHeight gets the lines
-        ' filled and lngX the characters that fitted.
+        ' Measures again at the final width in a box 20 pixels high. intLines gets the lines
+        ' filled and intChars the characters that fitted.
         sz.Height = 20
-        g.MeasureString(strText, lbl.Font, sz, StringFormat.GenericDefault, lngX, intHeight)
+        g.MeasureString(strText, lbl.Font, sz, StringFormat.GenericDefault, intChars, intLines)
         ' The line count is capped at 6. It is also forced to 6 when fewer characters fitted than
         ' the field's Length.
-        If intHeight > 6 Then
-            intHeight = 6
-        ElseIf lngX < objf.Length Then
-            intHeight = 6
+        If intLines > 6 Then
+            intLines = 6
+        ElseIf intChars < objf.Length Then
+            intLines = 6
         End If
 
         sz = Nothing
@@ -844,7 +844,7 @@ Public Class Addin
         End Select
     End Function
 
-    Private Function BuildLocateCodeBehind(ByVal objG As AddinsDLL.GenerationObject, ByVal objDB As Database, ByVal marrTables As ArrayList) As String
+    Private Function BuildLocateCodeBehind(ByVal objG As AddinsDLL.GenerationObject, ByVal objDB As Database, ByVal arrPageLinks As ArrayList) As String
 
         Dim objT As AddinsDLL.Template
         Dim strF As String
@@ -909,7 +909,7 @@ Public Class Addin
         strF = strF.Replace("@@CHILDFORMNAME", Options.InterfaceGenerationOptions.FormPrefix & objG.GenerationName)
         strF = strF.Replace("@@FACIAOBJECT", objG.GetContextName(ContextNameEnum.FaciaObjects))
         strF = strF.Replace("@@OBJECT", objG.GenerationName)
-        strF = strF.Replace("@@LINKS", BuildVBPageLinks(marrTables, objT))
+        strF = strF.Replace("@@LINKS", BuildVBPageLinks(arrPageLinks, objT))
         strF = strF.Replace("@@DATABASENAME", objDB.Name)
 
 
@@ -1100,7 +1100,7 @@ Public Class Addin
     ''' Builds the data-entry page code-behind. The save handler is built separately in strL and
     ''' exists only when insert or update is allowed.
     ''' </summary>
-    Private Function BuildDataCodeBehind(ByVal objG As AddinsDLL.GenerationObject, ByVal objDB As Database, ByVal marrTables As ArrayList) As String
+    Private Function BuildDataCodeBehind(ByVal objG As AddinsDLL.GenerationObject, ByVal objDB As Database, ByVal arrPageLinks As ArrayList) As String
         Dim objF As ServersDLL.DataLayer.Field
         Dim objT As AddinsDLL.Template
         Dim strF As String
@@ -1144,7 +1144,7 @@ Public Class Addin
         ' @@SAVE is a prefix of @@SAVEEVENTHANDLER, which is why that token is filled further up.
         ' The save code goes in before the replacements below, so they also apply to it.
         strF = strF.Replace("@@SAVE", strL)
-        strF = strF.Replace("@@CONTROLS", BuildCodeBehindFillForm(objG, marrTables, objDB))
+        strF = strF.Replace("@@CONTROLS", BuildCodeBehindFillForm(objG, arrPageLinks, objDB))
         strF = strF.Replace("@@FORMNAME", Options.InterfaceGenerationOptions.FormPrefix & objG.GenerationName)
         strF = strF.Replace("@@FACIANAME", Options.CodeGenerationOptions.MemberVariablePrefix & Options.CodeGenerationOptions.ObjectPrefix & "FaciaObject")
         strF = strF.Replace("@@FACIAOBJECT", objG.GetContextName(ContextNameEnum.FaciaObjects))
@@ -1167,12 +1167,12 @@ Public Class Addin
                     If objF.IsPrimaryKey Then
                         For Each objI In objG.RelatedFields(objF, objDB)
                             strRelatedLinks &= objT.GetItem("SetRelatedLink")
-                            strRelatedLinks = strRelatedLinks.Replace("@@TABLENAME", CType(objDB.Tables.FindByName(objI.Table), BaseTable).GenerateName)
+                            strRelatedLinks = strRelatedLinks.Replace("@@TABLENAME", objDB.Tables.FindByName(objI.Table).GenerateName)
                             strRelatedLinks = strRelatedLinks.Replace("@@FIELD", objI.Name)
                             strRelatedLinks = strRelatedLinks.Replace("@@DEFAULTNULL", GetDefaultControlNull(objF, objDB, objG))
                             strRelatedLinks = strRelatedLinks.Replace("@@CONTROL", FieldToControlName(objF, objDB))
                             strRelatedLinks = strRelatedLinks.Replace("@@VALUE", ControlToValue(objF, objDB))
-                            strRelatedLinkItems &= objT.GetItem("CodeRelatedLink").Replace("@@TABLE", CType(objDB.Tables.FindByName(objI.Table), BaseTable).GenerateName)
+                            strRelatedLinkItems &= objT.GetItem("CodeRelatedLink").Replace("@@TABLE", objDB.Tables.FindByName(objI.Table).GenerateName)
                         Next
                     End If
                 Next
@@ -1220,7 +1220,7 @@ Public Class Addin
     ''' Declares one member for each shown control, then always the Save button, then the page link
     ''' controls. ComboBox fields are declared as DropDownList.
     ''' </summary>
-    Private Function BuildCodeBehindFillForm(ByVal objG As AddinsDLL.GenerationObject, ByVal marrNames As ArrayList, ByVal objDatabase As Database) As String
+    Private Function BuildCodeBehindFillForm(ByVal objG As AddinsDLL.GenerationObject, ByVal arrPageLinks As ArrayList, ByVal objDatabase As Database) As String
         Dim objField As ServersDLL.DataLayer.Field
         Dim objT As AddinsDLL.Template
         Dim strF As String
@@ -1258,7 +1258,7 @@ Public Class Addin
         strF = strF.Replace("@@ITEM", Options.InterfaceGenerationOptions.ButtonPrefix & "Save")
 
         'Add the page links
-        strF &= BuildVBPageLinks(marrNames, objT)
+        strF &= BuildVBPageLinks(arrPageLinks, objT)
 
         Return strF
     End Function
@@ -1300,7 +1300,7 @@ Public Class Addin
         Dim objO As ServersDLL.DataLayer.TypeObject
         Dim strF As String
         Dim strType As String
-        Dim strControlName As String
+        Dim strControlType As String
 
         strF = ""
         For Each objF In objG.Fields
@@ -1311,17 +1311,17 @@ Public Class Addin
                     objO = objDatabase.Types.FindType(objF.Name, objF.Table)
 
                     strF = strF.Replace("@@TYPE", objO.Name)
-                    strControlName = FieldToControl(objF, objDatabase)
-                    If strControlName = "TextBox" Then
+                    strControlType = FieldToControl(objF, objDatabase)
+                    If strControlType = "TextBox" Then
                         strF = strF.Replace("@@PROPERTYACCESSOR", objT.GetItem("Control.Text"))
                         strF = strF.Replace("@@CONVERT", objT.GetItem("Control.Text"))
                         ' The text "" is written into the generated code as the null default.
                         strF = strF.Replace("@@NULL", """""")
-                    ElseIf strControlName = "CheckBox" Then
+                    ElseIf strControlType = "CheckBox" Then
                         strF = strF.Replace("@@PROPERTYACCESSOR", objT.GetItem("Control.Checked"))
                         strF = strF.Replace("@@CONVERT", objT.GetItem("Control.Checked"))
                         strF = strF.Replace("@@NULL", objF.DefaultNullValue)
-                    ElseIf strControlName = "Calendar" Then
+                    ElseIf strControlType = "Calendar" Then
                         strF = strF.Replace("@@PROPERTYACCESSOR", objT.GetItem("Control.Date"))
                         strF = strF.Replace("@@CONVERT", objT.GetItem("Control.Date"))
                         strF = strF.Replace("@@NULL", "Convert.ToDateTime(" & objF.DefaultNullValue & ")")
@@ -1368,12 +1368,12 @@ Public Class Addin
     ''' <summary>
     ''' Declares a page link control for each "link|text" entry, using only the link name.
     ''' </summary>
-    Private Function BuildVBPageLinks(ByVal marrTables As ArrayList, ByVal objT As AddinsDLL.Template) As String
+    Private Function BuildVBPageLinks(ByVal arrPageLinks As ArrayList, ByVal objT As AddinsDLL.Template) As String
         Dim strTable As String
         Dim strArray() As String
         Dim strF As String
 
-        For Each strTable In marrTables
+        For Each strTable In arrPageLinks
             strArray = strTable.Split("|"c)
             If strArray.Length = 2 Then
                 strTable = objT.GetItem("VBPageLink")
@@ -1451,7 +1451,7 @@ Public Class Addin
                 strAddNewDeclerations.Replace("@@ITEM", Options.InterfaceGenerationOptions.ButtonPrefix & "New" & objF.Name)
                 strAddNewButtonCode.Append(objT.GetItem("AddNewButtonCode"))
                 strAddNewButtonCode.Replace("@@FIELD", objF.Name)
-                strAddNewButtonCode.Replace("@@TABLE", CType(BuildRelatedTable(objG, objF, objDB), BaseTable).GenerateName)
+                strAddNewButtonCode.Replace("@@TABLE", BuildRelatedTable(objG, objF, objDB).GenerateName)
                 strAddNewEvents.Append(objT.GetItem("ButtonEventHandler"))
                 strAddNewEvents.Replace("@@FIELD", objF.Name)
             End If
@@ -1495,18 +1495,18 @@ Public Class Addin
     ''' Builds web.config with one connection string entry per database, named after the database.
     ''' With no databases the token is replaced by Nothing and so removed.
     ''' </summary>
-    Private Function CreateSupportFiles(ByVal objDB As ServersDLL.DataLayer.DatabaseCollection) As String
-        Dim objT As ServersDLL.DataLayer.Database
+    Private Function CreateSupportFiles(ByVal objDatabases As ServersDLL.DataLayer.DatabaseCollection) As String
+        Dim objDatabase As ServersDLL.DataLayer.Database
         Dim objH As New AddinsDLL.Template("xml", Application.StartupPath & "\WebSupportTemplate.xml", Options)
         Dim strF As String
         Dim strConnection As String
 
         strF = objH.GetItem("web.config")
 
-        For Each objT In objDB
+        For Each objDatabase In objDatabases
             strConnection &= objH.GetItem("connectionstring")
-            strConnection = strConnection.Replace("@@NAME", objT.Name)
-            strConnection = strConnection.Replace("@@CONNECTIONSTRING", RemoveProviders(objT.ConnectionString.ConnectionString))
+            strConnection = strConnection.Replace("@@NAME", objDatabase.Name)
+            strConnection = strConnection.Replace("@@CONNECTIONSTRING", RemoveProviders(objDatabase.ConnectionString.ConnectionString))
 
         Next
         strF = strF.Replace("@@CONNECTIONSTRINGS", strConnection)
@@ -1516,7 +1516,7 @@ Public Class Addin
     ''' <summary>
     ''' Builds the stylesheet; each colour is written as six hex digits.
     ''' </summary>
-    Private Function CreateManifest() As String
+    Private Function CreateStyleSheet() As String
         Dim objH As New AddinsDLL.Template("xml", Application.StartupPath & "\WebSupportTemplate.xml", Options)
         Dim strF As String
         strF = objH.GetItem("css")
@@ -1557,14 +1557,14 @@ Public Class Addin
     ''' "tblOrders" give "Orders". Returns Nothing for views and stored functions, or when no
     ''' relationship matches.
     ''' </summary>
-    Private Function GetRelatedTableName(ByVal pobjT As AddinsDLL.GenerationObject, ByVal pobjF As ServersDLL.DataLayer.Field, _
+    Private Function GetRelatedTableName(ByVal pobjG As AddinsDLL.GenerationObject, ByVal pobjF As ServersDLL.DataLayer.Field, _
                                          ByVal pobjDB As ServersDLL.DataLayer.Database) As String
         Dim objRelationShip As ServersDLL.DataLayer.Relationship
 
-        If pobjT.BaseObjectType <> "Table" Then Return Nothing
+        If pobjG.BaseObjectType <> "Table" Then Return Nothing
 
         For Each objRelationShip In pobjDB.Relationships
-            If objRelationShip.LeftTable = pobjT.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
+            If objRelationShip.LeftTable = pobjG.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
                 If objRelationShip.RightTable.StartsWith(Options.SQLGenerationOptions.TablePrefix) Then
                     Return Right(objRelationShip.RightTable, objRelationShip.RightTable.Length - Options.SQLGenerationOptions.TablePrefix.Length)
                 End If
@@ -1577,16 +1577,16 @@ Public Class Addin
     ''' Returns the display field of the table this field refers to, or Nothing. When several
     ''' relationships match, the last one wins.
     ''' </summary>
-    Private Function FindRelatedDisplayField(ByVal pobjT As AddinsDLL.GenerationObject, ByVal pobjF As ServersDLL.DataLayer.Field, _
+    Private Function FindRelatedDisplayField(ByVal pobjG As AddinsDLL.GenerationObject, ByVal pobjF As ServersDLL.DataLayer.Field, _
                                              ByVal pobjDB As ServersDLL.DataLayer.Database) As ServersDLL.DataLayer.Field
         Dim strDisplayName As String
         Dim strTableName As String
         Dim objF As ServersDLL.DataLayer.Field
 
         For Each objRelationShip As ServersDLL.DataLayer.Relationship In pobjDB.Relationships
-            If objRelationShip.LeftTable = pobjT.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
+            If objRelationShip.LeftTable = pobjG.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
                 strTableName = objRelationShip.RightTable
-                strDisplayName = GetRelatedFieldName(pobjDB, strTableName, pobjT)
+                strDisplayName = GetRelatedFieldName(pobjDB, strTableName, pobjG)
             End If
         Next
 
@@ -1605,12 +1605,12 @@ Public Class Addin
     ''' Returns the field the relationship points to in the referenced table, or Nothing when the
     ''' relationship, table or field is not found.
     ''' </summary>
-    Private Function BuildRelatedForeignKey(ByVal pobjT As AddinsDLL.GenerationObject, ByVal pobjDB As ServersDLL.DataLayer.Database, _
+    Private Function BuildRelatedForeignKey(ByVal pobjG As AddinsDLL.GenerationObject, ByVal pobjDB As ServersDLL.DataLayer.Database, _
                                             ByVal pobjF As ServersDLL.DataLayer.Field) As ServersDLL.DataLayer.Field
         Dim objF As ServersDLL.DataLayer.Field
 
         For Each objRelationShip As ServersDLL.DataLayer.Relationship In pobjDB.Relationships
-            If objRelationShip.LeftTable = pobjT.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
+            If objRelationShip.LeftTable = pobjG.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
                 For Each objTable As ServersDLL.DataLayer.Table In pobjDB.Tables
                     If objTable.Name = objRelationShip.RightTable Then
                         For Each objF In objTable.Fields
@@ -1627,12 +1627,12 @@ Public Class Addin
     ''' <summary>
     ''' Returns the referenced table of the first matching relationship, or Nothing.
     ''' </summary>
-    Private Function BuildRelatedTable(ByVal pobjT As AddinsDLL.GenerationObject, ByVal pobjF As ServersDLL.DataLayer.Field, _
+    Private Function BuildRelatedTable(ByVal pobjG As AddinsDLL.GenerationObject, ByVal pobjF As ServersDLL.DataLayer.Field, _
                                        ByVal pobjDB As ServersDLL.DataLayer.Database) As ServersDLL.DataLayer.Table
         Dim objRelationShip As ServersDLL.DataLayer.Relationship
 
         For Each objRelationShip In pobjDB.Relationships
-            If objRelationShip.LeftTable = pobjT.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
+            If objRelationShip.LeftTable = pobjG.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
                 For Each objTable As ServersDLL.DataLayer.Table In pobjDB.Tables
                     If objTable.Name = objRelationShip.RightTable Then
                         Return objTable
@@ -1642,12 +1642,12 @@ Public Class Addin
         Next
     End Function
 
-    Private Function BuildRelationForeignKey(ByVal pobjT As AddinsDLL.GenerationObject, ByVal pobjF As ServersDLL.DataLayer.Field, _
+    Private Function BuildRelationForeignKey(ByVal pobjG As AddinsDLL.GenerationObject, ByVal pobjF As ServersDLL.DataLayer.Field, _
                                            ByVal pobjDB As ServersDLL.DataLayer.Database) As String
         Dim objRelationShip As ServersDLL.DataLayer.Relationship
 
         For Each objRelationShip In pobjDB.Relationships
-            If objRelationShip.LeftTable = pobjT.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
+            If objRelationShip.LeftTable = pobjG.ObjectName AndAlso objRelationShip.LeftField = pobjF.Name Then
                 Return objRelationShip.LeftField
             End If
         Next
@@ -1729,7 +1729,7 @@ Public Class Addin
     ''' </summary>
     Private Function ColorToString(ByVal col As Color) As String
 
-        Dim strR, strG, strB, strColor As String
+        Dim strR, strG, strB As String
 
         strR = Hex(col.R)
         strG = Hex(col.G)
@@ -1748,9 +1748,7 @@ Public Class Addin
             strB = "0" & strB
         End If
 
-        strColor = strR & strG & strB
-
-        Return strColor
+        Return strR & strG & strB
 
     End Function
 
@@ -1799,7 +1797,7 @@ Public Class Addin
                 End If
 
                 If objF.IsKey AndAlso RelationshipExists(objF, objDB) Then
-                    strRelatedTable = CType(BuildRelatedTable(objG, objF, objDB), ServersDLL.DataLayer.BaseTable).Name
+                    strRelatedTable = BuildRelatedTable(objG, objF, objDB).Name
 
                     If strRelatedTable.StartsWith(Options.SQLGenerationOptions.TablePrefix) Then
                         strTableName = strRelatedTable.Substring(Options.SQLGenerationOptions.TablePrefix.Length)

@@ -19,14 +19,14 @@ Public Class Addin
 #End Region
 
 #Region "Private Member Variables"
-    Private g_Server As ServerCollection
+    Private g_Servers As ServerCollection
     Private g_Settings As GeneratorOptions.GeneratorOptions
     Private g_Ds As New DataSet
     Private g_Tab As String = Chr(9)
     Private g_Parameters As Hashtable = New Hashtable
     Private g_UserInterfaceTemplate As Template
     Private g_AboutTemplate As Template
-    Private g_ManualTemplate As Template
+    Private g_ViewFormTemplate As Template
     Private g_MDITemplate As Template
     Private g_ResxTemplate As Template
     Private g_CurrentObjectCount As Integer
@@ -129,7 +129,7 @@ Public Class Addin
         '
         '*********************************************************************
 
-        g_Server = oServer
+        g_Servers = oServer
         g_Settings = oOptions
         g_Key = Key
 
@@ -151,10 +151,10 @@ Public Class Addin
         '
         '*********************************************************************
 
-        Dim g_bGenerated As Boolean
-        Dim g_Database As Database
-        Dim g_ObjectGeneration As New GenerationObject(g_Settings)
-        g_bGenerated = False
+        Dim bGenerated As Boolean
+        Dim oDatabase As Database
+        Dim oObjectGeneration As New GenerationObject(g_Settings)
+        bGenerated = False
 
         RaiseEvent ReportMessage("Generating Windows Application")
 
@@ -179,28 +179,28 @@ Public Class Addin
 
             ' All five templates are loaded once per run and shared by every server and database
             ' in the loop below.
-            g_UserInterfaceTemplate = g_ObjectGeneration.GetTemplate(Application.StartupPath & "\WindowsFormTemplate.xml")
-            g_AboutTemplate = g_ObjectGeneration.GetTemplate(Application.StartupPath & "\AboutBoxTemplate.xml")
-            g_ManualTemplate = g_ObjectGeneration.GetTemplate(Application.StartupPath & "\ViewFormTemplate.xml")
-            g_MDITemplate = g_ObjectGeneration.GetTemplate(Application.StartupPath & "\MDIWindowsTemplate.xml")
-            g_ResxTemplate = g_ObjectGeneration.GetTemplate(Application.StartupPath & "\ResxTemplate.xml")
+            g_UserInterfaceTemplate = oObjectGeneration.GetTemplate(Application.StartupPath & "\WindowsFormTemplate.xml")
+            g_AboutTemplate = oObjectGeneration.GetTemplate(Application.StartupPath & "\AboutBoxTemplate.xml")
+            g_ViewFormTemplate = oObjectGeneration.GetTemplate(Application.StartupPath & "\ViewFormTemplate.xml")
+            g_MDITemplate = oObjectGeneration.GetTemplate(Application.StartupPath & "\MDIWindowsTemplate.xml")
+            g_ResxTemplate = oObjectGeneration.GetTemplate(Application.StartupPath & "\ResxTemplate.xml")
 
             'Nodes represent the databases selected by the user, loop round each node
-            For Each oServer In g_Server
+            For Each oServer In g_Servers
                 'Loop round all the tables / views and sp's that have been selected for this project
-                For Each g_Database In oServer.DatabaseCollection
+                For Each oDatabase In oServer.DatabaseCollection
                     ' Every server handled by this add-in is marked as a Windows application,
                     ' whether or not any of its objects end up generated.
                     oServer.GeneratedApplicationType = GeneratedAppType.WindowsApplication
-                    g_bGenerated = CreateUserInterface(g_Database, oServer)
+                    bGenerated = CreateUserInterface(oDatabase, oServer)
                 Next
-                If g_bGenerated = True Then
+                If bGenerated = True Then
                     ' The about box and main window are produced only when CreateUserInterface
                     ' reports that at least one object passed SelectAllowed.
                     oServer.AboutScript = CreateAbout(oServer)
                 End If
-                If g_bGenerated = True Then
-                    oServer.MainFormScript = CreateMDIFile(oServer, g_ObjectGeneration)
+                If bGenerated = True Then
+                    oServer.MainFormScript = CreateMDIFile(oServer, oObjectGeneration)
                 End If
             Next
 
@@ -210,7 +210,7 @@ Public Class Addin
             RaiseEvent ReportError(ex)
         Finally
             'Throw finished event
-            RaiseEvent Finished(g_Server)
+            RaiseEvent Finished(g_Servers)
         End Try
 
     End Sub
@@ -237,7 +237,7 @@ Public Class Addin
         Dim oTable As Table
         Dim oView As View
 
-        For Each oServer In g_Server
+        For Each oServer In g_Servers
             For Each oDatabase In oServer.DatabaseCollection
                 For Each oTable In oDatabase.Tables
                     g_TotalObjectCount += 1
@@ -787,20 +787,17 @@ Public Class Addin
     ''' </summary>
     Private Function GetColour(ByVal pColour As System.Drawing.Color) As String
 
-        Dim sOutput As String
-
         If pColour.IsSystemColor = True Then
             Return ("System.Drawing.SystemColors." & pColour.Name)
         ElseIf pColour.IsNamedColor = True Then
             Return ("System.Drawing.Color." & pColour.Name)
         Else
-            sOutput = "System.Drawing.Color" & _
+            Return ("System.Drawing.Color" & _
                         ".FromArgb(" & _
                         pColour.A & "," & _
                         pColour.R & "," & _
                         pColour.G & "," & _
-                        pColour.B & ")"
-            Return (sOutput)
+                        pColour.B & ")")
         End If
 
     End Function
@@ -1232,7 +1229,7 @@ Public Class Addin
 
         iLabelWidth = CalculateLabelWidth(pGeneration.Fields)
 
-        sOutput.Append(g_ManualTemplate.GetItem("Class"))
+        sOutput.Append(g_ViewFormTemplate.GetItem("Class"))
         ' The member-variable region is replaced twice. The second pass only acts on a start and
         ' end tag pair that is still present after the first.
         sOutput = New StringBuilder(pGeneration.ReplaceRegionTag(sOutput.ToString, "@@MEMBERVARIABLESTARTREGION", "@@MEMBERVARIABLEENDREGION", g_Settings.Regions.MemberVariableRegionName))
@@ -1242,7 +1239,7 @@ Public Class Addin
         sOutput = New StringBuilder(pGeneration.ReplaceRegionTag(sOutput.ToString, "@@PROPERTIESSTARTREGION", "@@PROPERTIESENDREGION", g_Settings.Regions.PropertiesRegionName))
 
         If pGeneration.DeleteAllowed = True Then
-            sOutput.Replace("@@REMOVEEVENT", g_ManualTemplate.GetItem("Remove Event Hook"))
+            sOutput.Replace("@@REMOVEEVENT", g_ViewFormTemplate.GetItem("Remove Event Hook"))
         Else
             sOutput.Replace("@@REMOVEEVENT" & vbCrLf, "")
         End If
@@ -1251,13 +1248,13 @@ Public Class Addin
         sOutput.Replace("@@TABLENAME", pGeneration.GenerationName)
 
         If System.IO.File.Exists(g_Settings.InterfaceGenerationOptions.LogoFilename) = True Then
-            sOutput.Replace("@@IMAGEDECLARATION", g_ManualTemplate.GetItem("ImageDecleration").Replace("@@IMAGEPREFIX", g_Settings.InterfaceGenerationOptions.ImagePrefix))
-            sOutput.Replace("@@IMAGESETUP", CreateLogoSetup(g_ManualTemplate.GetItem("ImageSetup")))
-            sOutput.Replace("@@LOGOHANDLER", CreateLogoHandler(g_ManualTemplate.GetItem("ImageHandler")))
-            sOutput.Replace("@@ADDIMAGE", g_ManualTemplate.GetItem("AddImage").Replace("@@IMAGEPREFIX", g_Settings.InterfaceGenerationOptions.ImagePrefix))
-            sOutput.Replace("@@IMAGECREATION", g_ManualTemplate.GetItem("CreateImage").Replace("@@IMAGEPREFIX", g_Settings.InterfaceGenerationOptions.ImagePrefix))
+            sOutput.Replace("@@IMAGEDECLARATION", g_ViewFormTemplate.GetItem("ImageDecleration").Replace("@@IMAGEPREFIX", g_Settings.InterfaceGenerationOptions.ImagePrefix))
+            sOutput.Replace("@@IMAGESETUP", CreateLogoSetup(g_ViewFormTemplate.GetItem("ImageSetup")))
+            sOutput.Replace("@@LOGOHANDLER", CreateLogoHandler(g_ViewFormTemplate.GetItem("ImageHandler")))
+            sOutput.Replace("@@ADDIMAGE", g_ViewFormTemplate.GetItem("AddImage").Replace("@@IMAGEPREFIX", g_Settings.InterfaceGenerationOptions.ImagePrefix))
+            sOutput.Replace("@@IMAGECREATION", g_ViewFormTemplate.GetItem("CreateImage").Replace("@@IMAGEPREFIX", g_Settings.InterfaceGenerationOptions.ImagePrefix))
             sOutput.Replace("@@IMAGEPREFIX", g_Settings.InterfaceGenerationOptions.ImagePrefix)
-            sOutput.Replace("@@LEFTBORDER", g_ManualTemplate.GetItem("Left Border"))
+            sOutput.Replace("@@LEFTBORDER", g_ViewFormTemplate.GetItem("Left Border"))
         Else
             sOutput.Replace("@@IMAGEDECLARATION" & vbCrLf, "")
             sOutput.Replace("@@IMAGESETUP" & vbCrLf, "")
@@ -1277,7 +1274,7 @@ Public Class Addin
         End If
 
         If pGeneration.DeleteAllowed = True Then
-            sOutput.Replace("@@DELETEBUTTONSTRING", g_ManualTemplate.GetItem("DeleteButtonString"))
+            sOutput.Replace("@@DELETEBUTTONSTRING", g_ViewFormTemplate.GetItem("DeleteButtonString"))
         Else
             sOutput.Replace("@@DELETEBUTTONSTRING", "")
         End If
@@ -1289,7 +1286,7 @@ Public Class Addin
             sOutput.Replace("@@CAPTIONBACKCOLOUR", GetColour(g_Settings.InterfaceGenerationOptions.GridCaptionColour))
         End If
 
-        sOutput.Replace("@@CONNECTIONSTRING", g_ManualTemplate.GetItem("DatabaseConnectionString"))
+        sOutput.Replace("@@CONNECTIONSTRING", g_ViewFormTemplate.GetItem("DatabaseConnectionString"))
         sOutput.Replace("@@IMPORTS", CreateImports())
         sOutput.Replace("@@FACIANAME", pGeneration.GetContextName(ContextNameEnum.FaciaObjectName))
         sOutput.Replace("@@FORMNAME", g_Settings.InterfaceGenerationOptions.FormPrefix & "Locate" & pGeneration.GenerationName)
@@ -1334,17 +1331,17 @@ Public Class Addin
         sOutput = New StringBuilder(pGeneration.GetHeader("FunctionHeader", "@@GETEXCELROWSCOMMENT", "GetExcelRows", sOutput.ToString, "This method sets up the cells within a Microsoft Excel spreadsheet for the data items within the form's data object.", 1, ""))
         sOutput = New StringBuilder(pGeneration.GetHeader("FunctionHeader", "@@CLEARFILTERCOMMENT", g_Settings.InterfaceGenerationOptions.MenuPrefix & "ClearFilter_Click()", sOutput.ToString, "This method clears the filter criteria", 1, ""))
 
-        sCollection = g_ManualTemplate.GetItem("Facia Collection")
+        sCollection = g_ViewFormTemplate.GetItem("Facia Collection")
         sCollection = sCollection.Replace("@@COLLECTIONNAME", pGeneration.GetContextName(ContextNameEnum.FaciaCollectionName))
 
         sOutput.Replace("@@COLLECTIONNAME", pGeneration.GetContextName(ContextNameEnum.FaciaCollectionName))
         sOutput.Replace("@@CLASSNAME", pGeneration.GetContextName(ContextNameEnum.DataObjectName))
         sOutput.Replace("@@COLUMNCOUNT", CStr(CountExcelColumns(pGeneration)))
-        sOutput.Replace("@@CAPTIONS", CreateExcelCaptions(pGeneration, g_ManualTemplate))
+        sOutput.Replace("@@CAPTIONS", CreateExcelCaptions(pGeneration, g_ViewFormTemplate))
         ' On the view form, the row count is the facia collection snippet, not a fixed number.
         sOutput.Replace("@@ROWCOUNT", sCollection)
         sOutput.Replace("@@CREATEEXCELCOLUMNS", CreateExcelColumns(pGeneration))
-        sOutput.Replace("@@EXCELCELLS", CreateExcelCells(pGeneration, g_ManualTemplate))
+        sOutput.Replace("@@EXCELCELLS", CreateExcelCells(pGeneration, g_ViewFormTemplate))
 
         Return (sOutput.ToString)
 
@@ -1600,16 +1597,16 @@ Public Class Addin
         For Each oField In pGeneration.Fields
             If oField.IsInputOnly = True AndAlso pGeneration.IsBinaryArray(oField.Type) = False AndAlso (pGeneration.FieldIsGUID(oField.Type) = False Or g_Settings.InterfaceGenerationOptions.ShowGUIDsinInterface = True) Then
                 If g_Settings.CodeGenerationOptions.UseTypes = False OrElse oField.Type = "uniqueidentifier" Then
-                    sOutput.Append(g_ManualTemplate.GetItem("FilterCriteria"))
+                    sOutput.Append(g_ViewFormTemplate.GetItem("FilterCriteria"))
                     sOutput.Replace("@@ACCESSOR", GetControlAccessor(oField, pDatabase))
                     sOutput.Replace("@@DEFAULTNULLVALUE", GetDefaultNullValue(pGeneration, oField))
-                    sOutput.Replace("@@CONVERT", pGeneration.GetConverter(g_ManualTemplate.GetItem("Filter"), "String", oField.Type))
+                    sOutput.Replace("@@CONVERT", pGeneration.GetConverter(g_ViewFormTemplate.GetItem("Filter"), "String", oField.Type))
                 Else
-                    sOutput.Append(g_ManualTemplate.GetItem("TypeFilterCriteria"))
+                    sOutput.Append(g_ViewFormTemplate.GetItem("TypeFilterCriteria"))
                     oTypeObject = pDatabase.Types.FindType(oField.Name, oField.Table)
                     sOutput.Replace("@@TYPE", oTypeObject.Name)
                     sOutput.Replace("@@ACCESSOR", GetControlAccessor(oField, pDatabase))
-                    sOutput.Replace("@@CONVERT", g_ManualTemplate.GetItem("Filter"))
+                    sOutput.Replace("@@CONVERT", g_ViewFormTemplate.GetItem("Filter"))
                     sOutput.Replace("@@DEFAULTNULLVALUE", GetDefaultNullValue(pGeneration, oField))
                 End If
                 sOutput.Replace("@@FIELD", oField.Name)
@@ -1983,7 +1980,7 @@ Public Class Addin
                         ' The link button sits 40 pixels past the label column, to the right of
                         ' the combo box. For example, a logo offset of 20, a label width of 80 and
                         ' a combo width of 150 place it at x = 290.
-                        sLinkButtons.Append(CreateLinkButtonSetup(oField, CStr(m_iLogoSize + pLabelWidth + 40 + CDbl(iWidth.ToString)), pTop.ToString))
+                        sLinkButtons.Append(CreateLinkButtonSetup(oField, CStr(m_iLogoSize + pLabelWidth + 40 + iWidth), pTop.ToString))
                         pTop += 25
                     Else
                         ' Date pickers, check boxes and other controls take their width from
@@ -2379,8 +2376,7 @@ Public Class Addin
 
         Dim sOutput As String
 
-        Dim sFunctionOutput As String = g_MDITemplate.GetItem("Menu Handler")
-        sOutput = sFunctionOutput.Replace("@@OBJECTPREFIX", g_Settings.CodeGenerationOptions.ObjectPrefix)
+        sOutput = g_MDITemplate.GetItem("Menu Handler").Replace("@@OBJECTPREFIX", g_Settings.CodeGenerationOptions.ObjectPrefix)
         sOutput = sOutput.Replace("@@MENUNAME", pGeneration.GenerationName)
         sOutput = sOutput.Replace("@@FORMNAME", pGeneration.GenerationName)
         sOutput = sOutput.Replace("@@UIFORMNAME", g_Settings.InterfaceGenerationOptions.FormPrefix & "Locate" & pGeneration.GenerationName)
@@ -2455,8 +2451,7 @@ Public Class Addin
 
         Dim sOutput As String
 
-        Dim sMenuItem As String = g_MDITemplate.GetItem("Menu Range Item")
-        sOutput = sMenuItem.Replace("@@MENUNAME", pGeneration.GenerationName)
+        sOutput = g_MDITemplate.GetItem("Menu Range Item").Replace("@@MENUNAME", pGeneration.GenerationName)
 
         Return (sOutput)
 
@@ -2560,8 +2555,7 @@ Public Class Addin
 
         Dim sOutput As String
 
-        Dim sFunctionOutput As String = g_MDITemplate.GetItem("Declare Menu Item")
-        sOutput = sFunctionOutput.Replace("@@MENUITEMNAME", pGeneration.GenerationName) & vbCrLf
+        sOutput = g_MDITemplate.GetItem("Declare Menu Item").Replace("@@MENUITEMNAME", pGeneration.GenerationName) & vbCrLf
         sOutput = sOutput.Replace("@@MENUPREFIX", g_Settings.InterfaceGenerationOptions.MenuPrefix)
 
         Return (sOutput)
@@ -2631,8 +2625,7 @@ Public Class Addin
 
         Dim sOutput As String
 
-        Dim sFunctionOutput As String = g_MDITemplate.GetItem("Create Menu Item")
-        sOutput = sFunctionOutput.Replace("@@MENUITEMNAME", pGeneration.GenerationName) & vbCrLf
+        sOutput = g_MDITemplate.GetItem("Create Menu Item").Replace("@@MENUITEMNAME", pGeneration.GenerationName) & vbCrLf
 
         Return (sOutput)
 
@@ -2651,8 +2644,7 @@ Public Class Addin
         Dim oGeneration As New GenerationObject(g_Settings)
         Dim sFunctionOutput As String
 
-        Dim sSetupFunction As String = g_MDITemplate.GetItem("Setup Menu Item")
-        sFunctionOutput = sSetupFunction.Replace("@@MENUITEMNAME", pGeneration.GenerationName) & vbCrLf
+        sFunctionOutput = g_MDITemplate.GetItem("Setup Menu Item").Replace("@@MENUITEMNAME", pGeneration.GenerationName) & vbCrLf
         ' The menu text comes from Menus.Add for the generation name.
         sFunctionOutput = sFunctionOutput.Replace("@@MENUITEMTEXT", Menus.Add(pGeneration.GenerationName)) & vbCrLf
         sFunctionOutput = sFunctionOutput.Replace("@@MENUITEMINDEX", pIndex) & vbCrLf
@@ -2915,16 +2907,16 @@ Public Class Addin
         '
         '*********************************************************************
 
-        Dim sParamSet As New StringBuilder
+        Dim sOutput As New StringBuilder
 
-        sParamSet.Append(pLogoSetup)
-        sParamSet.Replace("@@IMAGEPREFIX", g_Settings.InterfaceGenerationOptions.ImagePrefix)
-        sParamSet.Replace("@@LOGOWIDTH", m_iLogoWidth)
+        sOutput.Append(pLogoSetup)
+        sOutput.Replace("@@IMAGEPREFIX", g_Settings.InterfaceGenerationOptions.ImagePrefix)
+        sOutput.Replace("@@LOGOWIDTH", m_iLogoWidth)
         'We are assuming that the normal menu size is 20 
-        sParamSet.Replace("@@LOGOSAVELEFT", 5)
-        sParamSet.Replace("@@LOGOSAVETOP", 40)
+        sOutput.Replace("@@LOGOSAVELEFT", 5)
+        sOutput.Replace("@@LOGOSAVETOP", 40)
 
-        Return (sParamSet.ToString)
+        Return (sOutput.ToString)
 
     End Function
 #End Region
@@ -2968,25 +2960,25 @@ Public Class Addin
 
         Dim oField As Field
         Dim oTypeObject As TypeObject
-        Dim sParam As New System.Text.StringBuilder
+        Dim sOutput As New System.Text.StringBuilder
 
         For Each oField In pObjectGeneration.Fields
             If oField.IsInputOnly = True AndAlso pObjectGeneration.FieldIsBool(oField.Type) = False AndAlso pObjectGeneration.IsBinaryArray(oField.Type) = False AndAlso (pObjectGeneration.FieldIsGUID(oField.Type) = False Or g_Settings.InterfaceGenerationOptions.ShowGUIDsinInterface = True) Then
-                sParam.Append(g_ManualTemplate.GetItem("Control Event"))
+                sOutput.Append(g_ViewFormTemplate.GetItem("Control Event"))
                 If g_Settings.CodeGenerationOptions.UseTypes = False OrElse oField.Type = "uniqueidentifier" Then
-                    sParam.Replace("@@CONVERT", pObjectGeneration.GetConverter(g_ManualTemplate.GetItem("ControlTextItem"), "String", oField.Type))
+                    sOutput.Replace("@@CONVERT", pObjectGeneration.GetConverter(g_ViewFormTemplate.GetItem("ControlTextItem"), "String", oField.Type))
                 Else
-                    sParam.Replace("@@CONVERT", g_ManualTemplate.GetItem("TypeControlTextItem"))
+                    sOutput.Replace("@@CONVERT", g_ViewFormTemplate.GetItem("TypeControlTextItem"))
                     oTypeObject = pDatabase.Types.FindType(oField.Name, oField.Table)
-                    sParam.Replace("@@TYPE", oTypeObject.Name)
+                    sOutput.Replace("@@TYPE", oTypeObject.Name)
                 End If
-                sParam.Replace("@@CONTROLNAME", GetControlPrefix(oField, pDatabase) & oField.Name)
-                sParam.Replace("@@FIELD", oField.Name)
-                sParam.Replace("@@DATAOBJECT", pObjectGeneration.GetContextName(ContextNameEnum.DataObjectName))
+                sOutput.Replace("@@CONTROLNAME", GetControlPrefix(oField, pDatabase) & oField.Name)
+                sOutput.Replace("@@FIELD", oField.Name)
+                sOutput.Replace("@@DATAOBJECT", pObjectGeneration.GetContextName(ContextNameEnum.DataObjectName))
             End If
         Next
 
-        Return (sParam.ToString)
+        Return (sOutput.ToString)
 
     End Function
 #End Region

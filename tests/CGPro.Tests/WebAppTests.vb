@@ -4,7 +4,7 @@ Imports Xunit
 
 Public Class WebAppTests
 
-    ''' <summary>WebAppGenerator's CreateWebAppGenerator after its Support check.</summary>
+    ''' <summary>WebAppGenerator's GenerateWebApp after its Support check.</summary>
     Friend Shared Sub WebPages(ByVal oServers As ServerCollection, ByVal oOptions As GeneratorOptions.GeneratorOptions)
         Dim oAddin As New WebAppGenerator.Addin
         oAddin.Initialize(oServers, oOptions, "")
@@ -18,7 +18,7 @@ Public Class WebAppTests
             Next
             If bWrite Then
                 oServer.SupportingScript = CStr(FrontEndRun.CallAddin(oAddin, "CreateSupportFiles", oServer.DatabaseCollection))
-                oServer.MainFormScript = CStr(FrontEndRun.CallAddin(oAddin, "CreateManifest"))
+                oServer.MainFormScript = CStr(FrontEndRun.CallAddin(oAddin, "CreateStyleSheet"))
             End If
         Next
     End Sub

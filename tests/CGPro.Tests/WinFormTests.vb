@@ -43,7 +43,7 @@ Friend Module FrontEndRun
         oAddin.Initialize(oServers, oOptions, "")
         CallAddin(oAddin, "CalculateObjectCount")
         CallAddin(oAddin, "CalculateLogoSize")
-        For Each sTemplate As String() In {New String() {"g_UserInterfaceTemplate", "WindowsFormTemplate"}, New String() {"g_AboutTemplate", "AboutBoxTemplate"}, New String() {"g_ManualTemplate", "ViewFormTemplate"}, New String() {"g_MDITemplate", "MDIWindowsTemplate"}, New String() {"g_ResxTemplate", "ResxTemplate"}}
+        For Each sTemplate As String() In {New String() {"g_UserInterfaceTemplate", "WindowsFormTemplate"}, New String() {"g_AboutTemplate", "AboutBoxTemplate"}, New String() {"g_ViewFormTemplate", "ViewFormTemplate"}, New String() {"g_MDITemplate", "MDIWindowsTemplate"}, New String() {"g_ResxTemplate", "ResxTemplate"}}
             SetField(oAddin, sTemplate(0), oGen.GetTemplate(Application.StartupPath & "\" & sTemplate(1) & ".xml"))
         Next
         For Each oServer As Server In oServers

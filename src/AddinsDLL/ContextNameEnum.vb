@@ -23,16 +23,9 @@ Public Enum ContextNameEnum
 	Delete = DeleteProcedure
 	[Select] = SelectProcedure
 	[Class] = DefaultName
-	ClassContext = DataAccessObjects
-	[Module] = DataObjects
-	ApplicationName = FaciaObjects
-	DomainName = DataAccessObjects
-	Facades = DataObjects
 	DataAccessLayerItemName = DataAccessObjects
 	DataObjectName = DataObjects
 	FaciaObjectName = FaciaObjects
 	FaciaCollectionName = DataCollections
 	UserInterfaceName = WindowsDataViewObjects
-	' The web service generator passes this as GetHeader's indent: one tab.
-	WebServiceItemName = 1
 End Enum

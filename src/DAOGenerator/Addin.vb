@@ -66,7 +66,7 @@ Public Class Addin
     ''' remoting web config for each server.
     ''' </summary>
     Private Sub GenerateDataAccessLayer()
-        Dim insertCode As String = ""
+        Dim daoCode As String = ""
         Dim objectGen As New GenerationObject(c_Options)
         Dim dataObjects As New System.Text.StringBuilder()
         Dim d As Database
@@ -114,8 +114,8 @@ Public Class Addin
                         ' An object with none of the four operations allowed gets no
                         ' DataAccesObject.
                         If objectGen.SelectAllowed Or objectGen.InsertAllowed Or objectGen.UpdateAllowed Or objectGen.DeleteAllowed Then
-                            insertCode = GetDAOCode(objectGen, d)
-                            tbl.DataAccesObject = New DataAccessObject(insertCode)
+                            daoCode = GetDAOCode(objectGen, d)
+                            tbl.DataAccesObject = New DataAccessObject(daoCode)
                             If c_Options.CodeGenerationOptions.UseRemoting Then
                                 dataObjects.Append(_currentTemplate.GetItem("DataObject"))
                                 ' StringBuilder.Replace works on the whole buffer. Earlier entries
@@ -123,7 +123,7 @@ Public Class Addin
                                 ' appended receives this object's name. Append and Replace must
                                 ' stay paired in this order, or the next object's name would also
                                 ' be written into this entry.
-                                dataObjects.Replace("@@OBJECTNAME", objectGen.GetContextName(ContextNameEnum.ClassContext))
+                                dataObjects.Replace("@@OBJECTNAME", objectGen.GetContextName(ContextNameEnum.DataAccessObjects))
                             End If
                         End If
                         ' Progress advances for every table, even when no operation is allowed, to
@@ -133,11 +133,11 @@ Public Class Addin
                     For Each vw As ServersDLL.DataLayer.View In d.Views
                         objectGen.BaseObject = vw
                         If objectGen.SelectAllowed Or objectGen.InsertAllowed Or objectGen.UpdateAllowed Or objectGen.DeleteAllowed Then
-                            insertCode = GetDAOCode(objectGen, d)
-                            vw.DataAccesObject = New DataAccessObject(insertCode)
+                            daoCode = GetDAOCode(objectGen, d)
+                            vw.DataAccesObject = New DataAccessObject(daoCode)
                             If c_Options.CodeGenerationOptions.UseRemoting Then
                                 dataObjects.Append(_currentTemplate.GetItem("DataObject"))
-                                dataObjects.Replace("@@OBJECTNAME", objectGen.GetContextName(ContextNameEnum.ClassContext))
+                                dataObjects.Replace("@@OBJECTNAME", objectGen.GetContextName(ContextNameEnum.DataAccessObjects))
                             End If
                         End If
                         SetProgress()
@@ -145,11 +145,11 @@ Public Class Addin
                     For Each sp In d.StoredFunctions
                         objectGen.BaseObject = sp
                         If objectGen.SelectAllowed Or objectGen.InsertAllowed Or objectGen.UpdateAllowed Or objectGen.DeleteAllowed Then
-                            insertCode = GetDAOCode(objectGen, d)
-                            sp.DataAccesObject = New DataAccessObject(insertCode)
+                            daoCode = GetDAOCode(objectGen, d)
+                            sp.DataAccesObject = New DataAccessObject(daoCode)
                             If c_Options.CodeGenerationOptions.UseRemoting Then
                                 dataObjects.Append(_currentTemplate.GetItem("DataObject"))
-                                dataObjects.Replace("@@OBJECTNAME", objectGen.GetContextName(ContextNameEnum.ClassContext))
+                                dataObjects.Replace("@@OBJECTNAME", objectGen.GetContextName(ContextNameEnum.DataAccessObjects))
                             End If
                         End If
                         SetProgress()
@@ -255,7 +255,7 @@ Public Class Addin
         ' This must run before _hasComInterop is set at the end of this function, so that the
         ' first class still receives the ComInterop block.
         code = ReplaceCOMint(code)
-        code = oGen.GetHeader("ClassHeader", "@@CLASSCOMMENT", oGen.GetContextName(ContextNameEnum.ClassContext), code, "This object provides a central accessor for all services and data access methods required for working with " & oGen.BaseObject.Name, 1, "")
+        code = oGen.GetHeader("ClassHeader", "@@CLASSCOMMENT", oGen.GetContextName(ContextNameEnum.DataAccessObjects), code, "This object provides a central accessor for all services and data access methods required for working with " & oGen.BaseObject.Name, 1, "")
         code = oGen.GetHeader("FunctionHeader", "@@CONSTRUCTORCOMMENT", "New", code, "This method initialises the object.", 2, "")
         code = oGen.ReplaceRegionTag(code, "@@STARTREGION", "@@ENDREGION", c_Options.Regions.ConstructorRegionName)
         code = oGen.ReplaceRegionTag(code, "@@STARTMETHODREGION", "@@ENDMETHODREGION", c_Options.Regions.MethodRegionName)
@@ -266,7 +266,7 @@ Public Class Addin
         code = code.Replace("@@ENDNAMESPACE", GetEndnamespace(oGen))
         ' @@OBJECTNAME is replaced before @@FUNCTIONS is filled, so an @@OBJECTNAME inside the
         ' method templates is not resolved by this line.
-        code = code.Replace("@@OBJECTNAME", oGen.GetContextName(ContextNameEnum.ClassContext))
+        code = code.Replace("@@OBJECTNAME", oGen.GetContextName(ContextNameEnum.DataAccessObjects))
         code = code.Replace("@@FUNCTIONS", GetFunctions(oGen, oDB))
         Dim assert As String = CreateAsserts(oGen)
         If assert <> "" Then
@@ -1047,7 +1047,6 @@ NextParam:
         Dim spCode As String
         Dim spParameter As Parameters
         Dim fld As Field
-        Dim strndName As String
         Try
             For Each spParameter In oSP.Parameters
                 '************************************************
@@ -1066,7 +1065,6 @@ NextParam:
                            False, _
                            oGen.GetNameFromParameter(spParameter))
                 End If
-                strndName = oGen.GetNameFromParameter(spParameter)
                 ' Typed select parameters other than uniqueidentifier always use the nullable
                 ' typed template.
                 If c_Options.CodeGenerationOptions.UseTypes AndAlso spParameter.Type <> "uniqueidentifier" Then

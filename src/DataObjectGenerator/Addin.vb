@@ -17,8 +17,8 @@ Public Class Addin
     Private moTemplate As AddinsDLL.Template
     Private mblnCOMAdded As Boolean = False
     Private mstrKey As String
-    Private miCurrentFields As Int32
-    Private miCurrentTotal As Int32
+    Private miTotalItems As Int32
+    Private miCurrentItem As Int32
 
     Public Overrides Sub Initialize(ByVal oServers As Object, ByVal oOptions As Object, ByVal Key As String)
         ' Both casts raise InvalidCastException when the host passes other types.
@@ -124,13 +124,13 @@ Public Class Addin
         For Each oServer In moServers
             For Each oDatabase In oServer.DatabaseCollection
                 For Each oTable In oDatabase.Tables
-                    miCurrentFields += 1
+                    miTotalItems += 1
                 Next
                 For Each oView In oDatabase.Views
-                    miCurrentFields += 1
+                    miTotalItems += 1
                 Next
                 For Each oFunction In oDatabase.StoredFunctions
-                    miCurrentFields += 1
+                    miTotalItems += 1
                 Next
             Next
         Next
@@ -139,11 +139,11 @@ Public Class Addin
     Private Sub UpdateProgressBar()
         Dim iAmount As Integer
 
-        miCurrentTotal = miCurrentTotal + 1
+        miCurrentItem = miCurrentItem + 1
         ' The divisor keeps this a real division. With 8 items it is 0.08, so the first item gives
         ' 1 / 0.08 = 12.5, which the Integer assignment rounds to even and reports as 12.
-        ' CountItems must run first, since miCurrentFields is the divisor.
-        iAmount = miCurrentTotal / (miCurrentFields / 100)
+        ' CountItems must run first, since miTotalItems is the divisor.
+        iAmount = miCurrentItem / (miTotalItems / 100)
         If iAmount > 100 Then iAmount = 100
         'send the percentage value
         RaiseEvent ReportProgress(iAmount)
@@ -161,7 +161,7 @@ Public Class Addin
 
         sbTemp.Append(moTemplate.GetItem("Collection"))
 
-        sbTemp = New System.Text.StringBuilder(oGenerationObject.GetHeader("ClassHeader", "@@FUNCTIONCOMMENT", oGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module) & "Collection", sbTemp.ToString, "This collection holds " & oGenerationObject.GenerationName & " objects and provides methods for finding individual objects", 1))
+        sbTemp = New System.Text.StringBuilder(oGenerationObject.GetHeader("ClassHeader", "@@FUNCTIONCOMMENT", oGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects) & "Collection", sbTemp.ToString, "This collection holds " & oGenerationObject.GenerationName & " objects and provides methods for finding individual objects", 1))
 
         sbTemp = New System.Text.StringBuilder(oGenerationObject.GetHeader("FunctionHeader", "@@ADDCOMMENT", "Add", sbTemp.ToString, "This method adds a " & oGenerationObject.GenerationName & " object to the internal object list", 2))
         sbTemp = New System.Text.StringBuilder(oGenerationObject.GetHeader("FunctionHeader", "@@REMOVECOMMENT", "Remove", sbTemp.ToString, "This method removes a " & oGenerationObject.GenerationName & " object from the internal object list", 2))
@@ -175,7 +175,7 @@ Public Class Addin
         ' filled too. The finds and XML parts are inserted later and must resolve their own
         ' markers.
         sbTemp.Replace("@@CLONE", CloneCollection(oGenerationObject))
-        sbTemp.Replace("@@NAME", oGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module))
+        sbTemp.Replace("@@NAME", oGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects))
         ' The marker is matched together with its line break, so the inserted text supplies the
         ' line ending. A marker not followed by CRLF in the template is left in place.
         sbTemp.Replace("@@FINDS" & vbCrLf, CreateCollectionFinds(oGenerationObject, pDatabase))
@@ -252,21 +252,21 @@ Public Class Addin
             End If
 
             sbTemp.Replace("@@NAME", pGenerationObject.GenerationName)
-            sbTemp.Replace("@@TYPE", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module))
+            sbTemp.Replace("@@TYPE", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects))
         Next
         Return sbTemp.ToString
     End Function
 
-    Private Function CreateCollectionAsserts(ByVal pGenerationObject As AddinsDLL.GenerationObject, ByVal pDatabase As ServersDLL.DataLayer.Database) As String
+    Private Function CreateDataObjectProperties(ByVal pGenerationObject As AddinsDLL.GenerationObject, ByVal pDatabase As ServersDLL.DataLayer.Database) As String
         Dim sbTemp As New System.Text.StringBuilder
         Dim oField As ServersDLL.DataLayer.Field
 
         For Each oField In pGenerationObject.Fields
-            sbTemp.Append(CreateCollectionAssert(pGenerationObject, oField, pDatabase, ""))
+            sbTemp.Append(CreateDataObjectProperty(pGenerationObject, oField, pDatabase, ""))
             'if this is a table then we need to check the orginal fields
             If pGenerationObject.BaseObjectType = "Table" Then
                 If pGenerationObject.IsLinkTable(CType(pGenerationObject.BaseObject, ServersDLL.DataLayer.Table)) Then
-                    sbTemp.Append(CreateCollectionAssert(pGenerationObject, oField, pDatabase, "Original"))
+                    sbTemp.Append(CreateDataObjectProperty(pGenerationObject, oField, pDatabase, "Original"))
                 End If
             End If
 
@@ -274,16 +274,16 @@ Public Class Addin
         Return sbTemp.ToString
     End Function
 
-    Private Function CreateCollectionAssert(ByVal pGenerationObject As AddinsDLL.GenerationObject, ByVal pField As ServersDLL.DataLayer.Field, ByVal pDatabase As ServersDLL.DataLayer.Database, ByVal pSpecialSuffix As String) As String
+    Private Function CreateDataObjectProperty(ByVal pGenerationObject As AddinsDLL.GenerationObject, ByVal pField As ServersDLL.DataLayer.Field, ByVal pDatabase As ServersDLL.DataLayer.Database, ByVal pSpecialSuffix As String) As String
         Dim sbTemp As New System.Text.StringBuilder
         Dim strMemberVariable As String
         Dim strType As String
-        Dim strObjectPrefix As String
+        Dim strMemberPrefix As String
         Dim oType As ServersDLL.DataLayer.TypeObject
 
 
-        strObjectPrefix = moOptions.CodeGenerationOptions.MemberVariablePrefix & pGenerationObject.GetVariablePrefix(pField, moOptions.CodeGenerationOptions.UseTypes)
-        strMemberVariable = strObjectPrefix & pField.Name & pSpecialSuffix
+        strMemberPrefix = moOptions.CodeGenerationOptions.MemberVariablePrefix & pGenerationObject.GetVariablePrefix(pField, moOptions.CodeGenerationOptions.UseTypes)
+        strMemberVariable = strMemberPrefix & pField.Name & pSpecialSuffix
 
 
         If moOptions.CodeGenerationOptions.UseTypes Then
@@ -417,7 +417,7 @@ Public Class Addin
 
         sbTemp.Append(moTemplate.GetItem("Overrides"))
         sbTemp = New System.Text.StringBuilder(pGenerationObject.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Equals", sbTemp.ToString, "This compares a supplied object to it's host object and returns TRUE if they're an exact match"))
-        sbTemp.Replace("@@TYPENAME", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module))
+        sbTemp.Replace("@@TYPENAME", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects))
         sbTemp.Replace("@@MEMBERCHECKS", CreateCollectionOverridesMemberChecks(pDatabase, pGenerationObject))
 
         sbTemp = New System.Text.StringBuilder(pGenerationObject.GetHeader("FunctionHeader", "@@HASHCOMMENT", "Equals", sbTemp.ToString, "This returns a hashcode for the object"))
@@ -471,7 +471,7 @@ Public Class Addin
                 sbTemp.Append(CreateDataObjectConstructors(pGenerationObject, pDatabase, True))
             End If
         End If
-        sbTemp.Replace("@@CLASSNAME", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module))
+        sbTemp.Replace("@@CLASSNAME", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects))
         Return sbTemp.ToString
     End Function
     Private Function CreateDataObjectConstructors(ByVal pGenerationObject As AddinsDLL.GenerationObject, ByVal pDatabase As ServersDLL.DataLayer.Database, ByVal pInputOnly As Boolean) As String
@@ -484,7 +484,7 @@ Public Class Addin
         Dim strTemp As String = ""
 
         strTemp = strTemp & moTemplate.GetItem("Constructors")
-        strTemp = strTemp.Replace("@@CLASSNAME", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module))
+        strTemp = strTemp.Replace("@@CLASSNAME", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects))
 
         strTemp = pGenerationObject.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "New", strTemp, "This method initialises the class")
 
@@ -581,18 +581,18 @@ Public Class Addin
         sbTemp = New System.Text.StringBuilder(oGenerationObject.ReplaceRegionTag(sbTemp.ToString, "@@ASSTARTREGION", "@@ASENDREGION", moOptions.Regions.AssertsRegionName))
 
         'add header
-        sbTemp = New System.Text.StringBuilder(oGenerationObject.GetHeader("ClassHeader", "@@FUNCTIONCOMMENT", oGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module), sbTemp.ToString, "This class holds a row from " & oGenerationObject.GenerationName, 1))
+        sbTemp = New System.Text.StringBuilder(oGenerationObject.GetHeader("ClassHeader", "@@FUNCTIONCOMMENT", oGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects), sbTemp.ToString, "This class holds a row from " & oGenerationObject.GenerationName, 1))
 
         ' This is filled before the parts below are inserted, so each part must resolve its own
         ' @@CLASSNAME, as the constructors do.
-        sbTemp.Replace("@@CLASSNAME", oGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module))
+        sbTemp.Replace("@@CLASSNAME", oGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects))
         sbTemp.Replace("@@MEMBERVARIABLES" & vbCrLf, CreateDataObjectMemberVariables(oGenerationObject, oDatabase))
         sbTemp.Replace("@@CONSTRUCTORS" & vbCrLf, CreateBaseObjectConstructors(oDatabase, oGenerationObject))
 
         sbTemp.Replace("@@SERVICES" & vbCrLf, CreateBaseObjectXML(oDatabase, oGenerationObject))
         sbTemp.Replace("@@CLONE" & vbCrLf, CreateBaseObjectClone(oGenerationObject))
 
-        sbTemp.Replace("@@PROPERTIES" & vbCrLf, CreateCollectionAsserts(oGenerationObject, oDatabase))
+        sbTemp.Replace("@@PROPERTIES" & vbCrLf, CreateDataObjectProperties(oGenerationObject, oDatabase))
         sbTemp.Replace("@@OVERRIDES", CreateDataObjectOverrides(oDatabase, oGenerationObject))
         ' With custom types on, only the GUID asserts are emitted. Otherwise every field gets its
         ' own assert.
@@ -616,8 +616,8 @@ Public Class Addin
 
         sbTemp = New System.Text.StringBuilder(pGenerationObject.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Clone", sbTemp.ToString, "This method creates an exact copy of this collection and all of the objects below it."))
 
-        sbTemp.Replace("@@OBJECTTYPE", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module))
-        sbTemp.Replace("@@COLLECTIONTYPE", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module) & "Collection")
+        sbTemp.Replace("@@OBJECTTYPE", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects))
+        sbTemp.Replace("@@COLLECTIONTYPE", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects) & "Collection")
 
 
         Return sbTemp.ToString
@@ -632,7 +632,7 @@ Public Class Addin
 
         sbTemp = New System.Text.StringBuilder(pGenerationObject.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Clone", sbTemp.ToString, "This method creates an exact copy of this object."))
         sbTemp.Replace("@@OBJECTPREFIX", moOptions.CodeGenerationOptions.ObjectPrefix)
-        sbTemp.Replace("@@OBJECTTYPE", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.Module))
+        sbTemp.Replace("@@OBJECTTYPE", pGenerationObject.GetContextName(AddinsDLL.ContextNameEnum.DataObjects))
 
         For Each oField In pGenerationObject.Fields
             ' For link tables, the "Original" clone statement is appended and resolved before the
@@ -843,8 +843,8 @@ Public Class Addin
         Return moOptions.CodeGenerationOptions.MemberVariablePrefix & moOptions.CodeGenerationOptions.ObjectPrefix & Microsoft.VisualBasic.Left(ptoType.Name, ptoType.Name.Length - 4)
     End Function
 
-    Private Function HandleCOMInterops(ByVal pstrPackage As String) As String
-        Dim sbTemp As New System.Text.StringBuilder(pstrPackage)
+    Private Function HandleCOMInterops(ByVal pstrCode As String) As String
+        Dim sbTemp As New System.Text.StringBuilder(pstrCode)
 
         If Not mblnCOMAdded Then
             sbTemp.Replace("@@COMINTEROP", moTemplate.GetItem("ComInterop"))

@@ -221,7 +221,7 @@ Public Class Addin : Inherits AddIns
         sTempSource = Inp_oGenerationObject.ReplaceRegionTag(sTempSource, "@@PROPERTIESSTARTREGION", "@@PROPERTIESENDREGION", Options.Regions.PropertiesRegionName)
         sTempSource = Inp_oGenerationObject.ReplaceRegionTag(sTempSource, "@@METHODSSTARTREGION", "@@METHODSENDREGION", Options.Regions.MethodRegionName)
 
-        sTempSource = Inp_oGenerationObject.GetHeader("ClassHeader", "@@CLASSCOMMENT", Inp_oGenerationObject.GetContextName(ContextNameEnum.ApplicationName), sTempSource, "This object provides a central accessor for all services and data access methods required for working with this and related data", 1, "")
+        sTempSource = Inp_oGenerationObject.GetHeader("ClassHeader", "@@CLASSCOMMENT", Inp_oGenerationObject.GetContextName(ContextNameEnum.FaciaObjects), sTempSource, "This object provides a central accessor for all services and data access methods required for working with this and related data", 1, "")
         sTempSource = Inp_oGenerationObject.GetHeader("FunctionHeader", "@@CONSTRUCTORCOMMENT", "New", sTempSource, "This method initialises the object.", 2, "")
 
         ' FaciaLayerNameSpace > "" holds only for a non-empty string, so an empty namespace falls
@@ -236,7 +236,7 @@ Public Class Addin : Inherits AddIns
             sTempSource = sTempSource.Replace(vbNewLine & "@@ENDNAMESPACE", "")
         End If
 
-        sTempSource = sTempSource.Replace("@@OBJECTNAME", Inp_oGenerationObject.GetContextName(ContextNameEnum.ApplicationName))
+        sTempSource = sTempSource.Replace("@@OBJECTNAME", Inp_oGenerationObject.GetContextName(ContextNameEnum.FaciaObjects))
 
         sMemberVariablesSource = Me.GetMemberVariables(Inp_oGenerationObject)
         sPropertiesSource = Me.GetProperties(Inp_oGenerationObject)
@@ -247,11 +247,11 @@ Public Class Addin : Inherits AddIns
             ' appended copy has its tags replaced at once, so every related table gets its own DAO
             ' name.
             sRegisterRemotingClientsSource &= Template.GetItem("RegisterRemotingClients")
-            sRegisterRemotingClientsSource = sRegisterRemotingClientsSource.Replace("@@DAOOBJECTNAME", Inp_oGenerationObject.GetContextName(ContextNameEnum.DomainName))
-            sRegisterRemotingClientsSource = sRegisterRemotingClientsSource.Replace("@@DAONAME", Inp_oGenerationObject.GetContextName(ContextNameEnum.DomainName))
+            sRegisterRemotingClientsSource = sRegisterRemotingClientsSource.Replace("@@DAOOBJECTNAME", Inp_oGenerationObject.GetContextName(ContextNameEnum.DataAccessObjects))
+            sRegisterRemotingClientsSource = sRegisterRemotingClientsSource.Replace("@@DAONAME", Inp_oGenerationObject.GetContextName(ContextNameEnum.DataAccessObjects))
 
             sConstantsSource &= Template.GetItem("DAORemotingURL")
-            sConstantsSource = sConstantsSource.Replace("@@DAONAME", Inp_oGenerationObject.GetContextName(ContextNameEnum.DomainName))
+            sConstantsSource = sConstantsSource.Replace("@@DAONAME", Inp_oGenerationObject.GetContextName(ContextNameEnum.DataAccessObjects))
         End If
 
         'do any tables where the left table relationship is the current table
@@ -271,11 +271,11 @@ Public Class Addin : Inherits AddIns
 
                     If Options.CodeGenerationOptions.UseRemoting() Then
                         sRegisterRemotingClientsSource &= Template.GetItem("RegisterRemotingClients")
-                        sRegisterRemotingClientsSource = sRegisterRemotingClientsSource.Replace("@@DAOOBJECTNAME", oGenerationObject.GetContextName(ContextNameEnum.DomainName))
-                        sRegisterRemotingClientsSource = sRegisterRemotingClientsSource.Replace("@@DAONAME", oGenerationObject.GetContextName(ContextNameEnum.DomainName))
+                        sRegisterRemotingClientsSource = sRegisterRemotingClientsSource.Replace("@@DAOOBJECTNAME", oGenerationObject.GetContextName(ContextNameEnum.DataAccessObjects))
+                        sRegisterRemotingClientsSource = sRegisterRemotingClientsSource.Replace("@@DAONAME", oGenerationObject.GetContextName(ContextNameEnum.DataAccessObjects))
 
                         sConstantsSource &= Template.GetItem("DAORemotingURL")
-                        sConstantsSource = sConstantsSource.Replace("@@DAONAME", oGenerationObject.GetContextName(ContextNameEnum.DomainName))
+                        sConstantsSource = sConstantsSource.Replace("@@DAONAME", oGenerationObject.GetContextName(ContextNameEnum.DataAccessObjects))
                     End If
 
                 End If
@@ -374,8 +374,8 @@ Public Class Addin : Inherits AddIns
 
         ' The item key is built from the operation, for example "Update Name".
         sTempSource = sTempSource.Replace("@@NAME", Template.GetItem(Inp_sOperation & " Name"))
-        sTempSource = sTempSource.Replace("@@DATAOBJECT", Inp_oGenerationObject.GetContextName(ContextNameEnum.Facades))
-        sTempSource = sTempSource.Replace("@@DATAACCESSOBJECT", Inp_oGenerationObject.GetContextName(ContextNameEnum.DomainName))
+        sTempSource = sTempSource.Replace("@@DATAOBJECT", Inp_oGenerationObject.GetContextName(ContextNameEnum.DataObjects))
+        sTempSource = sTempSource.Replace("@@DATAACCESSOBJECT", Inp_oGenerationObject.GetContextName(ContextNameEnum.DataAccessObjects))
 
         sTempSource = sTempSource.Replace("@@PARAMETERS", Me.GetInsertFunctionParameterList(Inp_oGenerationObject, Inp_oStoredProc))
 

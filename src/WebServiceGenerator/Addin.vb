@@ -128,10 +128,10 @@ Public Class Addin
     End Sub
 
     Private Function GetScript(ByVal db As Database, ByVal go As GenerationObject) As String
-        Dim strALLS As String = mTemplate.GetItem("asmx", "xml")
-        strALLS = strALLS.Replace("@@CLASSNAME", mOptions.ProjectName & "Services")
-        strALLS = strALLS.Replace("@@SERVICENAME", go.GenerationName)
-        Return strALLS
+        Dim strScript As String = mTemplate.GetItem("asmx", "xml")
+        strScript = strScript.Replace("@@CLASSNAME", mOptions.ProjectName & "Services")
+        strScript = strScript.Replace("@@SERVICENAME", go.GenerationName)
+        Return strScript
 
     End Function
 
@@ -253,11 +253,10 @@ Public Class Addin
     ''' <summary>
     ''' Cuts the trailing ", " that every list builder here appends after each item. "a, b, "
     ''' becomes "a, b". A builder that does not end in ", ", including an empty one, gives "".
-    ''' Inside this class this member is bound in place of the VB Trim function.
     ''' </summary>
-    Private Function Trim(ByVal sql As StringBuilder) As String
-        If sql.ToString.EndsWith(", ") Then
-            Return sql.ToString.Substring(0, sql.Length - 2)
+    Private Function RemoveTrailingComma(ByVal sbList As StringBuilder) As String
+        If sbList.ToString.EndsWith(", ") Then
+            Return sbList.ToString.Substring(0, sbList.Length - 2)
         End If
         Return ""
     End Function
@@ -267,7 +266,7 @@ Public Class Addin
             Dim strCallingVariables As New StringBuilder
             Dim strFunctionParameters As New StringBuilder
             Dim strTemp As String = mTemplate.GetItem("SelectWebMethod")
-            strTemp = go.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Select", strTemp, "This method selects data from " & go.BaseObject.Name, ContextNameEnum.WebServiceItemName, "")
+            strTemp = go.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Select", strTemp, "This method selects data from " & go.BaseObject.Name, 1, "")
             strTemp = strTemp.Replace("@@DATABASENAME", db.Name)
 
             strTemp = strTemp.Replace("@@DATAACCESSOBJECT", go.GetContextName(ContextNameEnum.DataAccessLayerItemName))
@@ -301,7 +300,7 @@ Public Class Addin
                 End If
             Next
             strTemp = strTemp.Replace("@@PARAMETERS", GetCallingVariables(go, pSP))
-            strTemp = strTemp.Replace("@@FUNCTIONPARAMETERS", Trim(strFunctionParameters))
+            strTemp = strTemp.Replace("@@FUNCTIONPARAMETERS", RemoveTrailingComma(strFunctionParameters))
             Return strTemp
         Else
             Return ""
@@ -315,7 +314,7 @@ Public Class Addin
         Dim strFunctionParameters As New StringBuilder
         Dim strCallingVariables As New StringBuilder
         Dim strTemp As String = mTemplate.GetItem("UpdateWebMethod")
-        strTemp = go.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Update", strTemp, "This method updates data in " & go.BaseObject.Name, ContextNameEnum.WebServiceItemName, "")
+        strTemp = go.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Update", strTemp, "This method updates data in " & go.BaseObject.Name, 1, "")
         strTemp = strTemp.Replace("@@DATABASENAME", db.Name)
         strTemp = strTemp.Replace("@@OBJECTPREFIX", mOptions.CodeGenerationOptions.ObjectPrefix)
         strTemp = strTemp.Replace("@@DATAACCESSOBJECT", go.GetContextName(ContextNameEnum.DataAccessLayerItemName))
@@ -379,8 +378,8 @@ Public Class Addin
                 strCallingVariables.Append(go.GetLanguageItem("Nothing") & ", ")
             End If
         Next
-        strTemp = strTemp.Replace("@@PARAMETERS", Trim(strCallingVariables))
-        strTemp = strTemp.Replace("@@FUNCTIONPARAMETERS", Trim(strFunctionParameters))
+        strTemp = strTemp.Replace("@@PARAMETERS", RemoveTrailingComma(strCallingVariables))
+        strTemp = strTemp.Replace("@@FUNCTIONPARAMETERS", RemoveTrailingComma(strFunctionParameters))
         Return strTemp
     End Function
 
@@ -392,7 +391,7 @@ Public Class Addin
             Dim strFunctionParameter As String
 
             Dim strTemp As String = mTemplate.GetItem("InsertWebMethod")
-            strTemp = go.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Insert", strTemp, "This method inserts data into " & go.BaseObject.Name, ContextNameEnum.WebServiceItemName, "")
+            strTemp = go.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Insert", strTemp, "This method inserts data into " & go.BaseObject.Name, 1, "")
             strTemp = strTemp.Replace("@@DATABASENAME", db.Name)
             strTemp = strTemp.Replace("@@OBJECTPREFIX", mOptions.CodeGenerationOptions.ObjectPrefix)
             strTemp = strTemp.Replace("@@DATAACCESSOBJECT", go.GetContextName(ContextNameEnum.DataAccessLayerItemName))
@@ -431,8 +430,8 @@ Public Class Addin
                     sbCallingVariables.Append(go.GetLanguageItem("Nothing") & ", ")
                 End If
             Next
-            strTemp = strTemp.Replace("@@PARAMETERS", Trim(sbCallingVariables))
-            strTemp = strTemp.Replace("@@FUNCTIONPARAMETERS", Trim(sbFunctionParameters))
+            strTemp = strTemp.Replace("@@PARAMETERS", RemoveTrailingComma(sbCallingVariables))
+            strTemp = strTemp.Replace("@@FUNCTIONPARAMETERS", RemoveTrailingComma(sbFunctionParameters))
             Return strTemp
         Catch ex As Exception
             Throw ex
@@ -449,7 +448,7 @@ Public Class Addin
             Dim sbFunctionParameters As New StringBuilder
 
             Dim strTemp As String = mTemplate.GetItem("DeleteWebMethod")
-            strTemp = go.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Delete", strTemp, "This method deletes data from " & go.BaseObject.Name, ContextNameEnum.WebServiceItemName, "")
+            strTemp = go.GetHeader("FunctionHeader", "@@FUNCTIONCOMMENT", "Delete", strTemp, "This method deletes data from " & go.BaseObject.Name, 1, "")
             strTemp = strTemp.Replace("@@DATABASENAME", db.Name)
             strTemp = strTemp.Replace("@@OBJECTPREFIX", mOptions.CodeGenerationOptions.ObjectPrefix)
             strTemp = strTemp.Replace("@@DATAACCESSOBJECT", go.GetContextName(ContextNameEnum.DataAccessLayerItemName))
@@ -480,8 +479,8 @@ Public Class Addin
                     sbFunctionParameters.Append(strFunctionParameter & ", ")
                 End If
             Next
-            strTemp = strTemp.Replace("@@PARAMETERS", Trim(sbCallingVariables))
-            strTemp = strTemp.Replace("@@FUNCTIONPARAMETERS", Trim(sbFunctionParameters))
+            strTemp = strTemp.Replace("@@PARAMETERS", RemoveTrailingComma(sbCallingVariables))
+            strTemp = strTemp.Replace("@@FUNCTIONPARAMETERS", RemoveTrailingComma(sbFunctionParameters))
             Return strTemp
         Else
             Return ""

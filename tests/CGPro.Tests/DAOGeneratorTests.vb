@@ -95,7 +95,7 @@ Friend Module GeneratorRun
                     If oGen.SelectAllowed Or oGen.InsertAllowed Or oGen.UpdateAllowed Or oGen.DeleteAllowed Then
                         oObject.DataAccesObject = New DataAccessObject(CStr(CallPrivate(oAddin, "GetDAOCode", oGen, oDatabase)))
                         If oOptions.CodeGenerationOptions.UseRemoting Then
-                            sbEntries.Append(oTemplate.GetItem("DataObject")).Replace("@@OBJECTNAME", oGen.GetContextName(ContextNameEnum.ClassContext))
+                            sbEntries.Append(oTemplate.GetItem("DataObject")).Replace("@@OBJECTNAME", oGen.GetContextName(ContextNameEnum.DataAccessObjects))
                         End If
                     End If
                 Next

@@ -73,11 +73,12 @@ Public Class Comments
 			If lcCurrent.Length > 73 Then
 				lcTmp = lcCurrent.Substring(0, 73)
 				lnLastBlank = GetLastBlank(lcTmp)
+				If lnLastBlank = 0 Then lnLastBlank = 73
 				lcTmp = lcCurrent.Substring(0, lnLastBlank)
 				lcLines.Add(lcTmp & " " & vbCrLf)
 				lnLineIndex = lnLastBlank
 				While lcTmp > ""
-					If lnLineIndex > lcCurrent.Length Then
+					If lnLineIndex >= lcCurrent.Length Then
 						Exit While
 					End If
 					If (lnLineIndex + 73) > lcCurrent.Length Then
@@ -161,7 +162,7 @@ Public Class Comments
 		If pLanguage = "TSQL" Then
 			laLines(laLines.Length - 1) = laLines(laLines.Length - 1).TrimEnd()
 		End If
-		Return Join(laLines, "")
+		Return Join(laLines, vbCr)
 
 	End Function
 

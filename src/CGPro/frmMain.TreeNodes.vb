@@ -38,7 +38,7 @@ Partial Public Class frmMain
                         End If
                     Next
                 Case Is = 3
-                    If moWorkingServers.Count = 0 Then
+                    If moWorkingServers.FindByID(oNode.Parent.Parent.Key) Is Nothing Then
                         Dim oLocalServer As New Server(oNode.Parent.Parent.Text, New DatabaseCollection)
                         oLocalServer.ID = oNode.Parent.Parent.Key
                         Dim oDB As New Database(oNode.Parent.Text, New TableCollection, New StoredProcCollection, New StoredFunctionCollection, New ViewCollection)
@@ -47,7 +47,7 @@ Partial Public Class frmMain
                         moWorkingServers.Add(oLocalServer.Clone)
                     End If
                     For Each oServer As Server In moWorkingServers
-                        If Not oServer Is Nothing Or Not oServer.DatabaseCollection.FindByID(oNode.Parent.Key) Is Nothing Then
+                        If oServer.ID = oNode.Parent.Parent.Key Then
                             If moWorkingServers.FindByID(oServer.ID) Is Nothing Then 'add server if does not currently exists
                                 Dim oLocalServer As New Server(oNode.Parent.Parent.Text, New DatabaseCollection)
                                 oLocalServer.ID = oNode.Parent.Parent.Key
@@ -85,7 +85,7 @@ Partial Public Class frmMain
                         End If
                     Next
                 Case Is = 4
-                    If moWorkingServers.Count = 0 Then
+                    If moWorkingServers.FindByID(oNode.Parent.Parent.Parent.Key) Is Nothing Then
                         Dim oLocalServer As New Server(oNode.Parent.Parent.Parent.Text, New DatabaseCollection)
                         oLocalServer.ID = oNode.Parent.Parent.Parent.Key
                         Dim oDB As New Database(oNode.Parent.Parent.Text, New TableCollection, New StoredProcCollection, New StoredFunctionCollection, New ViewCollection)
@@ -94,7 +94,7 @@ Partial Public Class frmMain
                         moWorkingServers.Add(oLocalServer.Clone)
                     End If
                     For Each oServer As Server In moWorkingServers
-                        If Not oServer Is Nothing Or Not oServer.DatabaseCollection.FindByID(oNode.Parent.Key) Is Nothing Then
+                        If oServer.ID = oNode.Parent.Parent.Parent.Key Then
                             If moWorkingServers.FindByID(oServer.ID) Is Nothing Then 'add server if does not currently exists
                                 Dim oLocalServer As New Server(oNode.Parent.Parent.Text, New DatabaseCollection)
                                 oLocalServer.ID = oNode.Parent.Parent.Key
@@ -105,7 +105,7 @@ Partial Public Class frmMain
                             End If
                             If moWorkingServers.FindByID(oServer.ID).DatabaseCollection.FindByID(oNode.Parent.Parent.Key) Is Nothing Then
                                 'add database if it does not exist
-                                Dim oDB As New Database(oNode.Parent.Parent.Text)
+                                Dim oDB As New Database(oNode.Parent.Parent.Text, New TableCollection, New StoredProcCollection, New StoredFunctionCollection, New ViewCollection)
                                 oDB.ID = oNode.Parent.Parent.Key
                                 moWorkingServers.FindByID(oServer.ID).DatabaseCollection.Add(oDB.Clone)
                             Else
@@ -127,6 +127,7 @@ Partial Public Class frmMain
                             End Select
                             moWorkingServers.FindByID(oServer.ID).DatabaseCollection.FindByID(oNode.Parent.Parent.Key).Relationships = moServerCollection.FindByID(oServer.ID).DatabaseCollection.FindByID(oNode.Parent.Parent.Key).Relationships.Clone
                             moWorkingServers.FindByID(oServer.ID).DatabaseCollection.FindByID(oNode.Parent.Parent.Key).ConnectionString = moServerCollection.FindByID(oServer.ID).DatabaseCollection.FindByID(oNode.Parent.Parent.Key).ConnectionString
+                            Exit For
                         End If
                     Next
             End Select
@@ -348,6 +349,7 @@ Partial Public Class frmMain
             Dim oForm As New frmConnection
             oForm.Initialise(Me)
             oForm.ShowDialog()
+            oForm.Dispose()
             If Not moConnection Is Nothing AndAlso Not msType Is Nothing AndAlso msType.Trim() <> "" Then
                 Dim oSecurity As New Security.SecurityClass
                 Dim oXml As New System.Xml.XmlDocument

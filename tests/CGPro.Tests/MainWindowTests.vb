@@ -245,16 +245,25 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub CheckedNodes_MakeTheWorkingSet()
-        LoadSample()
+        ' A second server holds the same database; its view goes to its own server.
+        Dim oServers As ServerCollection = SampleData.Servers()
+        oServers.Add(SampleData.Servers()(0))
+        oServers(1).Name = "backup"
+        LoadSample(oServers)
         Node("localhost", "Shop", "Tables").CheckedState = CheckState.Checked
         Node("localhost", "Shop", "Views", "CustomerOrders").CheckedState = CheckState.Checked
+        Node("backup", "Shop", "Views", "CustomerOrders").CheckedState = CheckState.Checked
         Assert.Equal(CheckState.Checked, Node("localhost", "Shop", "Tables", "Orders").CheckedState)
         Run("GenerateForSelectedServers")
-        Dim oDatabase As Database = CType(Member("moWorkingServers"), ServerCollection)(0).DatabaseCollection(0)
+        Dim oWorking As ServerCollection = CType(Member("moWorkingServers"), ServerCollection)
+        Dim oDatabase As Database = oWorking(0).DatabaseCollection(0)
         Assert.Equal("Shop", oDatabase.Name)
         Assert.Equal({"Customer", "Orders"}, oDatabase.Tables.Cast(Of Table).Select(Function(t) t.Name))
         Assert.Equal({"CustomerOrders"}, oDatabase.Views.Cast(Of ServersDLL.DataLayer.View).Select(Function(v) v.Name))
         Assert.Equal(0, oDatabase.StoredFunctions.Count)
+        Assert.Equal(1, oWorking(0).DatabaseCollection.Count)
+        Assert.Equal("backup", oWorking(1).Name)
+        Assert.Equal({"CustomerOrders"}, oWorking(1).DatabaseCollection(0).Views.Cast(Of ServersDLL.DataLayer.View).Select(Function(v) v.Name))
     End Sub
 
     <Fact>

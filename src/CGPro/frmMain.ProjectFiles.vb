@@ -396,7 +396,7 @@ Partial Public Class frmMain
                     Return False
                 End If
                 ' The project name is the file name up to ".xml", e.g. "Sales.xml" gives "Sales".
-                moGenerateOptions.ProjectName = msProjectFile.Substring(0, msProjectFile.IndexOf(".xml"))
+                moGenerateOptions.ProjectName = msProjectFile.Substring(0, msProjectFile.IndexOf(".xml", StringComparison.OrdinalIgnoreCase))
                 ' Keep a copy of the options as loaded. CloseProject and SaveProject compare
                 ' against it to tell whether the options changed.
                 moLoadedOptions = moGenerateOptions.Clone
@@ -607,6 +607,7 @@ Partial Public Class frmMain
                 If Not moLoadedOptions Is Nothing AndAlso Not moGenerateOptions Is Nothing Then
                     If Not moLoadedOptions.Equals(moGenerateOptions) Then
                         moGenerateOptions.SaveXML(msProjectDirectory & "Options.xml")
+                        moLoadedOptions = moGenerateOptions.Clone
                     End If
                 End If
             End If

@@ -383,7 +383,7 @@ Partial Public Class frmMain
                 Column.MinLength = "-214748.3648"
                 Column.MaxLength = "214748.3647"
             Case "money"
-                Column.MinLength = "-922337203685477.5807"
+                Column.MinLength = "-922337203685477.5808"
                 Column.MaxLength = "922337203685477.5807"
             Case "real"
                 Column.MinLength = "0"
@@ -443,7 +443,9 @@ Partial Public Class frmMain
 
     Private Sub mnuClearUserSettings_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuClearUserSettings.Click
         ' This needs a selected tree node; its key picks the one database to reset.
-        ClearSettings(utTree.SelectedNodes(0).Key)
+        If utTree.SelectedNodes.Count > 0 Then
+            ClearSettings(utTree.SelectedNodes(0).Key)
+        End If
     End Sub
 
     ''' <summary>
@@ -497,7 +499,7 @@ Partial Public Class frmMain
                 Exit Sub
             End If
 
-            If files.Length <> 0 OrElse files(0).Trim() <> "" Then
+            If files.Length <> 0 AndAlso files(0).Trim() <> "" Then
 
                 For Each sFile In files
                     ' Blank entries are skipped; each remaining path is trimmed before it is

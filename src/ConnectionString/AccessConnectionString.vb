@@ -10,6 +10,7 @@ Public Class AccessConnectionString
 
     Public Sub New(ByVal pServer As String, ByVal pConnectionType As ConnectionType, Optional ByVal pUserName As String = Nothing, Optional ByVal pPassword As String = Nothing)
         MyBase.new(pServer, "", pConnectionType, pUserName, pPassword)
+        _serverName = pServer
     End Sub
 
 

@@ -29,7 +29,7 @@ Public Class SQLConnectionString
                 sServer = sServer + "," + _portNumber
             End If
             Select Case _connectionType
-                Case ConnectionType.Supplied
+                Case ConnectionType.Supplied, ConnectionType.AlwaysAsk
                     sRet &= ";Data Source=" & sServer
                     sRet &= ";Initial Catalog=" & _databaseName
                     sRet &= ";User ID=" & _userName & ";Password=" & _password

@@ -159,7 +159,7 @@ Public Class Addin
                 ' config below cover the entries of every server processed so far. Tokens replaced
                 ' for an earlier server are already gone, so only the new entries change.
                 dataObjects.Replace("@@PROJECTNAME", c_Options.ProjectName & "DataAccessObjects")
-                If c_Options.Namespaces.DataAccessLayerNameSpace.Trim <> "" Then
+                If Not c_Options.Namespaces.DataAccessLayerNameSpace Is Nothing AndAlso c_Options.Namespaces.DataAccessLayerNameSpace.Trim <> "" Then
                     ' The namespace is written with a trailing dot. A blank namespace removes the
                     ' placeholder, so no stray dot is left.
                     dataObjects.Replace("@@NAMESPACE", c_Options.Namespaces.DataAccessLayerNameSpace & ".")
@@ -194,6 +194,8 @@ Public Class Addin
         Dim d As Database
         Dim sp As StoredFunction
 
+        _totalItems = 0
+        _currentItem = 0
         For Each s In c_Servers
             For Each d In s.DatabaseCollection
                 Dim tbl As Table
@@ -568,7 +570,9 @@ NextParam:
             Else
                 typeObj = oDB.Types.FindType(name, oGen.ObjectName)
 
-                If typeObj.IsNullable Then
+                If typeObj Is Nothing Then
+                    'No type object, so the parameter is left out, as in GetInsertVariables
+                ElseIf typeObj.IsNullable Then
                     code = code & _currentTemplate.GetItem("NullableTypeSQLParameter")
                     code = code.Replace("@@SAFEPARAMNAME", name)
                     code = code.Replace("@@PARAMNAME", spParameter.Name)
@@ -668,6 +672,7 @@ NextParam:
                                  oGen.GetNameFromParameter(spParameter))
                 spCode = spCode.Replace("@@NAME", fld.Name)
                 spCode = spCode.Replace("@@TYPE", oGen.GetTypeString(fld.Type))
+                spCode = spCode & ", "
             Else
                 '******************************************
                 'if we are setting up typed datalayers then
@@ -681,12 +686,14 @@ NextParam:
                     spCode = spCode.Replace("@@NULL", "")
                     spCode = spCode.Replace("@@NAME", oGen.GetNameFromParameter(spParameter))
                     spCode = spCode.Replace("@@TYPE", typeObj.Name)
+                    spCode = spCode & ", "
                 End If
             End If
-            spCode = spCode & ", "
         Next
         'Get rid of the trailing comma and the blank space
-        spCode = Left(spCode, spCode.Length - 2)
+        If Not spCode Is Nothing AndAlso spCode.Length >= 2 Then
+            spCode = Left(spCode, spCode.Length - 2)
+        End If
         Return spCode
     End Function
     Private Function GetDeleteSPParams(ByVal oGen As AddinsDLL.GenerationObject, ByVal oDB As Database, ByVal oSP As StoredProc) As String
@@ -835,8 +842,10 @@ NextParam:
             End If
             spCode = spCode.Replace("@@NAME", fld.Name)
             If c_Options.CodeGenerationOptions.UseTypes Then
-                If spParameter.Type <> "uniqueidentifier" Then
+                If spParameter.Type <> "uniqueidentifier" AndAlso Not typeObj Is Nothing Then
                     spCode = spCode.Replace("@@TYPE", typeObj.Name)
+                ElseIf spParameter.Type <> "uniqueidentifier" Then
+                    spCode = spCode.Replace("@@TYPE", oGen.GetTypeString(fld.Type))
                 Else
                     spCode = spCode.Replace("@@TYPE", oGen.GetTypeString("varchar"))
                 End If
@@ -906,7 +915,11 @@ NextParam:
                 spCode = spCode.Replace("@@PARAMNAME", spParameter.Name)
             Else
                 typeObj = oDB.Types.FindType(oGen.GetNameFromParameter(spParameter), oGen.ObjectName)
-                If typeObj.IsNullable Then
+                If typeObj Is Nothing Then
+                    spCode = spCode & _currentTemplate.GetItem("NonNullableSQLParameter")
+                    spCode = spCode.Replace("@@SAFEPARAMNAME", oGen.GetNameFromParameter(spParameter))
+                    spCode = spCode.Replace("@@PARAMNAME", spParameter.Name)
+                ElseIf typeObj.IsNullable Then
                     spCode = spCode & _currentTemplate.GetItem("NullableTypeSQLParameter")
                     spCode = spCode.Replace("@@SAFEPARAMNAME", oGen.GetNameFromParameter(spParameter))
                     spCode = spCode.Replace("@@PARAMNAME", spParameter.Name)
@@ -1027,8 +1040,10 @@ NextParam:
             Else
                 spCode = spCode.Replace("@@OPTIONAL", "Optional")
                 spCode = spCode.Replace("@@NULL", oGen.GetNullValue(Nothing))
-                If spParameter.Type <> "uniqueidentifier" Then
+                If spParameter.Type <> "uniqueidentifier" AndAlso Not oDB.Types.FindType(oGen.GetNameFromParameter(spParameter), oGen.ObjectName) Is Nothing Then
                     spCode = spCode.Replace("@@TYPE", oDB.Types.FindType(oGen.GetNameFromParameter(spParameter), oGen.ObjectName).Name)
+                ElseIf spParameter.Type <> "uniqueidentifier" Then
+                    spCode = spCode.Replace("@@TYPE", oGen.GetTypeString(spParameter.Type))
                 Else
                     spCode = spCode.Replace("@@TYPE", oGen.GetTypeString("varchar"))
                 End If
@@ -1065,9 +1080,9 @@ NextParam:
                            False, _
                            oGen.GetNameFromParameter(spParameter))
                 End If
-                ' Typed select parameters other than uniqueidentifier always use the nullable
-                ' typed template.
-                If c_Options.CodeGenerationOptions.UseTypes AndAlso spParameter.Type <> "uniqueidentifier" Then
+                ' Typed select parameters other than uniqueidentifier use the nullable typed
+                ' template when their type object exists.
+                If c_Options.CodeGenerationOptions.UseTypes AndAlso spParameter.Type <> "uniqueidentifier" AndAlso Not oDB.Types.FindType(oGen.GetNameFromParameter(spParameter), oGen.ObjectName) Is Nothing Then
                     spCode = spCode & _currentTemplate.GetItem("NullableTypeSQLParameter")
                     spCode = spCode.Replace("@@SAFEPARAMNAME", oGen.GetNameFromParameter(spParameter))
                     spCode = spCode.Replace("@@OBJECTPREFIX", c_Options.CodeGenerationOptions.ObjectPrefix)

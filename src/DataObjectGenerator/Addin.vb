@@ -71,6 +71,8 @@ Public Class Addin
             RaiseEvent ReportMessage("Generating Data Objects")
             ' CountItems walks the same three collections as the loops below, so the last
             ' UpdateProgressBar call reaches 100.
+            miCurrentItem = 0
+            miTotalItems = 0
             CountItems()
             'Cycle through the databases, the tables, views, and stored procedures
             For Each oServer In moServers

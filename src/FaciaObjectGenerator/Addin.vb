@@ -137,6 +137,9 @@ Public Class Addin : Inherits AddIns
     End Sub
     Private Sub GetTotals()
 
+        Me.Total = 0
+        Me.Current = 0
+
         Dim oServer As ServersDLL.DataLayer.Server
         Dim oDatabase As ServersDLL.DataLayer.Database
         Dim oTable As ServersDLL.DataLayer.Table

@@ -366,8 +366,8 @@ Namespace GeneratorOptions
         ''' </summary>
         Public Function GetXML() As String
             Dim XMLResponse As String
-            ' Each line starts with a tab and ends with CRLF. Values are inserted as they stand,
-            ' without escaping. Prefixes set through their properties can only hold letters,
+            ' Each line starts with a tab and ends with CRLF. Values other than the user name are
+            ' inserted as they stand, without escaping. Prefixes set through their properties can only hold letters,
             ' digits and underscores, so they cannot break the markup.
             XMLResponse = vbTab & "<option><id>" & "object prefix" & "</id><value>" & _objectPrefix & "</value></option>" & vbCrLf
             XMLResponse = XMLResponse & vbTab & "<option><id>" & "string prefix" & "</id><value>" & _stringPrefix & "</value></option>" & vbCrLf
@@ -387,7 +387,7 @@ Namespace GeneratorOptions
             XMLResponse = XMLResponse & vbTab & "<option><id>" & "use types" & "</id><value>" & _useTypes & "</value></option>" & vbCrLf
             XMLResponse = XMLResponse & vbTab & "<option><id>" & "create converters" & "</id><value>" & _createConverters & "</value></option>" & vbCrLf
             XMLResponse = XMLResponse & vbTab & "<option><id>" & "use comments" & "</id><value>" & _useComments & "</value></option>" & vbCrLf
-            XMLResponse = XMLResponse & vbTab & "<option><id>" & "username" & "</id><value>" & _userName & "</value></option>" & vbCrLf
+            XMLResponse = XMLResponse & vbTab & "<option><id>" & "username" & "</id><value>" & System.Security.SecurityElement.Escape(_userName) & "</value></option>" & vbCrLf
             XMLResponse = XMLResponse & vbTab & "<option><id>" & "use derive parameters" & "</id><value>" & _useDeriveParameters & "</value></option>" & vbCrLf
             XMLResponse = XMLResponse & vbTab & "<option><id>" & "use remoting" & "</id><value>" & _useRemoting & "</value></option>" & vbCrLf
             XMLResponse = XMLResponse & vbTab & "<option><id>" & "link prefix" & "</id><value>" & _linkPrefix & "</value></option>" & vbCrLf

@@ -25,11 +25,11 @@ Public Class GenerateRegions
 
 
     ''' <summary>
-    ''' Every property in this class declares an empty string as its DefaultValue. The property grid
-    ''' therefore treats a name as default only when it is empty, and this Boolean never matches it
-    ''' at all.
+    ''' Every name property in this class declares an empty string as its DefaultValue. The property grid
+    ''' therefore treats a name as default only when it is empty; this Boolean declares True, its
+    ''' initial value.
     ''' </summary>
-    <DescriptionAttribute("This tells the generator whether to use regions in the generated code"), DefaultValueAttribute(""), CategoryAttribute("Regions"), DesignOnlyAttribute(False), ReadOnlyAttribute(False), BrowsableAttribute(True), BindableAttribute(False)> _
+    <DescriptionAttribute("This tells the generator whether to use regions in the generated code"), DefaultValueAttribute(True), CategoryAttribute("Regions"), DesignOnlyAttribute(False), ReadOnlyAttribute(False), BrowsableAttribute(True), BindableAttribute(False)> _
     Public Property UseRegions() As Boolean
         Get
             Return useReg
@@ -128,7 +128,7 @@ Public Class GenerateRegions
 
     ''' <summary>
     ''' Writes one option entry per setting, with no enclosing element. Each line starts with a tab
-    ''' and ends with CR LF. Names are inserted as they stand, and a Nothing name comes out as an
+    ''' and ends with CR LF. Names are escaped for XML, and a Nothing name comes out as an
     ''' empty value.
     ''' </summary>
     Public Function GetXML() As String
@@ -136,15 +136,15 @@ Public Class GenerateRegions
 
         ' Boolean.ToString writes "True" or "False".
         result = vbTab + "<option><id>use regions</id><value>" + Me.useReg.ToString + "</value></option>" + vbCrLf
-        result += vbTab + "<option><id>constructor region name</id><value>" + constructorRN + "</value></option>" + vbCrLf
-        result += vbTab + "<option><id>destructor region name</id><value>" + destructorRN + "</value></option>" + vbCrLf
-        result += vbTab + "<option><id>member variable region name</id><value>" + memberVarRN + "</value></option>" + vbCrLf
-        result += vbTab + "<option><id>properties region name</id><value>" + propertiesRN + "</value></option>" + vbCrLf
-        result += vbTab + "<option><id>methods region name</id><value>" + methodsRN + "</value></option>" + vbCrLf
-        result += vbTab + "<option><id>asserts region name</id><value>" + assertsRN + "</value></option>" + vbCrLf
-        result += vbTab + "<option><id>overrides region name</id><value>" + overridesRN + "</value></option>" + vbCrLf
-        result += vbTab + "<option><id>event handler region name</id><value>" + eventHandlersRN + "</value></option>" + vbCrLf
-        result += vbTab + "<option><id>constants region name</id><value>" + constantsRN + "</value></option>" + vbCrLf
+        result += vbTab + "<option><id>constructor region name</id><value>" + System.Security.SecurityElement.Escape(constructorRN) + "</value></option>" + vbCrLf
+        result += vbTab + "<option><id>destructor region name</id><value>" + System.Security.SecurityElement.Escape(destructorRN) + "</value></option>" + vbCrLf
+        result += vbTab + "<option><id>member variable region name</id><value>" + System.Security.SecurityElement.Escape(memberVarRN) + "</value></option>" + vbCrLf
+        result += vbTab + "<option><id>properties region name</id><value>" + System.Security.SecurityElement.Escape(propertiesRN) + "</value></option>" + vbCrLf
+        result += vbTab + "<option><id>methods region name</id><value>" + System.Security.SecurityElement.Escape(methodsRN) + "</value></option>" + vbCrLf
+        result += vbTab + "<option><id>asserts region name</id><value>" + System.Security.SecurityElement.Escape(assertsRN) + "</value></option>" + vbCrLf
+        result += vbTab + "<option><id>overrides region name</id><value>" + System.Security.SecurityElement.Escape(overridesRN) + "</value></option>" + vbCrLf
+        result += vbTab + "<option><id>event handler region name</id><value>" + System.Security.SecurityElement.Escape(eventHandlersRN) + "</value></option>" + vbCrLf
+        result += vbTab + "<option><id>constants region name</id><value>" + System.Security.SecurityElement.Escape(constantsRN) + "</value></option>" + vbCrLf
 
         Return result
 

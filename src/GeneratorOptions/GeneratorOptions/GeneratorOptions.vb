@@ -390,9 +390,9 @@ Namespace GeneratorOptions
             Catch ex As Exception
                 ' Any failure after the file has loaded ends up here. That includes a missing id
                 ' or value child, and a CBool, CShort or colour that cannot convert. Options
-                ' applied before the failing one keep their new values. Only the stack trace goes
-                ' into the new message; the original message and type are not passed on.
-                Throw New Exception("Could not load servers XML @ " & ex.StackTrace)
+                ' applied before the failing one keep their new values. The original exception is
+                ' passed on as the inner exception.
+                Throw New Exception("Could not load options XML: " & ex.Message, ex)
             End Try
 
         End Sub
@@ -405,10 +405,9 @@ Namespace GeneratorOptions
             Dim f_objFileStream As FileStream =
                 New FileStream(FileName, FileMode.Create)
 
-            ' Encoding.ASCII turns every character above code 127 into "?", so a region name
-            ' "Méthodes" is saved as "M?thodes". For ASCII text the byte count equals the string
-            ' length.
-            f_objFileStream.Write(Encoding.ASCII.GetBytes(FileContent), 0, Encoding.ASCII.GetByteCount(FileContent))
+            ' Encoding.UTF8 keeps every character, so a region name "Méthodes" is saved as
+            ' written. A file with no declaration is read back as UTF-8.
+            f_objFileStream.Write(Encoding.UTF8.GetBytes(FileContent), 0, Encoding.UTF8.GetByteCount(FileContent))
 
             f_objFileStream.Close()
         End Sub

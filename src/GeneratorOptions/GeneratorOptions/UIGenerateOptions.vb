@@ -220,6 +220,7 @@ Namespace GeneratorOptions
             Return _DatePickerPrefix
         End Get
         Set(ByVal Value As String)
+            CheckPrefix(Value, "DatePicker")
             _DatePickerPrefix = Value
         End Set
     End Property

@@ -72,6 +72,7 @@ Public Class ProcedureGenerator
            Me.CreateUniqueTableNames(oServer)
 
            For Each oDB In oServer.DatabaseCollection
+               sb.Length = 0
 
                If mOptions.SQLGenerationOptions.UseProcedures Then
                    ' The template section is picked by database type, so it is rebuilt for every

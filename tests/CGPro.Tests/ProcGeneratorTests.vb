@@ -59,6 +59,16 @@ Public Class ProcGeneratorTests
     End Sub
 
     <Fact>
+    Public Sub EachDatabaseOfAServerGetsOnlyItsOwnScript()
+        Dim oServer As Server = SampleData.Servers()(0)
+        oServer.DatabaseCollection.Add(SampleData.Servers()(0).DatabaseCollection(0))
+        ' Names are made unique across the server, so the second database's procedures end in 1.
+        Assert.Contains("[spInsertCustomer]", Generate(oServer, NewOptions()).StoredProcedureScript)
+        Assert.Contains("[spInsertCustomer1]", oServer.DatabaseCollection(1).StoredProcedureScript)
+        Assert.DoesNotContain("[spInsertCustomer]", oServer.DatabaseCollection(1).StoredProcedureScript)
+    End Sub
+
+    <Fact>
     Public Sub ATableWithoutPrimaryKeyGetsOnlyInsertAndSelect()
         Dim oServer As Server = SampleData.Servers()(0)
         Dim oOrders As Table = oServer.DatabaseCollection(0).Tables.FindByName("Orders")

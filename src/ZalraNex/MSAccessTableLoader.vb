@@ -148,9 +148,12 @@ Public Class MSAccessTableLoader
             If Not OleDbCmd Is Nothing Then
                 If OleDbCmd.Connection.State = ConnectionState.Open Then
                     OleDbCmd.Connection.Close()
-                    OleDbCmd.Connection.Dispose()
                 End If
+                OleDbCmd.Connection.Dispose()
                 OleDbCmd.Dispose()
+            End If
+            If Not OleDbDA Is Nothing Then
+                OleDbDA.Dispose()
             End If
         End Try
 

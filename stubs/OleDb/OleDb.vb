@@ -155,6 +155,9 @@ Namespace Global.System.Data.OleDb
             mSelectCommand = selectCommand
         End Sub
 
+        Public Sub Dispose()
+        End Sub
+
         ''' <summary>Runs the select command as its text stands now; a closed connection is opened and closed again.</summary>
         Public Function Fill(ByVal dataTable As DataTable) As Integer
             Using adapter As New NpgsqlDataAdapter(mSelectCommand.ToNpgsql)

@@ -130,10 +130,11 @@ Public Class MSAccessViewLoader
             If Not oleCmd Is Nothing Then
                 If oleCmd.Connection.State = ConnectionState.Open Then
                     oleCmd.Connection.Close()
-                    oleCmd.Connection.Dispose()
                 End If
+                oleCmd.Connection.Dispose()
                 oleCmd.Dispose()
             End If
+            If Not oleDA Is Nothing Then oleDA.Dispose()
         End Try
 
         Return result

@@ -50,13 +50,17 @@ Public Class SQLFunctionLoader
         oConnectionString = ConnectionString
         'Open the connection
         objConn.Open()
-        ' All catalog data is cached here, once, so the load and lookup methods only scan these
-        ' tables and issue no further queries, except StripSizeFromTypeStr.
-        FillRoutinesDS()
-        FillRoutineColumnsDS()
-        FillRoutinesDetailDS()
-        FillUDT()
-        objConn.Close()
+        Try
+            ' All catalog data is cached here, once, so the load and lookup methods only scan these
+            ' tables and issue no further queries, except StripSizeFromTypeStr.
+            FillRoutinesDS()
+            FillRoutineColumnsDS()
+            FillRoutinesDetailDS()
+            FillUDT()
+        Finally
+            objConn.Close()
+            objConn.Dispose()
+        End Try
 
         ' KeyWords.xml is read from the application folder; if it has no table or no rows, IsKeyWord
         ' treats every name as a non-keyword.

@@ -100,7 +100,7 @@ Public Class SQLRelationshipLoader
 
 
         If (Asc(OriginalName.Substring(0, 1)) > 96 AndAlso Asc(OriginalName.Substring(0, 1)) < 123) = False AndAlso (Asc(OriginalName.Substring(0, 1)) > 64 AndAlso Asc(OriginalName.Substring(0, 1)) < 91) = False Then
-            OriginalName = Prefix + OriginalName
+            NewName.Insert(0, Prefix)
         End If
 
         Return NewName.ToString

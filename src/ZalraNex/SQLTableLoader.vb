@@ -173,7 +173,7 @@ Public Class SQLTableLoader
                 f.MinLength = "-214748.3648"
                 f.MaxLength = "214748.3647"
             Case "money"
-                f.MinLength = "-922337203685477.5807"
+                f.MinLength = "-922337203685477.5808"
                 f.MaxLength = "922337203685477.5807"
             Case "real"
                 f.MinLength = "0"
@@ -259,8 +259,15 @@ Public Class SQLTableLoader
         data += tbl.SQLName & vbCrLf & "(" & vbCrLf
         Dim f As Field
         For Each f In tbl.Fields
-            ' Every column gets "(length,precision)" whatever its type.
-            data += vbTab & f.SQLName & " " & f.Type & " (" & f.Length.ToString & "," & f.Precision.ToString & ")"
+            ' Length-bound types get "(length)", decimal and numeric get "(length,precision)",
+            ' and other types get no suffix.
+            data += vbTab & f.SQLName & " " & f.Type
+            Select Case f.Type
+                Case "char", "varchar", "nchar", "nvarchar", "binary", "varbinary"
+                    data += " (" & f.Length.ToString & ")"
+                Case "decimal", "numeric"
+                    data += " (" & f.Length.ToString & "," & f.Precision.ToString & ")"
+            End Select
             If f.IsNullable Then
                 data += " NULL"
             Else

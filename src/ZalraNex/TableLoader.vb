@@ -41,6 +41,7 @@ Public MustInherit Class TableLoader
 
         Dim oleDbc As New OleDbConnection(mConnectionString.ConnectionString)
         oleDbc.Open()
+        Try
 
         ' The fourth restriction is TABLE_TYPE, so only rows of type TABLE are kept and views are
         ' left out.
@@ -50,7 +51,9 @@ Public MustInherit Class TableLoader
         mFKs = oleDbc.GetOleDbSchemaTable(OleDbSchemaGuid.Foreign_Keys, Nothing)
         mProviderTypes = oleDbc.GetOleDbSchemaTable(OleDbSchemaGuid.Provider_Types, Nothing)
 
-        oleDbc.Close()
+        Finally
+            oleDbc.Close()
+        End Try
 
         ' Must come after mTables is loaded, because it reads that table.
         mDatabaseName = GetDatabaseName()

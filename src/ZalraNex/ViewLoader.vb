@@ -62,11 +62,13 @@ Public MustInherit Class ViewLoader
         oConnectionString = ConnectionString
 
         oOleDbConnection.Open()
-        oPrimaryKeys = oOleDbConnection.GetOleDbSchemaTable(OleDbSchemaGuid.Primary_Keys, Nothing)
-        oForeignKeys = oOleDbConnection.GetOleDbSchemaTable(OleDbSchemaGuid.Foreign_Keys, Nothing)
-        oDataTypes = oOleDbConnection.GetOleDbSchemaTable(OleDbSchemaGuid.Provider_Types, Nothing)
-
-        oOleDbConnection.Close()
+        Try
+            oPrimaryKeys = oOleDbConnection.GetOleDbSchemaTable(OleDbSchemaGuid.Primary_Keys, Nothing)
+            oForeignKeys = oOleDbConnection.GetOleDbSchemaTable(OleDbSchemaGuid.Foreign_Keys, Nothing)
+            oDataTypes = oOleDbConnection.GetOleDbSchemaTable(OleDbSchemaGuid.Provider_Types, Nothing)
+        Finally
+            oOleDbConnection.Close()
+        End Try
 
         oHighlighter = Highlighter
     End Sub

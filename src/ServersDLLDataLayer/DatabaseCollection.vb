@@ -12,7 +12,7 @@ Public Class DatabaseCollection
     End Sub
 
     Public Sub Remove(ByVal Index As Int32)
-        If Index <= List.Count Then
+        If Index < List.Count Then
             List.RemoveAt(Index)
         Else
             Throw New Exception("Invalid Index")
@@ -175,7 +175,7 @@ Public Class DatabaseCollection
     End Function
     Default ReadOnly Property Item(ByVal Index As Int32) As Database
         Get
-            If Index > List.Count Then
+            If Index >= List.Count Then
                 Throw New Exception("Invalid Index")
             Else
                 Return CType(List.Item(Index), Database)

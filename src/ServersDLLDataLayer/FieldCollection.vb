@@ -11,7 +11,7 @@ Public Class FieldCollection
   End Sub
 
   Public Overloads Sub Remove(ByVal Index As Integer)
-    If Index <= Me.List.Count Then
+    If Index < Me.List.Count Then
       Me.List.RemoveAt(Index)
     Else
       Throw New Exception("Invalid Index")
@@ -46,7 +46,7 @@ Public Class FieldCollection
 
   Default Public Readonly Property Item(ByVal Index As Integer) As Field
     Get
-      If Index > Me.List.Count Then
+      If Index >= Me.List.Count Then
         Throw New Exception("Invalid Index")
       End If
       Return Me.List(Index)
@@ -61,6 +61,7 @@ Public Class FieldCollection
 
       If Not (it.SelectSingleNode("name") Is Nothing) AndAlso
          Not (it.SelectSingleNode("type") Is Nothing) AndAlso
+         Not (it.SelectSingleNode("default") Is Nothing) AndAlso
          Not (it.SelectSingleNode("length") Is Nothing) AndAlso
          Not (it.SelectSingleNode("precision") Is Nothing) AndAlso
          Not (it.SelectSingleNode("scale") Is Nothing) AndAlso

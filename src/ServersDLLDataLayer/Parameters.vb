@@ -245,7 +245,7 @@ Public Class ParametersCollection
 		Me.List.Add(oItem)
 	End Sub
 	Public Sub Remove(ByVal Index As Integer)
-		If Index <= Me.List.Count Then
+		If Index >= 0 AndAlso Index < Me.List.Count Then
 			List.RemoveAt(Index)
 		Else
 			Throw New Exception("Invalid Index")
@@ -301,7 +301,7 @@ Public Class ParametersCollection
 
 	Default Public Overloads ReadOnly Property Item(ByVal Index As Integer) As Parameters
 		Get
-			If Index > Me.List.Count Then
+			If Index < 0 OrElse Index >= Me.List.Count Then
 				Throw New Exception("Invalid Index")
 			End If
 			Return CType(Me.List(Index), Parameters)

@@ -98,10 +98,10 @@ Public Class Relationship
 
     Result &= vbTab & vbTab & "<jointype>" & m_joinType.ToString & "</jointype>" & vbCrLf
 
-    Result &= vbTab & vbTab & "<leftfield>" & m_leftField & "</leftfield>" & vbCrLf
-    Result &= vbTab & vbTab & "<lefttable>" & m_leftTable & "</lefttable>" & vbCrLf
-    Result &= vbTab & vbTab & "<rightfield>" & m_rightField & "</rightfield>" & vbCrLf
-    Result &= vbTab & vbTab & "<righttable>" & m_rightTable & "</righttable>" & vbCrLf
+    Result &= vbTab & vbTab & "<leftfield>" & System.Security.SecurityElement.Escape(m_leftField) & "</leftfield>" & vbCrLf
+    Result &= vbTab & vbTab & "<lefttable>" & System.Security.SecurityElement.Escape(m_leftTable) & "</lefttable>" & vbCrLf
+    Result &= vbTab & vbTab & "<rightfield>" & System.Security.SecurityElement.Escape(m_rightField) & "</rightfield>" & vbCrLf
+    Result &= vbTab & vbTab & "<righttable>" & System.Security.SecurityElement.Escape(m_rightTable) & "</righttable>" & vbCrLf
 
     Result &= vbTab & "</relationship>" & vbCrLf
 

@@ -14,7 +14,7 @@ Public Class StoredFunctionCollection
     End Sub
 
     Public Sub Remove(ByVal Index As Integer)
-        If Index <= List.Count Then
+        If Index < List.Count Then
             List.RemoveAt(Index)
         Else
             Throw New Exception("Invalid Index")
@@ -114,14 +114,14 @@ Public Class StoredFunctionCollection
 #Region " Properties "
     Default Public Property Item(ByVal Index As Integer) As StoredFunction
         Get
-            If Index > List.Count Then
+            If Index >= List.Count Then
                 Throw New Exception("Invalid Index")
             Else
                 Return CType(List.Item(Index), StoredFunction)
             End If
         End Get
         Set(ByVal Value As StoredFunction)
-            If Index > List.Count Then
+            If Index >= List.Count Then
                 Throw New Exception("Invalid Index")
             Else
                 List.Item(Index) = Value

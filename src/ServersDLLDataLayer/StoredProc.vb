@@ -257,13 +257,13 @@ Public Class StoredProc
 		' and type are not written, so a reload leaves the description empty and the type
 		' UnKnown.
 		Dim sReturn As String = "" & ControlChars.Tab & "<storedProcedure>" & chr(13) & Chr(10)
-		sReturn &= ControlChars.Tab & ControlChars.Tab & "<name>" & Me.m_strName & "</name>" & Chr(13) & Chr(10)
+		sReturn &= ControlChars.Tab & ControlChars.Tab & "<name>" & System.Security.SecurityElement.Escape(Me.m_strName) & "</name>" & Chr(13) & Chr(10)
            ' CDATA keeps the SQL readable without escaping. LoadXML reads it back through
            ' InnerText.
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<script><![CDATA[" & Me.m_strScript & "]]></script>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<script><![CDATA[" & Replace(Me.m_strScript, "]]>", "]]]]><![CDATA[>") & "]]></script>" & Chr(13) & Chr(10)
            sReturn &= ControlChars.Tab & ControlChars.Tab & "<id>" & Me.m_sID & "</id>" & Chr(13) & Chr(10)
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<createDate>" & Me.m_strCreateDate & "</createDate>" & Chr(13) & Chr(10)
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<owner>" & Me.m_sOwner & "</owner>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<createDate>" & System.Security.SecurityElement.Escape(Me.m_strCreateDate) & "</createDate>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<owner>" & System.Security.SecurityElement.Escape(Me.m_sOwner) & "</owner>" & Chr(13) & Chr(10)
            sReturn &= ControlChars.Tab & ControlChars.Tab & "<parameters>" & Chr(13) & Chr(10)
            Dim oParameter As Parameters
            For Each oParameter In m_oParameters
@@ -326,13 +326,13 @@ Public Class StoredProc
        ''' <remarks>
        ''' </remarks>
        Public Overloads Sub Remove(ByVal Index As Integer)
-           'check to see if the index passed in is less than or equal to the count
-           If Index <= List.Count Then
-               'the index is less than or equal to the count
+           'check to see if the index passed in is within the range of the list
+           If Index >= 0 AndAlso Index < List.Count Then
+               'the index is within range
                'go ahead and remove the object from the collection
                List.RemoveAt(Index)
            Else
-               'the index is greater than the count
+               'the index is out of range
                'throw an exception informing the programmer
                Throw (New Exception("Invalid Index"))
            End If
@@ -446,25 +446,25 @@ Public Class StoredProc
        ''' -----------------------------------------------------------------------------
        Default Public Property Item(ByVal Index As Integer) As StoredProc
            Get
-               'check to see if the index passed in is less than or equal to the count
-               If Index <= List.Count Then
-                   'the index is less than or equal to the count
+               'check to see if the index passed in is within the range of the list
+               If Index >= 0 AndAlso Index < List.Count Then
+                   'the index is within range
                    'return the object specified by the key passed in
                    Return CType(List(Index), StoredProc)
                Else
-                   'the index is greater than the count
+                   'the index is out of range
                    'throw an exception informing the programmer
                    Throw (New Exception("Invalid Index"))
                End If
            End Get
            Set(ByVal Value As StoredProc)
-               'check to see if the index passed in is less than or equal to the count
-               If Index <= List.Count Then
-                   'the index is less than or equal to the count
+               'check to see if the index passed in is within the range of the list
+               If Index >= 0 AndAlso Index < List.Count Then
+                   'the index is within range
                    'go ahead and update the object
                    List(Index) = Value
                Else
-                   'the index is greater than the count
+                   'the index is out of range
                    'throw an exception informing the programmer
                    Throw (New Exception("Invalid Index"))
                End If

@@ -396,13 +396,13 @@ Public Class Table
        ''' </remarks>
        ''' -----------------------------------------------------------------------------
        Public Overloads Sub Remove(ByVal Index As Integer)
-           'check to see if the index passed in is less than or equal to the count
-           If Index <= List.Count Then
-               'the index is less than or equal to the count
+           'check to see if the index passed in is less than the count
+           If Index < List.Count Then
+               'the index is less than the count
                'go ahead and remove the object from the collection
                List.RemoveAt(Index)
            Else
-               'the index is greater than the count
+               'the index is greater than or equal to the count
                'throw an exception informing the programmer
                Throw (New Exception("Invalid Index"))
            End If
@@ -472,8 +472,8 @@ Public Class Table
                If Not oXMLNode.SelectSingleNode("name") Is Nothing Then
                    If Not oXMLNode.SelectSingleNode("owner") Is Nothing Then
                        If Not oXMLNode.SelectSingleNode("createDate") Is Nothing Then
-                           If Not oXMLNode.SelectSingleNode("script").InnerText Is Nothing Then
-                               If Not oXMLNode.SelectSingleNode("sqlName").InnerText Is Nothing Then
+                           If Not oXMLNode.SelectSingleNode("script") Is Nothing Then
+                               If Not oXMLNode.SelectSingleNode("sqlName") Is Nothing Then
                                    ' The table starts with an empty field collection and a new
                                    ' GUID. The <id> element and any description are not read.
                                    Dim oTable As New Table(oHighligher, oXMLNode.SelectSingleNode("name").InnerText, New FieldCollection)
@@ -530,13 +530,13 @@ Public Class Table
        ''' -----------------------------------------------------------------------------
        Default Public ReadOnly Property Item(ByVal Index As Integer) As Table
            Get
-               'check to see if the index passed in is less than or equal to the count
-               If Index <= List.Count Then
-                   'the index is less than or equal to the count
+               'check to see if the index passed in is less than the count
+               If Index < List.Count Then
+                   'the index is less than the count
                    'return the object specified by the key passed in
                    Return CType(List(Index), Table)
                Else
-                   'the index is greater than the count
+                   'the index is greater than or equal to the count
                    'throw an exception informing the programmer
                    Throw (New Exception("Invalid Index"))
                End If

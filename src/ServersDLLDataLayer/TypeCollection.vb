@@ -10,7 +10,7 @@ Public Class TypeCollection
   End Sub
 
   Public Overloads Sub Remove(ByVal Index As Integer)
-    If Index >= 0 AndAlso Index <= Me.List.Count Then
+    If Index >= 0 AndAlso Index < Me.List.Count Then
       Me.List.RemoveAt(Index)
     End If
   End Sub

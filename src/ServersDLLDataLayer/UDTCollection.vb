@@ -9,7 +9,7 @@ Public Class UDTCollection
   End Sub
 
   Public Overloads Sub Remove(ByVal Index As Integer)
-    If Index <= Me.List.Count Then
+    If Index >= 0 AndAlso Index < Me.List.Count Then
       Me.List.RemoveAt(Index)
     Else
       Throw New Exception("Invalid Index")

@@ -41,7 +41,7 @@ Namespace IISMgrAddin
 
             Dim strReturnMessage As String = String.Empty
             Dim sUrlHost As String
-            Dim newDir As DirectoryEntry
+            Dim newDir As DirectoryEntry = Nothing
             Dim vdir As DirectoryEntry
             Dim url As String
             Dim supportsIsolated As Boolean
@@ -62,14 +62,16 @@ Namespace IISMgrAddin
                 supportsIsolated = True
             Else
                 supportsIsolated = False
-                appIsolatedEntry.Dispose()
             End If
+            appIsolatedEntry.Dispose()
 
             Dim objVirtualDir As DirectoryEntry = New DirectoryEntry("IIS://" & Me.m_ServerName & _
                 "/W3SVC/" & webSiteNum & "/Root")
+            Try
 
             If RootDir = False Then
                 For Each Dir As DirectoryEntry In objVirtualDir.Children
+                    Using Dir
                     ' A name match prompts the user. Yes deletes and commits before the new entry
                     ' is added. No returns an empty string, which the caller gets instead of a
                     ' URL.
@@ -89,6 +91,7 @@ Namespace IISMgrAddin
                             Return ""
                         End If
                     End If
+                    End Using
                 Next
                 newDir = objVirtualDir.Children.Add(VDirName, m_VirDirSchemaName)
                 strReturnMessage = "http://" & sUrlHost & "/" & VDirName & "/"
@@ -98,13 +101,14 @@ Namespace IISMgrAddin
             End If
 
             newDir.Properties("AccessRead")(0) = Read
-            ' When Execute is true, AccessScript is left as it was rather than set to False. The
-            ' Script argument controls AccessSource, not AccessScript.
+            ' Scripts always run; Execute adds executables. The Script argument is the
+            ' "Script source access" box, so it controls AccessSource.
             If Execute Then
                 newDir.Properties("AccessExecute")(0) = True
             Else
-                newDir.Properties("AccessScript")(0) = True
+                newDir.Properties("AccessExecute")(0) = False
             End If
+            newDir.Properties("AccessScript")(0) = True
             newDir.Properties("AccessSource")(0) = Script
             newDir.Properties("AccessWrite")(0) = Write
             newDir.Properties("AuthNTLM")(0) = Auth
@@ -129,6 +133,10 @@ Namespace IISMgrAddin
             newDir.CommitChanges()
 
             Return strReturnMessage
+            Finally
+                If newDir IsNot Nothing Then newDir.Dispose()
+                objVirtualDir.Dispose()
+            End Try
         End Function
     End Class
 End Namespace

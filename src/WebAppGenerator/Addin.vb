@@ -92,15 +92,16 @@ Public Class Addin
             SetupProgress()
 
             For Each objServer In Servers
+                mblnWriteFile = False
                 For Each objDB In objServer.DatabaseCollection
                     objServer.GeneratedApplicationType = ServersDLL.DataLayer.GeneratedAppType.Web
                     ' Both writers apply the same SelectAllowed test to the same objects, so they
                     ' return the same flag.
-                    mblnWriteFile = WriteAppFiles(objDB, objServer)
-                    mblnWriteFile = WriteDataFiles(objDB, objServer)
+                    mblnWriteFile = WriteAppFiles(objDB, objServer) Or mblnWriteFile
+                    mblnWriteFile = WriteDataFiles(objDB, objServer) Or mblnWriteFile
                 Next
                 ' web.config and the stylesheet are built once per server, after all its
-                ' databases. This happens only when the last database processed had at least one
+                ' databases. This happens only when at least one of its databases had at least one
                 ' selectable object.
                 If mblnWriteFile Then
                     objServer.SupportingScript = CreateSupportFiles(objServer.DatabaseCollection)
@@ -127,6 +128,8 @@ Public Class Addin
         Dim objDB As Database
         Dim objServer As Server
 
+        mintCurrent = 0
+        mintTotal = 0
         For Each objServer In Servers
             For Each objDB In objServer.DatabaseCollection
                 For Each objT In objDB.Tables
@@ -1285,7 +1288,7 @@ Public Class Addin
             If objF.IsInputOnly AndAlso Not objG.IsBinaryArray(objF.Type) Then
                 strF &= objT.GetItem("VBControl")
                 strF = strF.Replace("@@ITEM", FieldToControlName(objF, objDB))
-                strF = strF.Replace("@@TYPE", FieldToControl(objF, objDB))
+                strF = strF.Replace("@@TYPE", FieldToControl(objF, objDB).Replace("ComboBox", "DropDownList"))
             End If
         Next
 
@@ -1428,7 +1431,7 @@ Public Class Addin
         End If
     End Sub
     ''' <summary>
-    ''' For each key field, adds an add-new button, click code naming the related table, and an
+    ''' For each key field with a related table, adds an add-new button, click code naming that table, and an
     ''' event handler. For every field that is neither GUID nor binary, adds a setup line. The setup
     ''' method is emitted only when at least one key field produced add-new code.
     ''' </summary>
@@ -1443,7 +1446,7 @@ Public Class Addin
         strAddNewEvents = New StringBuilder
 
         For Each objF In objG.Fields
-            If objF.IsKey Then
+            If objF.IsKey AndAlso BuildRelatedTable(objG, objF, objDB) IsNot Nothing Then
                 strAddNewDeclerations.Append(objT.GetItem("VBControl"))
                 ' StringBuilder.Replace works on the whole builder, so each appended fragment's
                 ' tokens must be filled before the next append.
@@ -1889,11 +1892,11 @@ Public Class Addin
         End If
     End Function
     ''' <summary>
-    ''' Key fields always read .SelectedValue; other fields read the property of their control type.
+    ''' Key fields with a relationship read .SelectedValue; other fields read the property of their control type.
     ''' </summary>
     Private Function ControlToValue(ByVal pobjF As ServersDLL.DataLayer.Field, ByVal pobjDB As Database) As String
 
-        If pobjF.IsKey Then
+        If pobjF.IsKey AndAlso RelationshipExists(pobjF, pobjDB) Then
             Return ".SelectedValue"
         End If
 

@@ -10,11 +10,11 @@ Public Class WebAppTests
         oAddin.Initialize(oServers, oOptions, "")
         FrontEndRun.CallAddin(oAddin, "SetupProgress")
         For Each oServer As Server In oServers
-            Dim bWrite As Boolean
+            Dim bWrite As Boolean = False
             For Each oDatabase As Database In oServer.DatabaseCollection
                 oServer.GeneratedApplicationType = GeneratedAppType.Web
-                bWrite = CBool(FrontEndRun.CallAddin(oAddin, "WriteAppFiles", oDatabase, oServer))
-                bWrite = CBool(FrontEndRun.CallAddin(oAddin, "WriteDataFiles", oDatabase, oServer))
+                bWrite = CBool(FrontEndRun.CallAddin(oAddin, "WriteAppFiles", oDatabase, oServer)) Or bWrite
+                bWrite = CBool(FrontEndRun.CallAddin(oAddin, "WriteDataFiles", oDatabase, oServer)) Or bWrite
             Next
             If bWrite Then
                 oServer.SupportingScript = CStr(FrontEndRun.CallAddin(oAddin, "CreateSupportFiles", oServer.DatabaseCollection))
@@ -58,15 +58,21 @@ Public Class WebAppTests
         Assert.Null(oServers(0).MainFormScript)
     End Sub
 
-    ''' <summary>The pages' code-behind compiles as the web project against System.Web and the data layers.</summary>
+    ''' <summary>
+    ''' The pages' code-behind compiles as the web project against System.Web and the data layers,
+    ''' also when the table that Orders.CustomerID refers to is not selected.
+    ''' </summary>
     <Theory>
-    <InlineData(True)>
-    <InlineData(False)>
-    Public Sub GeneratedCodeBehindCompiles(ByVal bTypes As Boolean)
+    <InlineData(True, False)>
+    <InlineData(False, False)>
+    <InlineData(False, True)>
+    Public Sub GeneratedCodeBehindCompiles(ByVal bTypes As Boolean, ByVal bWithoutCustomer As Boolean)
         Dim oOptions As GeneratorOptions.GeneratorOptions = GeneratorRun.Options()
         oOptions.CodeGenerationOptions.UseTypes = bTypes
         oOptions.CodeGenerationOptions.UseDeriveParameters = bTypes
-        Dim oServers As ServerCollection = FrontEndRun.Layers(oOptions)
+        Dim oSample As ServerCollection = SampleData.Servers()
+        If bWithoutCustomer Then oSample(0).DatabaseCollection(0).Tables.Remove(0)
+        Dim oServers As ServerCollection = FrontEndRun.Layers(oOptions, oSample)
         WebPages(oServers, oOptions)
         Dim oDatabase As Database = oServers(0).DatabaseCollection(0)
         Dim sDirectory As String = FrontEndRun.NewDirectory()

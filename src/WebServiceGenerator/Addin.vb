@@ -362,9 +362,9 @@ Public Class Addin
                         strCallingVariable = mTemplate.GetItem("Typed Calling Parameter").Replace("@@PARAMETERNAME", fld.Name & "Original")
                         strCallingVariable = strCallingVariable.Replace("@@TYPE", db.Types.FindType(fld.Name, fld.Table).Name)
                     ElseIf go.GetVBType(fld.Type) = "DateTime" AndAlso go.AmINullable(fld) OrElse fld.Type = "uniqueidentifier" Then
-                        strCallingVariable = go.GetConverter(mTemplate.GetItem("Calling Parameter").Replace("@@PARAMETERNAME", fld.Name), fld.Type, "String")
+                        strCallingVariable = go.GetConverter(mTemplate.GetItem("Calling Parameter").Replace("@@PARAMETERNAME", fld.Name & "Original"), fld.Type, "String")
                     ElseIf go.AmINullable(fld) Then
-                        strCallingVariable = go.GetConverter(mTemplate.GetItem("Calling Parameter").Replace("@@PARAMETERNAME", fld.Name), "String", fld.Type)
+                        strCallingVariable = go.GetConverter(mTemplate.GetItem("Calling Parameter").Replace("@@PARAMETERNAME", fld.Name & "Original"), "String", fld.Type)
                     Else
                         strCallingVariable = mTemplate.GetItem("Calling Parameter").Replace("@@PARAMETERNAME", fld.Name & "Original")
                     End If
@@ -621,12 +621,14 @@ Public Class Addin
 
     ''' <summary>
     ''' Counts every table, view and stored function whether or not it has stored procs, because
-    ''' Execute raises one progress step per object, including skipped ones. mTotal is only ever
-    ''' added to here, never cleared.
+    ''' Execute raises one progress step per object, including skipped ones. mTotal and mCurrent
+    ''' are cleared here at the start of each run.
     ''' </summary>
     Private Sub CalculateTotals()
         Dim db As Database
         Dim server As Server
+        mTotal = 0
+        mCurrent = 0
 
         For Each server In mServerCollection
             For Each db In server.DatabaseCollection

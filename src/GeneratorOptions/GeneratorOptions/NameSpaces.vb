@@ -21,7 +21,7 @@ Public Class NameSpaces
     Private tNameSpace As String = "Types"
     Private fNameSpace As String = "FaciaLayer"
 
-    <DescriptionAttribute("This tells the generator whether to use namespaces in the generated code"), DefaultValueAttribute(""), CategoryAttribute("Name Spaces"), BrowsableAttribute(True), ReadOnlyAttribute(False), BindableAttribute(False), DesignOnlyAttribute(False)> _
+    <DescriptionAttribute("This tells the generator whether to use namespaces in the generated code"), DefaultValueAttribute(True), CategoryAttribute("Name Spaces"), BrowsableAttribute(True), ReadOnlyAttribute(False), BindableAttribute(False), DesignOnlyAttribute(False)> _
     Public Property UseNamesSpaces() As Boolean
         Get
             Return Me.useNameSpaces

@@ -237,6 +237,8 @@ Public Class Addin
         Dim oTable As Table
         Dim oView As View
 
+        g_TotalObjectCount = 0
+        g_CurrentObjectCount = 0
         For Each oServer In g_Servers
             For Each oDatabase In oServer.DatabaseCollection
                 For Each oTable In oDatabase.Tables

@@ -450,10 +450,10 @@ Public Class Field
 
         Dim lXML As String = vbTab & "<field>" & vbCrLf
 
-        lXML &= vbTab & vbTab & "<name>" & mName & "</name>" & vbCrLf
-        lXML &= vbTab & vbTab & "<sqlName>" & mSQLName & "</sqlName>" & vbCrLf
+        lXML &= vbTab & vbTab & "<name>" & System.Security.SecurityElement.Escape(mName) & "</name>" & vbCrLf
+        lXML &= vbTab & vbTab & "<sqlName>" & System.Security.SecurityElement.Escape(mSQLName) & "</sqlName>" & vbCrLf
         lXML &= vbTab & vbTab & "<type>" & mType & "</type>" & vbCrLf
-        lXML &= vbTab & vbTab & "<userType>" & mUserType & "</userType>" & vbCrLf
+        lXML &= vbTab & vbTab & "<userType>" & System.Security.SecurityElement.Escape(mUserType) & "</userType>" & vbCrLf
         lXML &= vbTab & vbTab & "<length>" & mLength & "</length>" & vbCrLf
         lXML &= vbTab & vbTab & "<precision>" & mPrecision & "</precision>" & vbCrLf
         lXML &= vbTab & vbTab & "<scale>" & mScale & "</scale>" & vbCrLf

@@ -261,18 +261,18 @@ Public Class StoredFunction
         Dim strXML As String
         Dim oParameters As Parameters
         strXML = "	<storedFunction>" & vbCrLf
-        strXML = strXML & "		<name>" & mName & "</name>" & vbCrLf
+        strXML = strXML & "		<name>" & System.Security.SecurityElement.Escape(mName) & "</name>" & vbCrLf
         ' The script goes in CDATA so its quotes, angle brackets and ampersands come back
         ' unchanged through InnerText on load.
-        strXML = strXML & "		<script><![CDATA[" & mstrScript & "]]></script>" & vbCrLf
+        strXML = strXML & "		<script><![CDATA[" & Replace(mstrScript, "]]>", "]]]]><![CDATA[>") & "]]></script>" & vbCrLf
         ' The id is written, but LoadXML does not read it, so a reloaded function receives a
         ' new GUID.
         strXML = strXML & "		<id>" & mstrID & "</id>" & vbCrLf
         strXML = strXML & "		<createDate>" & mstrCreateDate & "</createDate>" & vbCrLf
-        strXML = strXML & "		<owner>" & mstrOwner & "</owner>" & vbCrLf
+        strXML = strXML & "		<owner>" & System.Security.SecurityElement.Escape(mstrOwner) & "</owner>" & vbCrLf
         ' Only the select flag is saved for stored functions.
         strXML = strXML & "		<generateSelectProcedure>" & mGenerateSelect.ToString() & "</generateSelectProcedure>" & vbCrLf
-        strXML = strXML & "		<sqlName>" & MyBase.mSQLName & "</sqlName>" & vbCrLf
+        strXML = strXML & "		<sqlName>" & System.Security.SecurityElement.Escape(MyBase.mSQLName) & "</sqlName>" & vbCrLf
 
 
         'loop through contained collections

@@ -228,16 +228,16 @@ Public Class Table
 		' description and the GenerateName flag are not written, so a reload does not restore
 		' them from this XML.
 		Dim sReturn As String = "" & ControlChars.Tab & "<table>" & chr(13) & Chr(10)
-		sReturn &= ControlChars.Tab & ControlChars.Tab & "<name>" & MyBase.mName & "</name>" & Chr(13) & Chr(10)
+		sReturn &= ControlChars.Tab & ControlChars.Tab & "<name>" & System.Security.SecurityElement.Escape(MyBase.mName) & "</name>" & Chr(13) & Chr(10)
            ' The script goes inside CDATA so SQL characters such as < and & need no escaping.
            ' LoadXML reads it back through InnerText, which returns the CDATA content as plain
            ' text.
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<script><![CDATA[" & Me.m_sScript & "]]></script>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<script><![CDATA[" & Replace(Me.m_sScript, "]]>", "]]]]><![CDATA[>") & "]]></script>" & Chr(13) & Chr(10)
            ' The ID is written out, but TableCollection.LoadXML does not read it back. A reloaded
            ' table keeps the new GUID from its constructor.
            sReturn &= ControlChars.Tab & ControlChars.Tab & "<id>" & Me.m_sID & "</id>" & Chr(13) & Chr(10)
            sReturn &= ControlChars.Tab & ControlChars.Tab & "<createDate>" & Me.m_sCreateDate & "</createDate>" & Chr(13) & Chr(10)
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<owner>" & Me.m_sOwner & "</owner>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<owner>" & System.Security.SecurityElement.Escape(Me.m_sOwner) & "</owner>" & Chr(13) & Chr(10)
            ' Boolean.ToString gives "True" or "False". LoadXML turns these back with
            ' CType(String, Boolean), so these four elements must keep that form.
            sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateSelectProcedure>" & MyBase.mGenerateSelect.ToString & "</generateSelectProcedure>" & Chr(13) & Chr(10)
@@ -246,7 +246,7 @@ Public Class Table
            sReturn &= ControlChars.Tab & ControlChars.Tab & "<generateDeleteProcedure>" & MyBase.mGenerateDelete.ToString & "</generateDeleteProcedure>" & Chr(13) & Chr(10)
            ' Holds the SQL table name, which can differ from the display name in <name>. LoadXML
            ' restores it through the SQLName property.
-           sReturn &= ControlChars.Tab & ControlChars.Tab & "<sqlName>" & MyBase.mSQLName & "</sqlName>" & Chr(13) & Chr(10)
+           sReturn &= ControlChars.Tab & ControlChars.Tab & "<sqlName>" & System.Security.SecurityElement.Escape(MyBase.mSQLName) & "</sqlName>" & Chr(13) & Chr(10)
            sReturn &= ControlChars.Tab & ControlChars.Tab & "<fields>" & Chr(13) & Chr(10)
 
            ' Each field writes its own lines, which are nested inside the <fields> element opened

@@ -185,21 +185,21 @@ Public Class View
         Dim strXML As String
         Dim oField As Field
         strXML = "	<view>" & vbCrLf
-        strXML = strXML & "		<name>" & mName & "</name>" & vbCrLf
+        strXML = strXML & "		<name>" & System.Security.SecurityElement.Escape(mName) & "</name>" & vbCrLf
         ' CDATA keeps quotes, angle brackets and ampersands in the script intact when read
         ' back through InnerText.
-        strXML = strXML & "		<script><![CDATA[" & mstrScript & "]]></script>" & vbCrLf
+        strXML = strXML & "		<script><![CDATA[" & Replace(mstrScript, "]]>", "]]]]><![CDATA[>") & "]]></script>" & vbCrLf
         ' The id is saved but not read by LoadXML, so a reloaded view gets a new GUID.
         strXML = strXML & "		<id>" & mstrID & "</id>" & vbCrLf
         strXML = strXML & "		<createDate>" & mstrCreateDate & "</createDate>" & vbCrLf
-        strXML = strXML & "		<owner>" & mstrOwner & "</owner>" & vbCrLf
+        strXML = strXML & "		<owner>" & System.Security.SecurityElement.Escape(mstrOwner) & "</owner>" & vbCrLf
         strXML = strXML & "		<generateSelectProcedure>" & mGenerateSelect.ToString() & "</generateSelectProcedure>" & vbCrLf
         ' Unlike stored functions, views save all four generation flags, and LoadXML reads all
         ' four back.
         strXML = strXML & "		<generateInsertProcedure>" & mGenerateInsert.ToString() & "</generateInsertProcedure>" & vbCrLf
         strXML = strXML & "		<generateUpdateProcedure>" & mGenerateUpdate.ToString() & "</generateUpdateProcedure>" & vbCrLf
         strXML = strXML & "		<generateDeleteProcedure>" & mGenerateDelete.ToString() & "</generateDeleteProcedure>" & vbCrLf
-        strXML = strXML & "		<sqlName>" & MyBase.mSQLName & "</sqlName>" & vbCrLf
+        strXML = strXML & "		<sqlName>" & System.Security.SecurityElement.Escape(MyBase.mSQLName) & "</sqlName>" & vbCrLf
 
         'loop through contained collections
         strXML = strXML & "		<fields>" & vbCrLf

@@ -10,6 +10,7 @@ Public Class GeneratorOptionsTests
         Dim oOptions As New GeneratorOptions.GeneratorOptions
         oOptions.ProjectName = "Shop App"
         oOptions.Regions.ConstructorRegionName = "Builders"
+        oOptions.Regions.MethodRegionName = "Méthodes & Co"
         oOptions.Namespaces.DataLayerNameSpace = "ShopData"
         oOptions.SQLGenerationOptions.TablePrefix = "t"
         oOptions.SQLGenerationOptions.GenerateDeleteProcedures = False
@@ -24,6 +25,7 @@ Public Class GeneratorOptionsTests
             Assert.True(oRead.Equals(oOptions))
             Assert.Equal("Shop_App", oRead.ProjectName)
             Assert.Equal("t", oRead.SQLGenerationOptions.TablePrefix)
+            Assert.Equal("Méthodes & Co", oRead.Regions.MethodRegionName)
             Assert.Equal(CShort(7), oRead.ApplicationVersion.Minor)
             Assert.False(New GeneratorOptions.GeneratorOptions().Equals(oRead))
         Finally

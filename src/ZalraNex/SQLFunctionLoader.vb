@@ -157,8 +157,8 @@ Public Class SQLFunctionLoader
             If objCommand Is Nothing = False Then
                 If objCommand.Connection.State = ConnectionState.Open Then
                     objCommand.Connection.Close()
-                    objCommand.Connection.Dispose()
                 End If
+                objCommand.Connection.Dispose()
                 objCommand.Dispose()
             End If
         End Try
@@ -183,8 +183,8 @@ Public Class SQLFunctionLoader
             If objCommand Is Nothing = False Then
                 If objCommand.Connection.State = ConnectionState.Open Then
                     objCommand.Connection.Close()
-                    objCommand.Connection.Dispose()
                 End If
+                objCommand.Connection.Dispose()
                 objCommand.Dispose()
             End If
         End Try
@@ -210,8 +210,8 @@ Public Class SQLFunctionLoader
             If objCommand Is Nothing = False Then
                 If objCommand.Connection.State = ConnectionState.Open Then
                     objCommand.Connection.Close()
-                    objCommand.Connection.Dispose()
                 End If
+                objCommand.Connection.Dispose()
                 objCommand.Dispose()
             End If
         End Try
@@ -319,8 +319,8 @@ Public Class SQLFunctionLoader
                 If objCommand Is Nothing = False Then
                     If objCommand.Connection.State = ConnectionState.Open Then
                         objCommand.Connection.Close()
-                        objCommand.Connection.Dispose()
                     End If
+                    objCommand.Connection.Dispose()
                     objCommand.Dispose()
                 End If
             End Try
@@ -348,8 +348,8 @@ Public Class SQLFunctionLoader
             If objCommand Is Nothing = False Then
                 If objCommand.Connection.State = ConnectionState.Open Then
                     objCommand.Connection.Close()
-                    objCommand.Connection.Dispose()
                 End If
+                objCommand.Connection.Dispose()
                 objCommand.Dispose()
             End If
         End Try

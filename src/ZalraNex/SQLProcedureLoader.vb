@@ -104,8 +104,8 @@ Public Class SQLProcedureLoader
             If Cmd Is Nothing = False Then
                 If Cmd.Connection.State = ConnectionState.Open Then
                     Cmd.Connection.Close()
-                    Cmd.Connection.Dispose()
                 End If
+                Cmd.Connection.Dispose()
                 Cmd.Dispose()
             End If
         End Try
@@ -129,8 +129,8 @@ Public Class SQLProcedureLoader
             If Cmd Is Nothing = False Then
                 If Cmd.Connection.State = ConnectionState.Open Then
                     Cmd.Connection.Close()
-                    Cmd.Connection.Dispose()
                 End If
+                Cmd.Connection.Dispose()
                 Cmd.Dispose()
             End If
         End Try
@@ -268,8 +268,8 @@ Public Class SQLProcedureLoader
             If NewC Is Nothing = False Then
                 If NewC.Connection.State = ConnectionState.Open Then
                     NewC.Connection.Close()
-                    NewC.Connection.Dispose()
                 End If
+                NewC.Connection.Dispose()
                 NewC.Dispose()
             End If
         End Try
@@ -297,8 +297,8 @@ Public Class SQLProcedureLoader
             If Cmd Is Nothing = False Then
                 If Cmd.Connection.State = ConnectionState.Open Then
                     Cmd.Connection.Close()
-                    Cmd.Connection.Dispose()
                 End If
+                Cmd.Connection.Dispose()
                 Cmd.Dispose()
             End If
         End Try

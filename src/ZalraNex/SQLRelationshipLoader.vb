@@ -63,8 +63,8 @@ Public Class SQLRelationshipLoader
             If objCommand Is Nothing = False Then
                 If objCommand.Connection.State = ConnectionState.Open Then
                     objCommand.Connection.Close()
-                    objCommand.Connection.Dispose()
                 End If
+                objCommand.Connection.Dispose()
                 objCommand.Dispose()
             End If
         End Try

@@ -89,8 +89,8 @@ Public Class SQLTableLoader
             If Not cmd Is Nothing Then
                 If cmd.Connection.State = ConnectionState.Open Then
                     cmd.Connection.Close()
-                    cmd.Connection.Dispose()
                 End If
+                cmd.Connection.Dispose()
                 cmd.Dispose()
             End If
         End Try
@@ -319,8 +319,8 @@ Public Class SQLTableLoader
             If Not cmd Is Nothing Then
                 If cmd.Connection.State = ConnectionState.Open Then
                     cmd.Connection.Close()
-                    cmd.Connection.Dispose()
                 End If
+                cmd.Connection.Dispose()
                 cmd.Dispose()
             End If
         End Try
@@ -338,8 +338,8 @@ Public Class SQLTableLoader
             If Not cmd Is Nothing Then
                 If cmd.Connection.State = ConnectionState.Open Then
                     cmd.Connection.Close()
-                    cmd.Connection.Dispose()
                 End If
+                cmd.Connection.Dispose()
                 cmd.Dispose()
             End If
         End Try

@@ -104,8 +104,8 @@ Public Class SQLViewLoader
             If Not (CmdObj Is Nothing) Then
                 If CmdObj.Connection.State = ConnectionState.Open Then
                     CmdObj.Connection.Close()
-                    CmdObj.Connection.Dispose()
                 End If
+                CmdObj.Connection.Dispose()
                 CmdObj.Dispose()
             End If
         End Try
@@ -135,8 +135,8 @@ Public Class SQLViewLoader
             If Not (CmdObj Is Nothing) Then
                 If CmdObj.Connection.State = ConnectionState.Open Then
                     CmdObj.Connection.Close()
-                    CmdObj.Connection.Dispose()
                 End If
+                CmdObj.Connection.Dispose()
                 CmdObj.Dispose()
             End If
         End Try
@@ -192,8 +192,8 @@ Public Class SQLViewLoader
             If Not (CmdObj Is Nothing) Then
                 If CmdObj.Connection.State = ConnectionState.Open Then
                     CmdObj.Connection.Close()
-                    CmdObj.Connection.Dispose()
                 End If
+                CmdObj.Connection.Dispose()
                 CmdObj.Dispose()
             End If
         End Try
@@ -300,8 +300,8 @@ Public Class SQLViewLoader
             If Not (CmdObj Is Nothing) Then
                 If CmdObj.Connection.State = ConnectionState.Open Then
                     CmdObj.Connection.Close()
-                    CmdObj.Connection.Dispose()
                 End If
+                CmdObj.Connection.Dispose()
                 CmdObj.Dispose()
             End If
         End Try

@@ -656,10 +656,10 @@ Public Class FileCreater
     Public Sub CreateFile(ByVal sDirectory As String, ByVal sFileName As String, ByVal sScript As String)
         ' FileMode.Create replaces an existing file, and the target directory must already
         ' exist. sScript must not be Nothing, since Encoding.GetBytes throws on null. Text is
-        ' written as ASCII, so non-ASCII characters become "?".
+        ' written as UTF-8, so a region or author name such as "Méthodes" keeps its accent.
         Dim oFileTarget As System.IO.FileStream
         oFileTarget = New FileStream(sDirectory & sFileName, FileMode.Create)
-        oFileTarget.Write(Encoding.ASCII.GetBytes(sScript), 0, Encoding.ASCII.GetByteCount(sScript))
+        oFileTarget.Write(Encoding.UTF8.GetBytes(sScript), 0, Encoding.UTF8.GetByteCount(sScript))
         oFileTarget.Close()
     End Sub
     '-----------------------------------------------------------------

@@ -136,7 +136,9 @@ Partial Public Class frmMain
 #Region " File Commands "
     Private Sub mnuRefresh_Database_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuRefresh_Database.Click
         ' The first selected node's Key is taken as the database ID.
-        RefreshDatabase(utTree.SelectedNodes(0).Key)
+        If utTree.SelectedNodes.Count > 0 Then
+            RefreshDatabase(utTree.SelectedNodes(0).Key)
+        End If
     End Sub
     Private Sub RefreshDatabase(ByVal Key As String)
         Try

@@ -14,7 +14,7 @@ Public Class UserDescriptionCollection
     End Sub
 
     Public Overloads Sub Remove(ByVal Index As Integer)
-        If Index <= List.Count Then
+        If Index < List.Count Then
             List.RemoveAt(Index)
         Else
             Throw New Exception("Description could not be located at the supplied index")
@@ -44,7 +44,7 @@ Public Class UserDescriptionCollection
 
     Default Public ReadOnly Property Item(ByVal Index As Integer) As UserDescription
         Get
-            If Index > MyBase.List.Count Then Throw New Exception("Invalid Index")
+            If Index >= MyBase.List.Count Then Throw New Exception("Invalid Index")
 
             Return CType(MyBase.List.Item(Index), UserDescription)
         End Get

@@ -270,7 +270,7 @@ Public Class ServerCollection
 
 
     Public Sub Remove(ByVal Index As Int32)
-        If Index <= Me.List.Count Then
+        If Index < Me.List.Count Then
             List.RemoveAt(Index)
         Else
             Throw New Exception("Invalid Index")
@@ -353,7 +353,7 @@ Public Class ServerCollection
 
     Default ReadOnly Property Item(ByVal Index As Int32) As Server
         Get
-            If Index > Me.List.Count Then
+            If Index >= Me.List.Count Then
                 Throw New Exception("Invalid Index")
             Else
                 Return CType(Me.List.Item(Index), Server)

@@ -18,7 +18,7 @@ Public Class UDTCollection
 
   Default Public Readonly Property Item(ByVal Index As Integer) As UDT
     Get
-      If Index > Me.List.Count Then
+      If Index >= Me.List.Count Then
         Throw New Exception("Invalid Index")
       End If
       Return Me.List(Index)

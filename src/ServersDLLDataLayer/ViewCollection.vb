@@ -13,7 +13,7 @@ Public Class ViewCollection
     End Sub
 
     Public Sub Remove(ByVal Index As Integer)
-        If Index <= List.Count Then
+        If Index < List.Count Then
             List.RemoveAt(Index)
         Else
             Throw New Exception("Invalid Index")
@@ -113,7 +113,7 @@ Public Class ViewCollection
 #Region " Properties "
     Default Public ReadOnly Property Item(ByVal Index As Integer) As View
         Get
-            If Index > List.Count Then
+            If Index >= List.Count Then
                 Throw New Exception("Invalid Index")
             Else
                 Return CType(List.Item(Index), View)

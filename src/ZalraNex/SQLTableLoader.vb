@@ -7,14 +7,14 @@ Imports System.Windows.Forms
 Imports ConnectionString
 Public Class SQLTableLoader
     Inherits TableLoader
-    Private idx_check As New DataTable
+    Private identity_check As New DataTable
     Private UDT_check As New DataTable
-    Private idx_List As New DataTable
+    Private column_types As New DataTable
     Private KeyWordsSet As New DataSet
     Private UDTs As DataTable
     Public Sub New(ByVal ConnectionString As ConnectionString.ConnectionString, ByVal Highlighter As ServersDLL.HighLighter)
         MyBase.New(ConnectionString, Highlighter)
-        populateidx_check()
+        populateidentity_check()
         populateUDT_check()
 
         ' UDTs must exist before populateUDT fills it. Both populate calls above must also run
@@ -27,10 +27,10 @@ Public Class SQLTableLoader
         KeyWordsSet.ReadXml(Application.StartupPath & "\KeyWords.xml")
     End Sub
     ''' <summary>
-    ''' Keeps only columns whose syscolumns status has bit 128 set. isIndex matches column names
-    ''' against these rows only.
+    ''' Keeps only identity columns, whose syscolumns status has bit 128 set. isIdentity matches
+    ''' column names against these rows only.
     ''' </summary>
-    Private Const idx_check_command As String = "select o.name as table_name,c.name column_name,c.status as column_status from sysobjects o inner join syscolumns c on o.id=c.id where c.status & 128 = 128"
+    Private Const identity_check_command As String = "select o.name as table_name,c.name column_name,c.status as column_status from sysobjects o inner join syscolumns c on o.id=c.id where c.status & 128 = 128"
     Private Const get_system_types As String = "select name,xusertype,xtype from systypes"
     ''' <summary>
     ''' Lists only columns of user tables whose xusertype differs from xtype, so only
@@ -41,7 +41,7 @@ Public Class SQLTableLoader
     ''' Loads every column of every user table with both type codes. getSysTypes resolves column
     ''' types from this list, so columns of other object types come back as "unknown".
     ''' </summary>
-    Private Const get_idx_check_command As String = "select so.name as TableName,sc.name as ColumnName,sc.xtype as xtype,sc.xusertype as xusertype from sysobjects so inner join syscolumns sc on so.id=sc.id Where so.xtype='U'"
+    Private Const get_column_types_command As String = "select so.name as TableName,sc.name as ColumnName,sc.xtype as xtype,sc.xusertype as xusertype from sysobjects so inner join syscolumns sc on so.id=sc.id Where so.xtype='U'"
     Public Overrides Sub LoadTables()
         Dim tc As New TableCollection
         Dim cnt As Integer = 0
@@ -81,8 +81,8 @@ Public Class SQLTableLoader
 
             ' Reuses the same command and connection for the second query. Fill opens and
             ' closes a connection that starts closed.
-            cmd.CommandText = get_idx_check_command
-            da.Fill(idx_List)
+            cmd.CommandText = get_column_types_command
+            da.Fill(column_types)
         Catch ex As Exception
             Throw ex
         Finally
@@ -126,7 +126,7 @@ Public Class SQLTableLoader
                     IsNullable = r("IS_NULLABLE")
                     IsPK = Me.IsPK(TableName, r("COLUMN_NAME"))
                     IsFKField = IsFK(TableName, r("COLUMN_NAME"))
-                    IsIdentityField = isIndex(TableName, r("COLUMN_NAME"))
+                    IsIdentityField = isIdentity(TableName, r("COLUMN_NAME"))
                     If Not IsDBNull(r("DESCRIPTION")) Then Description = r("DESCRIPTION") Else Description = ""
                     ' Falls back to the base type name when the column is not a user-defined
                     ' type.
@@ -228,7 +228,7 @@ Public Class SQLTableLoader
     End Sub
     ''' <summary>
     ''' Returns the systypes name for the resolved type code. Returns "unknown" when the column
-    ''' is not in idx_List, and Nothing when the code has no systypes row.
+    ''' is not in column_types, and Nothing when the code has no systypes row.
     ''' </summary>
     Private Function getColumnDataType(ByVal TableName As String, ByVal ColumnName As String, ByVal DataType As String, ByVal Length As String) As String
         Dim xtype As Integer = getSysTypes(TableName, ColumnName)
@@ -244,7 +244,7 @@ Public Class SQLTableLoader
     ''' When no row matches, the function returns 0.
     ''' </summary>
     Private Function getSysTypes(ByVal TableName As String, ByVal ColumnName As String) As Integer
-        For Each row As DataRow In idx_List.Rows
+        For Each row As DataRow In column_types.Rows
             If row("TableName") = TableName AndAlso row("ColumnName") = ColumnName Then
                 If row("xusertype") = row("xtype") Then
                     Return CInt(row("xusertype"))
@@ -290,12 +290,12 @@ Public Class SQLTableLoader
         Return data
     End Function
     ''' <summary>
-    ''' True only when the table and column pair appears in idx_check.
+    ''' True only when the table and column pair appears in identity_check.
     ''' </summary>
-    Private Function isIndex(ByVal TableName As String, ByVal ColumnName As String) As Boolean
+    Private Function isIdentity(ByVal TableName As String, ByVal ColumnName As String) As Boolean
         Dim r As DataRow
-        isIndex = False
-        For Each r In idx_check.Rows
+        isIdentity = False
+        For Each r In identity_check.Rows
             If r("table_name") = TableName AndAlso r("column_name") = ColumnName Then Return True
         Next
     End Function
@@ -306,13 +306,13 @@ Public Class SQLTableLoader
             If r("table_name") = TableName AndAlso r("column_name") = ColumnName Then Return r("UDT_NAME")
         Next
     End Function
-    Private Sub populateidx_check()
+    Private Sub populateidentity_check()
         Dim da As OleDbDataAdapter
         Dim cmd As OleDbCommand
         Try
-            cmd = New OleDbCommand(idx_check_command, New OleDbConnection(mConnectionString.ConnectionString))
+            cmd = New OleDbCommand(identity_check_command, New OleDbConnection(mConnectionString.ConnectionString))
             da = New OleDbDataAdapter(cmd)
-            da.Fill(idx_check)
+            da.Fill(identity_check)
         Catch ex As Exception
             Throw ex
         Finally

@@ -1040,8 +1040,9 @@ NextParam:
             Else
                 spCode = spCode.Replace("@@OPTIONAL", "Optional")
                 spCode = spCode.Replace("@@NULL", oGen.GetNullValue(Nothing))
-                If spParameter.Type <> "uniqueidentifier" AndAlso Not oDB.Types.FindType(oGen.GetNameFromParameter(spParameter), oGen.ObjectName) Is Nothing Then
-                    spCode = spCode.Replace("@@TYPE", oDB.Types.FindType(oGen.GetNameFromParameter(spParameter), oGen.ObjectName).Name)
+                Dim typeObj As TypeObject = oDB.Types.FindType(oGen.GetNameFromParameter(spParameter), oGen.ObjectName)
+                If spParameter.Type <> "uniqueidentifier" AndAlso Not typeObj Is Nothing Then
+                    spCode = spCode.Replace("@@TYPE", typeObj.Name)
                 ElseIf spParameter.Type <> "uniqueidentifier" Then
                     spCode = spCode.Replace("@@TYPE", oGen.GetTypeString(spParameter.Type))
                 Else

@@ -1892,15 +1892,14 @@ Public Class Addin
         End If
     End Function
     ''' <summary>
-    ''' Key fields with a relationship read .SelectedValue; other fields read the property of their control type.
+    ''' Each field reads the property of its control type; a key field with a relationship is a
+    ''' drop-down and reads .SelectedValue.
     ''' </summary>
     Private Function ControlToValue(ByVal pobjF As ServersDLL.DataLayer.Field, ByVal pobjDB As Database) As String
 
-        If pobjF.IsKey AndAlso RelationshipExists(pobjF, pobjDB) Then
-            Return ".SelectedValue"
-        End If
-
         Select Case FieldToControl(pobjF, pobjDB)
+            Case "ComboBox"
+                Return ".SelectedValue"
             Case "TextBox"
                 Return ".Text"
             Case "CheckBox"

@@ -6,12 +6,14 @@ Public Class HighLighterTests
     <Fact>
     Public Sub HighLighterColoursKeywordsStringsAndCommentsFromTheTokenFile()
         Dim oHighLighter As New HighLighter(SampleData.TokenFile)
-        Dim sHTML As String = oHighLighter.HighlightScript("-- active ones" & vbCrLf & "select Name FROM Customer WHERE Name = 'Ann' /* note */" & vbCrLf)
+        Dim sHTML As String = oHighLighter.HighlightScript("-- active ones" & vbCrLf & "select Name FROM Customer WHERE Name = 'Ann' /* note */" & vbCrLf & "AND Balance < 0")
         Assert.StartsWith("<HTML>" & vbCrLf & "<BODY>" & vbCrLf & "<Pre>", sHTML)
         Assert.Contains("<FONT COLOR=""Green"">-- active ones" & vbCrLf & "</FONT>", sHTML)
         Assert.Contains("<FONT COLOR=""Blue"">select</FONT> Name <FONT COLOR=""Blue"">FROM</FONT> Customer <FONT COLOR=""Blue"">WHERE</FONT>", sHTML)
         Assert.Contains("<FONT COLOR=""Red"">'Ann'</FONT>", sHTML)
         Assert.Contains("<FONT COLOR=""Green"">/* note */</FONT>", sHTML)
+        ' Markup characters of the script stay text.
+        Assert.Contains("Balance &lt; 0", sHTML)
         Assert.EndsWith("</Pre></BODY>" & vbCrLf & "</HTML>" & vbCrLf, sHTML)
     End Sub
 

@@ -53,6 +53,8 @@ Public Class HighLighter
         Dim strHTML As String
 
         Try
+            ' Markup characters of the script are written as entities, so the page shows them as text.
+            Script = Script.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")
             ' Positions are 1-based because Left and Mid are used; GetNextToken may also move
             ' lngStartPos forward.
             lngEndPos = GetNextToken(Script, lngStartPos, strColour)

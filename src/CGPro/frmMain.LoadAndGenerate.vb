@@ -384,6 +384,8 @@ Partial Public Class frmMain
                     Me.pgbProgress.Visible = False
 
                 Case "Access"
+                    ' This loader reads the whole database in its constructor.
+                    moLoader = New MSAccessLoader(pConnectionString, SQLTokens)
 
                 Case Else
                     Throw New Exception("Invalid Database Type")

@@ -105,13 +105,20 @@ Public Class IISSettings
             QuickFill()
         End If
 
-        PopulateSiteList(txtServer.Text)
+        ' A server that cannot be reached lists no sites; Create then reports the failure.
+        Try
+            PopulateSiteList(txtServer.Text)
+        Catch ex As Exception
+            cboSite.Items.Clear()
+        End Try
     End Sub
 
     Private Sub btnCreate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCreate.Click
         Dim s As String
         Dim ex2 As Exception
 
+        ' Enter presses this button without the name box losing focus, so its name is taken here.
+        txtVirtualDirectory_LostFocus(txtVirtualDirectory, EventArgs.Empty)
         Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
         ' Lets the wait cursor paint before the blocking server call.
         System.Windows.Forms.Application.DoEvents()

@@ -290,4 +290,21 @@ Public Class SolutionBuilderTests
             If File.Exists(sLog) Then File.Delete(sLog)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub IISSettingsListsNoSiteOfAnUnknownServerAndCreatesTheNameTyped()
+        Using oSettings As New SolutionBuilder.IISSettings("Shop", msFolder & "\UI")
+            oSettings.Show()
+            Dim oServer As Control = oSettings.Controls.Find("txtServer", True)(0)
+            oServer.Text = "nosuchserver"
+            GeneratorRun.CallPrivate(oSettings, "txtServer_LostFocus", oServer, EventArgs.Empty)
+            Assert.Empty(CType(oSettings.Controls.Find("cboSite", True)(0), ComboBox).Items)
+            oServer.Text = "LocalHost"
+            GeneratorRun.CallPrivate(oSettings, "txtServer_LostFocus", oServer, EventArgs.Empty)
+            ' Enter presses Create with the focus still in the name box.
+            oSettings.Controls.Find("txtVirtualDirectory", True)(0).Text = "ShopWeb"
+            CType(oSettings.Controls.Find("btnCreate", True)(0), Button).PerformClick()
+            Assert.Equal("http://LocalHost/ShopWeb/", oSettings.DirectoryLocation)
+        End Using
+    End Sub
 End Class

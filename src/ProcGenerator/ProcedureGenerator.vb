@@ -117,16 +117,16 @@ Public Class ProcedureGenerator
        ''' <summary>
        ''' Removes the trailing comma of a parameter or column list. The text is split on CR, so
        ''' the second to last piece is the last real line; the final piece is whatever follows the
-       ''' closing CR LF. Every comma in that line is dropped. Line feeds are removed from each
-       ''' piece and CR LF is added after every piece, including the empty last one. The result
-       ''' therefore ends with two CR LF pairs, which callers cut off. Text without a CR is
-       ''' returned unchanged.
+       ''' closing CR LF. The comma that ends that line is dropped, so "decimal(10,2)," keeps its
+       ''' inner one. Line feeds are removed from each piece and CR LF is added after every piece,
+       ''' including the empty last one. The result therefore ends with two CR LF pairs, which
+       ''' callers cut off. Text without a CR is returned unchanged.
        ''' </summary>
        Private Function CleanUpdateScript(ByVal pDBScript As String) As String
            Dim strToArr As String
            Dim arrText As String() = pDBScript.Split(ControlChars.Cr)
            If arrText.Length > 1 Then
-               arrText(arrText.Length - 2) = arrText(arrText.Length - 2).Replace(",", "")
+               arrText(arrText.Length - 2) = arrText(arrText.Length - 2).TrimEnd(","c)
 
                pDBScript = ""
                For Each strToArr In arrText
@@ -527,12 +527,15 @@ Public Class ProcedureGenerator
            ' Declares one procedure parameter line for a field, ending in a comma and CR LF; the
            ' caller's CleanUpdateScript drops the last comma. A length is written only for sized
            ' types whose UserType equals Type, so an nvarchar of length 50 gives "nvarchar(50)",
-           ' while a user-defined type is written by name alone. The suffix goes after the whole
+           ' and decimal and numeric get their precision and scale, "decimal(10,2)", while a
+           ' user-defined type is written by name alone. The suffix goes after the whole
            ' ValueField text.
            Dim sReturn As String = ""
 
            If FieldIsStringType(qField) AndAlso qField.UserType = qField.Type Then
                sReturn = sReturn & vbTab & GetParameterSQLName(oGenObject, qField) & suffix & " " & qField.UserType & "(" & qField.Length & ")"
+           ElseIf (qField.Type = "decimal" OrElse qField.Type = "numeric") AndAlso qField.UserType = qField.Type Then
+               sReturn = sReturn & vbTab & GetParameterSQLName(oGenObject, qField) & suffix & " " & qField.UserType & "(" & qField.Precision & "," & qField.Scale & ")"
            Else
                sReturn = sReturn & vbTab & GetParameterSQLName(oGenObject, qField) & suffix & " " & qField.UserType
            End If
@@ -989,6 +992,8 @@ Public Class ProcedureGenerator
 
            If FieldIsStringType(qField) AndAlso qField.UserType = qField.Type Then
                sReturn = sReturn & vbTab & GetParameterSQLName(oGenObject, qField) & " " & qField.UserType & "(" & qField.Length & ")"
+           ElseIf (qField.Type = "decimal" OrElse qField.Type = "numeric") AndAlso qField.UserType = qField.Type Then
+               sReturn = sReturn & vbTab & GetParameterSQLName(oGenObject, qField) & " " & qField.UserType & "(" & qField.Precision & "," & qField.Scale & ")"
            Else
                sReturn = sReturn & vbTab & GetParameterSQLName(oGenObject, qField) & " " & qField.UserType
            End If

@@ -259,14 +259,14 @@ Public Class SQLTableLoader
         data += tbl.SQLName & vbCrLf & "(" & vbCrLf
         Dim f As Field
         For Each f In tbl.Fields
-            ' Length-bound types get "(length)", decimal and numeric get "(length,precision)",
+            ' Length-bound types get "(length)", decimal and numeric get "(precision,scale)",
             ' and other types get no suffix.
             data += vbTab & f.SQLName & " " & f.Type
             Select Case f.Type
                 Case "char", "varchar", "nchar", "nvarchar", "binary", "varbinary"
                     data += " (" & f.Length.ToString & ")"
                 Case "decimal", "numeric"
-                    data += " (" & f.Length.ToString & "," & f.Precision.ToString & ")"
+                    data += " (" & f.Precision.ToString & "," & f.Scale.ToString & ")"
             End Select
             If f.IsNullable Then
                 data += " NULL"

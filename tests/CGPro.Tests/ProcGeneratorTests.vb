@@ -86,6 +86,19 @@ Public Class ProcGeneratorTests
     End Sub
 
     <Fact>
+    Public Sub ADecimalParameterKeepsItsPrecisionAndScale()
+        Dim oServer As Server = SampleData.Servers()(0)
+        Dim oFields As FieldCollection = oServer.DatabaseCollection(0).Tables.FindByName("Orders").Fields
+        oFields.Remove(3)
+        oFields.Add(New Field("Total", "decimal", 0, 10, 2, "", False, False, False, False, "", "decimal", "Total"))
+
+        Dim sScript As String = Generate(oServer, NewOptions()).StoredProcedureScript
+
+        Assert.Contains(vbTab & "@Total decimal(10,2)" & vbCrLf, sScript)
+        Assert.Contains(vbTab & "@Total decimal(10,2) = null" & vbCrLf, sScript)
+    End Sub
+
+    <Fact>
     Public Sub InlineStatementsLiveOnlyOnTheProcedures()
         Dim oOptions As GeneratorOptions.GeneratorOptions = NewOptions()
         oOptions.SQLGenerationOptions.UseProcedures = False

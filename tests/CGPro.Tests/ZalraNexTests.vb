@@ -95,6 +95,7 @@ Public Class ZalraNexTests
         Assert.Equal(8, oCustomer.Fields.Count)
         Assert.Contains("CREATE TABLE customer", oCustomer.Script)
         Assert.Contains("name varchar (50) NOT NULL", oCustomer.Script)
+        Assert.Contains("rate decimal (10,2) NULL", oCustomer.Script)
         Assert.Contains("<FONT COLOR=", oCustomer.DisplayScript)
 
         Dim oView As View = oDatabase.Views(0)

@@ -46,7 +46,7 @@ Public Class MSAccessViewLoader
 
                     ' Each view runs its own query for its SQL text and makes a full pass over the
                     ' cached columns.
-                    oViewColl.Add(New ServersDLL.DataLayer.View(oHighlighter, CStr(.Item("TABLE_NAME")), GetSQLFromText(CStr(.Item("TABLE_NAME"))), sViewDesc, LoadFields(CStr(.Item("TABLE_NAME")))))
+                    oViewColl.Add(New ServersDLL.DataLayer.View(oHighlighter, CStr(.Item("TABLE_NAME")), GetSQLFromText(CStr(.Item("TABLE_SCHEMA")) & "." & CStr(.Item("TABLE_NAME"))), sViewDesc, LoadFields(CStr(.Item("TABLE_NAME")))))
                 End If
             End With
 

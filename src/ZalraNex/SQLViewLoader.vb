@@ -63,7 +63,7 @@ Public Class SQLViewLoader
                 End If
                 Dim view As DataLayer.View = New DataLayer.View(oHighlighter, _
                             GetValidName(CStr(row("TABLE_NAME")), "T"), _
-                                        GetViewDDL(CStr(row("TABLE_NAME"))), Description, _
+                                        GetViewDDL(CStr(row("TABLE_SCHEMA")) & "." & CStr(row("TABLE_NAME"))), Description, _
                                             FieldCollection(CStr(row("TABLE_NAME"))))
                 ' Reads by position, relying on the OLE DB Tables rowset order, where index 1 is
                 ' TABLE_SCHEMA and index 7 is DATE_CREATED.

@@ -146,12 +146,14 @@ create or replace view sys.sysreferences as
          conkey[1]::int as fkey1, confkey[1]::int as rkey1
   from pg_constraint where contype = 'f' and sys.is_user(connamespace);
 
--- The definition of a view, procedure or function, one row a line.
+-- The definition of a view, procedure or function, one row a line; a name without its schema is
+-- looked up in the default schema.
 create or replace function sys.sp_helptext(objname text) returns table("Text" text) language plpgsql stable as $$
 begin
-  return query select l.line[1] from sys.syscomments c join sys.sysobjects o on o.id = c.id,
+  return query select l.line[1] from sys.syscomments c join sys.sysobjects o on o.id = c.id
+    join sys.sysusers u on u.uid = o.uid,
     regexp_matches(c.text, E'[^\\n]*\\n|[^\\n]+$', 'g') with ordinality l(line, n)
-    where o.name = objname order by l.n;
+    where objname in (u.name || '.' || o.name, case when u.name = current_schema() then o.name end) order by l.n;
   if not found then
     raise exception 'The object ''%'' does not exist in database ''%''.', objname, current_database();
   end if;

@@ -163,6 +163,21 @@ Public Class ZalraNexTests
     End Sub
 
     <Fact>
+    Public Sub AViewOutsideTheDefaultSchemaLoadsWithItsScript()
+        Dim sName As String = ZalraNexDatabase.NewDatabase("create schema sales; create table sales.t (id int); create view sales.v as select id from sales.t;")
+        Try
+            Dim oLoader As New ZalraNex.SQLLoader(ZalraNexDatabase.ConnectionTo(sName), Application.StartupPath & "\TSQL.xml")
+            Dim oErrors As New List(Of Exception)
+            AddHandler oLoader.ReportError, Sub(e) oErrors.Add(e)
+            oLoader.LoadDB()
+            Assert.Empty(oErrors)
+            Assert.StartsWith("CREATE VIEW v AS", oLoader.Database.Views(0).Script)
+        Finally
+            ZalraNexDatabase.DropDatabase(sName)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MissingDatabase_ThrowsOnCreate_AndReportsErrorOnLoad()
         Dim sTokens As String = Application.StartupPath & "\TSQL.xml"
         Assert.ThrowsAny(Of Exception)(Function() New ZalraNex.SQLLoader(ZalraNexDatabase.ConnectionTo("cgpro_missing"), sTokens))

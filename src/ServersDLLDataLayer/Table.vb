@@ -273,7 +273,7 @@ Public Class Table
        Public Function Clone() As Table
            ' The constructor hands the clone a new GUID, which is replaced a few lines down. The
            ' clone also reuses this table's highlighter.
-           Dim oTable As New Table(Me.m_oHighLighter, mName, m_oFields, m_sDescription, mStoredProcs)
+           Dim oTable As New Table(Me.m_oHighLighter, mName, m_oFields.Clone, m_sDescription, mStoredProcs)
            ' Going through the Script property rather than the field makes the clone recompute
            ' its own DisplayScript from the same text.
            oTable.Script = Me.m_sScript

@@ -81,6 +81,7 @@ Public Class DataLayerTests
         Dim oCopy As Field = oServers.Clone()(0).DatabaseCollection(0).Tables.FindByName("Customer").Fields.FindByName("Created")
         Assert.Equal(oCreated.DefaultNullValue, oCopy.DefaultNullValue)
         Assert.Equal(oCreated.MinLength, oCopy.MinLength)
+        Assert.NotSame(oCreated, oCopy)
         Assert.Throws(Of InvalidCastException)(Sub() oCopy.DefaultNullValue = "no date")
     End Sub
 

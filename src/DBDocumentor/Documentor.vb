@@ -39,7 +39,7 @@ Public Class Documentor
         ' FileMode.Create replaces any existing file, so each save overwrites the previous
         ' comments file for that server and database rather than merging with it.
         Dim oStream As New System.IO.FileStream(FileName, IO.FileMode.Create)
-        oStream.Write(System.Text.Encoding.ASCII.GetBytes(Content), 0, System.Text.Encoding.ASCII.GetByteCount(Content))
+        oStream.Write(System.Text.Encoding.UTF8.GetBytes(Content), 0, System.Text.Encoding.UTF8.GetByteCount(Content))
         oStream.Close()
     End Sub
 

@@ -27,7 +27,7 @@ Public Class DocumentorTests
         oDatabase.Description = "The shop"
         oDatabase.Tables(0).Description = "People who buy"
         oDatabase.Tables(0).Fields(1).Description = "Full name"
-        oDatabase.Views(0).Description = "Orders with their customer"
+        oDatabase.Views(0).Description = "Orders with their customer, café"
         oDatabase.StoredProcedures(0).Description = "Orders of one customer"
         oDatabase.StoredProcedures(0).Parameters(1).Description = "Earliest order date"
         oDatabase.StoredFunctions(0).Description = "What a customer spent"
@@ -47,7 +47,7 @@ Public Class DocumentorTests
         Assert.Equal("localhost/Database:Shop=The shop", oFound(0))
         Assert.Contains("Shop/Table:Customer=People who buy", oFound)
         Assert.Contains("Customer/Field:Name=Full name", oFound)
-        Assert.Contains("Shop/View:CustomerOrders=Orders with their customer", oFound)
+        Assert.Contains("Shop/View:CustomerOrders=Orders with their customer, café", oFound)
         Assert.Contains("Shop/Stored_Procedures:GetCustomerOrders=Orders of one customer", oFound)
         Assert.Contains("GetCustomerOrders/Parameter:@FromDate=Earliest order date", oFound)
         Assert.Contains("Shop/Stored_Function:CustomerTotal=What a customer spent", oFound)
@@ -64,7 +64,7 @@ Public Class DocumentorTests
         Dim oDatabase As Database = Shop(oServers)
         Assert.Equal("The shop", oDatabase.Description)
         Assert.Equal("People who buy", oDatabase.Tables(0).Description)
-        Assert.Equal("Orders with their customer", oDatabase.Views(0).Description)
+        Assert.Equal("Orders with their customer, café", oDatabase.Views(0).Description)
         Assert.Equal("Orders of one customer", oDatabase.StoredProcedures(0).Description)
         Assert.Equal("What a customer spent", oDatabase.StoredFunctions(0).Description)
     End Sub

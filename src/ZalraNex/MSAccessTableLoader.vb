@@ -40,6 +40,7 @@ Public Class MSAccessTableLoader
                     Else
                         sTableDesc = ""
                     End If
+                    oTables.Add(New ServersDLL.DataLayer.Table(mhighlighter, CStr(.Item("TABLE_NAME")), LoadFields(CStr(.Item("TABLE_NAME"))), sTableDesc))
                 End If
             End With
         Next

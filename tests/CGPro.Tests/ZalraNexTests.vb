@@ -178,6 +178,13 @@ Public Class ZalraNexTests
     End Sub
 
     <Fact>
+    Public Sub AccessLoader_LoadsTheTablesWithTheirFields()
+        Dim oDatabase As Database = New ZalraNex.MSAccessLoader(ZalraNexDatabase.ConnectionTo(mDB.Name), Application.StartupPath & "\TSQL.xml").Database
+        Assert.Equal({"customer", "orders"}, oDatabase.Tables.Cast(Of Table).Select(Function(t) t.Name).OrderBy(Function(n) n))
+        Assert.Equal(8, oDatabase.Tables.Cast(Of Table).Single(Function(t) t.Name = "customer").Fields.Count)
+    End Sub
+
+    <Fact>
     Public Sub MissingDatabase_ThrowsOnCreate_AndReportsErrorOnLoad()
         Dim sTokens As String = Application.StartupPath & "\TSQL.xml"
         Assert.ThrowsAny(Of Exception)(Function() New ZalraNex.SQLLoader(ZalraNexDatabase.ConnectionTo("cgpro_missing"), sTokens))

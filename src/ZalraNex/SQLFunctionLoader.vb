@@ -199,7 +199,7 @@ Public Class SQLFunctionLoader
         Try
             objCommand = New OleDb.OleDbCommand("select so.name,sc.text from sysobjects so inner join syscomments sc " & _
             "on so.id=sc.id where so.xtype='FN' or so.xtype='IF' " & _
-            "or so.xtype='TF'", New OleDb.OleDbConnection(oConnectionString.ConnectionString))
+            "or so.xtype='TF' order by sc.colid", New OleDb.OleDbConnection(oConnectionString.ConnectionString))
             Daptr = New OleDb.OleDbDataAdapter(objCommand)
             ' GetFunctionDetail reads the name and text columns of this result.
             Daptr.Fill(oProcDetails)

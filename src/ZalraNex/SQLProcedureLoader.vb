@@ -76,7 +76,7 @@ Public Class SQLProcedureLoader
         S = SArr(0)
 
         ' Long procedure text is stored across several syscomments rows. They are joined in the
-        ' order the rows were filled.
+        ' order the rows were filled, which is their colid order.
         For Each Row As DataRow In _SrcText.Rows
             If Row("name") = S Then
                 Result = Result + Row("text")
@@ -93,7 +93,7 @@ Public Class SQLProcedureLoader
         Dim DA As OleDbDataAdapter
 
         Try
-            Cmd = New OleDbCommand("select so.name,sc.text from sysobjects so inner join syscomments sc on so.id=sc.id where so.xtype='X' or so.xtype='P'", New OleDbConnection(oConnectionString.ConnectionString))
+            Cmd = New OleDbCommand("select so.name,sc.text from sysobjects so inner join syscomments sc on so.id=sc.id where so.xtype='X' or so.xtype='P' order by sc.colid", New OleDbConnection(oConnectionString.ConnectionString))
 
             DA = New OleDbDataAdapter(Cmd)
             DA.Fill(_SrcText)

@@ -134,9 +134,9 @@ create or replace view sys.systypes as
   from pg_type t cross join lateral sys.sqltype(t.oid, -1) s
   where t.typtype = 'd' and sys.is_user(t.typnamespace);
 
--- The text that created each view, procedure and function.
+-- The text that created each view, procedure and function, whole in one row (colid 1).
 create or replace view sys.syscomments as
-  select o.id, case when o.xtype = 'V' then 'CREATE VIEW ' || quote_ident(o.name) || E' AS\n' || pg_get_viewdef(o.id::oid, true)
+  select o.id, 1::smallint as colid, case when o.xtype = 'V' then 'CREATE VIEW ' || quote_ident(o.name) || E' AS\n' || pg_get_viewdef(o.id::oid, true)
                     else pg_get_functiondef(o.id::oid) end as text
   from sys.sysobjects o where o.xtype in ('V', 'P', 'FN', 'TF');
 

@@ -166,7 +166,7 @@ Public Class ZalraNexTests
     Public Sub AViewOutsideTheDefaultSchemaLoadsWithItsScript()
         Dim sName As String = ZalraNexDatabase.NewDatabase("create schema sales; create table sales.t (id int); create view sales.v as select id from sales.t;")
         Try
-            Dim oLoader As New ZalraNex.SQLLoader(ZalraNexDatabase.ConnectionTo(sName), Application.StartupPath & "\TSQL.xml")
+            Dim oLoader As New ZalraNex.SQLLoader(ZalraNexDatabase.ConnectionTo(sName), SampleData.TokenFile)
             Dim oErrors As New List(Of Exception)
             AddHandler oLoader.ReportError, Sub(e) oErrors.Add(e)
             oLoader.LoadDB()
@@ -179,7 +179,7 @@ Public Class ZalraNexTests
 
     <Fact>
     Public Sub AccessLoader_LoadsTheTablesWithTheirFields()
-        Dim oDatabase As Database = New ZalraNex.MSAccessLoader(ZalraNexDatabase.ConnectionTo(mDB.Name), Application.StartupPath & "\TSQL.xml").Database
+        Dim oDatabase As Database = New ZalraNex.MSAccessLoader(ZalraNexDatabase.ConnectionTo(mDB.Name), SampleData.TokenFile).Database
         Assert.Equal({"customer", "orders"}, oDatabase.Tables.Cast(Of Table).Select(Function(t) t.Name).OrderBy(Function(n) n))
         Assert.Equal(8, oDatabase.Tables.Cast(Of Table).Single(Function(t) t.Name = "customer").Fields.Count)
     End Sub
